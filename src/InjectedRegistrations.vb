@@ -1,0 +1,8 @@
+Imports Microsoft.Owin
+Imports ValvoVex.DMZ.Core.Session
+
+<Assembly: OwinStartupAttribute(GetType(InjectedRegistrations))>
+Partial Class InjectedRegistrations
+    Private Shared Sub UserInfoOwinConfiguration(app As Owin.IAppBuilder)
+    End Sub
+End Class
