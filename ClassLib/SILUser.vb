@@ -1,0 +1,19 @@
+Namespace ValvoVex.DMZ.ClassLib
+
+  ''' <summary>The current user (objUser) of a request, anonymous until a sign-on or ActAs.</summary>
+  Partial Public Class SILUser
+
+    Protected siGlobs As SILGlobals
+
+    Public Username As String = ""
+    Public InstID As Integer = 0
+    Public ErrorCode As Integer = 0
+    Public ErrorDescription As String = ""
+
+    Public Sub New(globals As SILGlobals)
+      siGlobs = globals
+    End Sub
+
+  End Class
+
+End Namespace

@@ -1,0 +1,1 @@
+<%@ Application Inherits="ValvoVex.DMZ.WebApp.GlobalAsax" %>
