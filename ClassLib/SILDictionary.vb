@@ -1,4 +1,4 @@
-Namespace ValvoVex.DMZ.ClassLib
+Namespace ValvoVex.DMZ.Core
 
   ''' <summary>
   ''' A dictionary whose string keys ignore case, as the database's column names do. Built with a
