@@ -28,6 +28,54 @@ CREATE TABLE schemes (
   Stylesheet VARCHAR(255) NOT NULL DEFAULT ''
 );
 
+-- Folders (user folders get IDs from 100000 up; lower IDs are the system's), the files stored in
+-- them (the content is kept encrypted under the data folder, files/<InstID>/<FolderID>/<ID>, its
+-- thumbnail beside it as <ID>t), the rights on folders (Permission: bit 20 read, 21 write,
+-- 22 list, 23 delete, 25 admin) and the files not yet seen by a user (newfiletokens).
+CREATE TABLE folders (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  ParentID INT NOT NULL DEFAULT 0,
+  Name VARCHAR(255) NOT NULL DEFAULT '',
+  FolderPath VARCHAR(1024) NOT NULL DEFAULT '',
+  FolderType INT NOT NULL DEFAULT 0,
+  Owner VARCHAR(255) NOT NULL DEFAULT ''
+) AUTO_INCREMENT=100000;
+
+CREATE TABLE files (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  FolderID INT NOT NULL DEFAULT 0,
+  OriginalFilename VARCHAR(255) NOT NULL DEFAULT '',
+  FileSize BIGINT NOT NULL DEFAULT 0,
+  Comment TEXT,
+  UploadUsername VARCHAR(255) NOT NULL DEFAULT '',
+  UploadAgentBrand VARCHAR(255) NOT NULL DEFAULT '',
+  UploadAgentVersion VARCHAR(255) NOT NULL DEFAULT '',
+  UploadIP VARCHAR(64) NOT NULL DEFAULT '',
+  UploadStamp DATETIME NULL,
+  UploadComplete TINYINT NOT NULL DEFAULT 0,
+  Thumbnail TINYINT NOT NULL DEFAULT 0,
+  MiscBitField INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  KEY (FolderID)
+);
+
+CREATE TABLE folderperms (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  FolderID INT NOT NULL,
+  Username VARCHAR(255) NOT NULL DEFAULT '',
+  GroupID INT NOT NULL DEFAULT 0,
+  Permission INT NOT NULL DEFAULT 0,
+  KEY (FolderID)
+);
+
+CREATE TABLE newfiletokens (
+  FileID INT NOT NULL,
+  Username VARCHAR(255) NOT NULL,
+  PRIMARY KEY (FileID, Username)
+);
+
 -- The default organisation.
 INSERT INTO institutions (ID, Name, DefaultInst) VALUES (1, 'Default Organization', 1);
 INSERT INTO schemes (ID, Name, Stylesheet) VALUES (1, 'Standard', 'standard.css');
