@@ -45,6 +45,7 @@ Namespace ValvoVex.DMZ.ClassLib
       "Opt01", "Opt02", "Opt03", "Opt04", "Opt05", "Opt06", "Opt07", "Opt08", "Opt09", "Opt10", "Opt11", "Opt12", "Opt13", "Opt14", "Opt15", "Opt16", "Opt17", "Opt18", "Opt19", "LoginName", "FromSignon"}
 
     Public Sub New()
+      objUtility.siGlobs = Me
       ClearArguments()
     End Sub
 

@@ -79,3 +79,56 @@ CREATE TABLE newfiletokens (
 -- The default organisation.
 INSERT INTO institutions (ID, Name, DefaultInst) VALUES (1, 'Default Organization', 1);
 INSERT INTO schemes (ID, Name, Stylesheet) VALUES (1, 'Standard', 'standard.css');
+
+-- Packages (secure messages): one row per package; recipients, attachments and guest access codes
+-- hang on its ID. Sender is the sending user's Username ('' for a guest, whose address is in
+-- SenderEmail).
+CREATE TABLE packages (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  Sender VARCHAR(255) NOT NULL DEFAULT '',
+  SenderName VARCHAR(255) NOT NULL DEFAULT '',
+  SenderEmail VARCHAR(255) NOT NULL DEFAULT '',
+  Subject VARCHAR(255) NOT NULL DEFAULT '',
+  Body MEDIUMTEXT,
+  NoReplyAll TINYINT NOT NULL DEFAULT 0,
+  Created DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+-- Username is '' for a recipient outside the organisation's users (a guest).
+CREATE TABLE recipients (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  PkgID INT NOT NULL,
+  Username VARCHAR(255) NOT NULL DEFAULT '',
+  Name VARCHAR(255) NOT NULL DEFAULT '',
+  Email VARCHAR(255) NOT NULL DEFAULT '',
+  Viewed TINYINT NOT NULL DEFAULT 0,
+  KEY (PkgID)
+);
+
+-- Files attached to a package; PkgID is 0 while the package is still being composed under the
+-- temporary package ID TempPkgID. The content is the file attachments/<ID> under the data folder.
+CREATE TABLE attachments (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  PkgID INT NOT NULL DEFAULT 0,
+  TempPkgID VARCHAR(40) NOT NULL DEFAULT '',
+  OriginalFilename VARCHAR(255) NOT NULL DEFAULT '',
+  FileSize BIGINT NOT NULL DEFAULT 0,
+  KEY (PkgID)
+);
+
+-- A guest's access to a package: the access code in the link, the validation code derived from
+-- it and the guest's password (MsgMakeGuestFileValidationCode). A self-provisioned code lets a
+-- guest send one package to SelfProvisionedRecips and nothing else.
+CREATE TABLE guestfileaccess (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  AccessCode VARCHAR(64) NOT NULL UNIQUE,
+  ValidationCode VARCHAR(128) NOT NULL DEFAULT '',
+  InstID INT NOT NULL DEFAULT 0,
+  PkgID INT NOT NULL DEFAULT 0,
+  EmailAddr VARCHAR(255) NOT NULL DEFAULT '',
+  SelfProvisioned TINYINT NOT NULL DEFAULT 0,
+  SelfProvisionedRecips VARCHAR(1024) NOT NULL DEFAULT '',
+  Viewed TINYINT NOT NULL DEFAULT 0,
+  Created DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+);

@@ -21,7 +21,7 @@ Namespace ValvoVex.DMZ.ClassLib
       ErrorDescription = ""
     End Sub
 
-    Protected Sub SetError(code As Integer, description As String)
+    Public Sub SetError(code As Integer, description As String)
       ErrorCode = code
       ErrorDescription = description
     End Sub
