@@ -21,10 +21,6 @@ Namespace ValvoVex.DMZ.ClassLib
       Return list & delimiter & item
     End Function
 
-    Public Shared Function BitIsSet(value As Integer, bit As Integer) As Boolean
-      Return (value And (1 << bit)) <> 0
-    End Function
-
     ''' <summary>The text without its HTML tags, except those named in allowedTags (e.g. "b,i").</summary>
     Public Shared Function StripTags(text As String, allowedTags As String) As String
       If text Is Nothing Then Return ""
