@@ -7,6 +7,19 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Private Shared ReadOnly m_rng As New RNGCryptoServiceProvider()
 
+    ''' <summary>lower(hex(SHA-256(UTF-8 of salt and password))), as users.Password keeps it.</summary>
+    Public Shared Function HashPassword(salt As String, password As String) As String
+      Using sha As SHA256 = SHA256.Create()
+        Dim hash As Byte() = sha.ComputeHash(Text.Encoding.UTF8.GetBytes(salt & password))
+        Return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant()
+      End Using
+    End Function
+
+    Public Function CheckPassword(salt As String, password As String, storedHash As String) As Boolean
+      If String.IsNullOrEmpty(storedHash) OrElse password Is Nothing Then Return False
+      Return String.Equals(HashPassword(salt, password), storedHash, StringComparison.OrdinalIgnoreCase)
+    End Function
+
     ''' <summary>A random integer from 0 up to, not including, maxValue.</summary>
     Public Function MakeRandomInt(maxValue As Integer) As Integer
       Dim bytes(3) As Byte
