@@ -53,7 +53,7 @@ if [ "$1" = "--admin" ]; then
   [ -n "$NAME" ] && [ -n "$PW" ] || { echo "An administrator needs a name and a password." >&2; exit 1; }
   esc() { printf '%s' "$1" | sed -e 's/\\/\\\\/g' -e "s/'/\\\\'/g"; }
   $SQL "$DB" -e "SET @salt = MD5(RAND()); SET @inst = (SELECT ID FROM institutions WHERE DefaultInst=1);
-    INSERT INTO users (Username, LoginName, InstID, Permission, FullName, Salt, Password, Status)
+    INSERT INTO users (Username, LoginName, InstID, Permission, RealName, Salt, Password, Status)
     VALUES (CONCAT(@inst, '-', '$(esc "$NAME")'), '$(esc "$NAME")', @inst, 40, '$(esc "$NAME")', @salt, LOWER(SHA2(CONCAT(@salt, '$(esc "$PW")'), 256)), 'active')
     ON DUPLICATE KEY UPDATE Salt=VALUES(Salt), Password=VALUES(Password);"
   echo "Administrator $NAME is ready."
