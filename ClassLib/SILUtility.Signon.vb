@@ -13,10 +13,6 @@ Namespace ValvoVex.DMZ.ClassLib
       Return "<div class=""status status" & XHTMLClean(kind) & """>" & XHTMLClean(message) & "</div>"
     End Function
 
-    Public Function MakeCookieExpireDate(days As Integer) As Date
-      Return Date.Now.AddDays(days)
-    End Function
-
   End Class
 
 End Namespace
