@@ -102,6 +102,59 @@ CREATE TABLE schemes (
   Stylesheet VARCHAR(255) NOT NULL DEFAULT ''
 );
 
+-- User groups of an organisation and their members (IsAdmin: the member manages the group).
+CREATE TABLE usergroups (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  Name VARCHAR(255) NOT NULL DEFAULT '',
+  Description VARCHAR(1024) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE groupmembers (
+  GroupID INT NOT NULL,
+  Username VARCHAR(255) NOT NULL,
+  IsAdmin TINYINT NOT NULL DEFAULT 0,
+  PRIMARY KEY (GroupID, Username)
+);
+
+-- Address books: the entries (a user's Username or a group's Name) of a user's or a group's book.
+CREATE TABLE addressbook (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  OwnerType VARCHAR(10) NOT NULL DEFAULT 'user',
+  Owner VARCHAR(255) NOT NULL DEFAULT '',
+  EntryType VARCHAR(10) NOT NULL DEFAULT 'user',
+  Entry VARCHAR(255) NOT NULL DEFAULT '',
+  Hidden TINYINT NOT NULL DEFAULT 0,
+  KEY (Owner)
+);
+
+-- Host permits: Rule 0 deny, 1 allow, 2 allow and add folders; tried by ascending Priority.
+CREATE TABLE hostpermits (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  PermitID INT NOT NULL DEFAULT 0,
+  Host VARCHAR(255) NOT NULL DEFAULT '',
+  Rule INT NOT NULL DEFAULT 0,
+  Priority INT NOT NULL DEFAULT 0,
+  Comment VARCHAR(255) NOT NULL DEFAULT ''
+);
+
+-- Users' requests for a new password, and the codes that let a user set one (passwordchange).
+CREATE TABLE passchangerequests (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  Username VARCHAR(255) NOT NULL DEFAULT '',
+  Note VARCHAR(1024) NOT NULL DEFAULT '',
+  Timestamp DATETIME NULL
+);
+
+CREATE TABLE passchangeconfirmations (
+  Code VARCHAR(64) NOT NULL PRIMARY KEY,
+  Username VARCHAR(255) NOT NULL DEFAULT '',
+  InstID INT NOT NULL DEFAULT 0,
+  Expires DATETIME NULL
+);
+
 -- Folders (user folders get IDs from 100000 up; lower IDs are the system's), the files stored in
 -- them (the content is kept encrypted under the data folder, files/<InstID>/<FolderID>/<ID>, its
 -- thumbnail beside it as <ID>t), the rights on folders (Permission: bit 20 read, 21 write,
