@@ -166,8 +166,19 @@ CREATE TABLE folders (
   Name VARCHAR(255) NOT NULL DEFAULT '',
   FolderPath VARCHAR(1024) NOT NULL DEFAULT '',
   FolderType INT NOT NULL DEFAULT 0,
-  Owner VARCHAR(255) NOT NULL DEFAULT ''
+  Owner VARCHAR(255) NOT NULL DEFAULT '',
+  LinkID INT NOT NULL DEFAULT 0,
+  SystemType INT NOT NULL DEFAULT 0
 ) AUTO_INCREMENT=100000;
+
+-- A folder's named settings (FolderChangeSetting / FolderGetSetting, the maintenance and
+-- notification settings).
+CREATE TABLE foldersettings (
+  FolderID INT NOT NULL,
+  Name VARCHAR(255) NOT NULL,
+  Value TEXT,
+  PRIMARY KEY (FolderID, Name)
+);
 
 CREATE TABLE files (
   ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
