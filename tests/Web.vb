@@ -28,4 +28,19 @@ Public Class Web
   Public Shared Function Text(response As HttpResponseMessage) As String
     Return response.Content.ReadAsStringAsync().Result
   End Function
+
+  ''' <summary>Runs SQL on the program's database (DMZ_DB, default dmz) with @p0, @p1... and returns the first value.</summary>
+  Public Shared Function Sql(statement As String, ParamArray args As Object()) As Object
+    Dim db As String = If(Environment.GetEnvironmentVariable("DMZ_DB"), "dmz")
+    Dim port As String = If(Environment.GetEnvironmentVariable("DMZ_DBPORT"), "3307")
+    Using conn As New MySqlConnector.MySqlConnection("Server=127.0.0.1;Port=" & port & ";Database=" & db & ";Uid=dmz;Pwd=;CharSet=utf8mb4;")
+      conn.Open()
+      Using cmd As New MySqlConnector.MySqlCommand(statement, conn)
+        For i As Integer = 0 To args.Length - 1
+          cmd.Parameters.AddWithValue("@p" & i, args(i))
+        Next
+        Return cmd.ExecuteScalar()
+      End Using
+    End Using
+  End Function
 End Class
