@@ -5,14 +5,17 @@
 #   bash start.sh --admin NAME    also create the first administrator account NAME; the password
 #                                 comes from DMZ_ADMIN_PASSWORD or is asked for
 #   bash start.sh --stop          stop the web host (the database keeps running)
-# Settings: DMZ_PORT (web, 8080), DMZ_DBPORT (MariaDB, 3307), DMZ_DB (database name, dmz),
-# DMZ_RESET=1 (load the schema anew), DMZ_NOBUILD=1 (skip the build).
+# Settings: DMZ_PORT (web, 8080), DMZ_SSLPORT (HTTPS, DMZ_PORT + 2000), DMZ_DBPORT (MariaDB, 3307),
+# DMZ_DB (database name, dmz), DMZ_RESET=1 (load the schema anew), DMZ_NOBUILD=1 (skip the build),
+# DMZ_CLIENT_CA (the CA file that client certificates must chain to; by default a CA made in
+# .run/tls, whose key there can issue test certificates).
 set -e
 ROOT=$(cd "$(dirname "$0")" && pwd)
 PORT=${DMZ_PORT:-8080}
 DBPORT=${DMZ_DBPORT:-3307}
 DB=${DMZ_DB:-dmz}
 FCGI=$((PORT + 1000))
+SSLPORT=${DMZ_SSLPORT:-$((PORT + 2000))}
 RUN=$ROOT/.run
 DBDIR=${DMZ_DBDIR:-/var/tmp/dmz-mariadb-$DBPORT}
 mkdir -p "$RUN"
@@ -64,8 +67,17 @@ if [ "$DMZ_NOBUILD" != "1" ]; then
   dotnet build "$ROOT/src/ValvoVexDMZWebApp.vbproj" -nologo -v q >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }
 fi
 stop_web
-mkdir -p "$RUN/nginx-temp"
-sed -e "s#@RUN@#$RUN#g" -e "s#@ROOT@#$ROOT#g" -e "s#@PORT@#$PORT#g" -e "s#@FCGI@#$FCGI#g" "$ROOT/nginx.conf.in" > "$RUN/nginx.conf"
+mkdir -p "$RUN/nginx-temp" "$RUN/tls"
+TLS=$RUN/tls
+if [ ! -f "$TLS/server.pem" ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=127.0.0.1" -keyout "$TLS/server.key" -out "$TLS/server.pem" 2>/dev/null
+fi
+if [ ! -f "$TLS/client-ca.pem" ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=DMZ Client CA" -keyout "$TLS/client-ca.key" -out "$TLS/client-ca.pem" 2>/dev/null
+fi
+CLIENTCA=${DMZ_CLIENT_CA:-$TLS/client-ca.pem}
+sed -e "s#@RUN@#$RUN#g" -e "s#@ROOT@#$ROOT#g" -e "s#@PORT@#$PORT#g" -e "s#@FCGI@#$FCGI#g" \
+  -e "s#@SSLPORT@#$SSLPORT#g" -e "s#@TLS@#$TLS#g" -e "s#@CLIENTCA@#$CLIENTCA#g" "$ROOT/nginx.conf.in" > "$RUN/nginx.conf"
 nohup fastcgi-mono-server4 --applications=/:"$ROOT/src" --socket=tcp:127.0.0.1:$FCGI \
   --logfile="$RUN/fastcgi.log" --loglevels=Standard >"$RUN/fastcgi.out" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
@@ -75,4 +87,4 @@ for i in $(seq 60); do
   [ "$code" != "000" ] && [ "$code" != "502" ] && break
   sleep 1
 done
-echo "ValvoVex DMZ is at http://127.0.0.1:$PORT/"
+echo "ValvoVex DMZ is at http://127.0.0.1:$PORT/ and https://127.0.0.1:$SSLPORT/"
