@@ -218,7 +218,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim recips As New List(Of String())   ' username, name, email
       If pkgInfo.IsSelfProvisioned Then
         For Each entry As String In pkgInfo.SelfProvisionedRecips.Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
-          Dim rows As DataTable = Wrap.Query("SELECT Username, FullName, Email FROM users WHERE InstID=@p0 AND (LoginName=@p1 OR Email=@p1 OR Username=@p1)", CInt(pkgInfo.InstID), entry.Trim())
+          Dim rows As DataTable = Wrap.Query("SELECT Username, RealName, Email FROM users WHERE InstID=@p0 AND (LoginName=@p1 OR Email=@p1 OR Username=@p1)", CInt(pkgInfo.InstID), entry.Trim())
           If rows.Rows.Count > 0 Then recips.Add(New String() {CStr(rows.Rows(0)(0)), CStr(rows.Rows(0)(1)), CStr(rows.Rows(0)(2))})
         Next
       Else
