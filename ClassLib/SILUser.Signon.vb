@@ -319,7 +319,8 @@ Namespace ValvoVex.DMZ.ClassLib
         SILUtility.MakeTag("IsAnonymous", If(IsAnonymous(), "1", "0")),
         SILUtility.MakeTag("InstID", InstID),
         SILUtility.MakeTag("InstName", SILUtility.XHTMLClean(InstName)),
-        SILUtility.MakeTag("StylesheetFile", SILUtility.XHTMLClean(InstStylesheetFile)))
+        SILUtility.MakeTag("StylesheetFile", SILUtility.XHTMLClean(InstStylesheetFile)),
+        SILUtility.MakeTag("CsrfToken", siGlobs.objUtility.GetCT()))
     End Function
 
     ' ---- The user session: a usersessions row for the ASP.NET session, and its values in the session.

@@ -61,9 +61,12 @@ Namespace ValvoVex.DMZ.ClassLib
       Return entries(entries.Length - 1).Split("#"c)(0)
     End Function
 
-    ''' <summary>The session's CSRF token, "" when the session has none.</summary>
+    ''' <summary>The session's CSRF token, made at the first call in a session; "" without a session.</summary>
     Public Function GetCT() As String
-      If siGlobs Is Nothing OrElse siGlobs.objSession Is Nothing Then Return ""
+      If siGlobs Is Nothing OrElse siGlobs.objSession Is Nothing OrElse siGlobs.objSession.Session Is Nothing Then Return ""
+      If siGlobs.objSession.GetValue("CsrfToken") = "" Then
+        siGlobs.objSession.SetValue("CsrfToken", siGlobs.objCrypt.MakeRandomInt(Integer.MaxValue).ToString("x8") & siGlobs.objCrypt.MakeRandomInt(Integer.MaxValue).ToString("x8"))
+      End If
       Return siGlobs.objSession.GetValue("CsrfToken")
     End Function
 

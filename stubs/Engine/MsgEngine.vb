@@ -195,7 +195,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function MsgMakeForwardReplyBody(pkgID As String, body As String) As String
       Dim pkg As SILDictionary(Of String, String) = PackageRow(pkgID)
       If pkg Is Nothing Then Return body
-      Return "<p></p><p>" & siGlobs.objI11N.GetMsg(29006, SILUtility.XHTMLClean(pkg("SenderName")), SILUtility.XHTMLClean(pkg("SenderEmail")), pkg("Created"), SILUtility.XHTMLClean(pkg("Subject"))) & "</p>" & body
+      Return "<p></p><p>" & siGlobs.objI11N.GetMsg(29006, SILUtility.XHTMLClean(pkg("SenderName")), SILUtility.XHTMLClean(pkg("SenderEmail")), pkg("Created"), SILUtility.XHTMLClean(pkg("Subject"))) & "</p><p>" & body
     End Function
 
     ''' <summary>A package about to be sent with no subject gets the "no subject" text.</summary>
@@ -217,6 +217,11 @@ Namespace ValvoVex.DMZ.ClassLib
       End If
       Dim recips As New List(Of String())   ' username, name, email
       If pkgInfo.IsSelfProvisioned Then
+        ' A guest sends a package of his own only where the organisation lets guests self-provision.
+        If CInt(If(Wrap.Scalar("SELECT GuestAccessSelfProvisionType FROM institutions WHERE ID=@p0", CInt(pkgInfo.InstID)), 0)) = 0 Then
+          m_engine.SetError(4403, siGlobs.objI11N.GetMsg(29011))
+          Return "0"
+        End If
         For Each entry As String In pkgInfo.SelfProvisionedRecips.Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
           Dim rows As DataTable = Wrap.Query("SELECT Username, RealName, Email FROM users WHERE InstID=@p0 AND (LoginName=@p1 OR Email=@p1 OR Username=@p1)", CInt(pkgInfo.InstID), entry.Trim())
           If rows.Rows.Count > 0 Then recips.Add(New String() {CStr(rows.Rows(0)(0)), CStr(rows.Rows(0)(1)), CStr(rows.Rows(0)(2))})
