@@ -1,6 +1,6 @@
 Namespace ValvoVex.DMZ.ClassLib
 
-  ''' <summary>The helpers machine.aspx's user, group and organisation transactions use, and the licence check.</summary>
+  ''' <summary>The helpers of machine.aspx and of its user, group and organisation transactions, and the licence check.</summary>
   Partial Public Class SILUtility
 
     Friend Const LicenceRefusal As String = "No licence key is installed."
@@ -10,6 +10,26 @@ Namespace ValvoVex.DMZ.ClassLib
       errText = LicenceRefusal
       Return False
     End Function
+
+    ''' <summary>Whether the value is one of the items.</summary>
+    Public Shared Function InList(Of T)(value As T, ParamArray items As T()) As Boolean
+      Return ListUtility.InList(value, items)
+    End Function
+
+    ''' <summary>Numbers and dates are read and written the English way on this thread.</summary>
+    Public Sub SetCultureToEnglish()
+      Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("en-US")
+    End Sub
+
+    ''' <summary>Whether the page asks the client for its certificate (the web server does so for the *cc.aspx pages).</summary>
+    Public Function CurrentPageChecksClientCert(pageName As String) As Boolean
+      Return InList(LCase(If(pageName, "")), "humancc.aspx", "machinecc.aspx")
+    End Function
+
+    ''' <summary>A new, unique ID for a certinfo row.</summary>
+    Public Sub MakeNewCertID(ByRef newID As String)
+      newID = Guid.NewGuid().ToString("N")
+    End Sub
 
     ''' <summary>Whether the text is a whole number from min to max.</summary>
     Public Shared Function isValidValueInRange(value As String, min As Integer, max As Integer) As Boolean

@@ -181,7 +181,7 @@ Partial Public Class SILMachine
                 If siGlobs.objEngine.MsgEngine.MsgMakeGuestFileValidationCode(GuestAccessCode, GuestPassword) = totalGuestPackageInfo.ValidationCode Then
                   ' Audit successful guest login
 
-                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", totalGuestPackageInfo.EmailAddr), "", "", totalGuestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", 0.0, "", "", "", "")
+                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", totalGuestPackageInfo.EmailAddr), "", "", totalGuestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", 0.0, "", "", "", "")
 
                   siGlobs.objUser.ActAsGuestInInst(CInt(siGlobs.OrgID), totalGuestPackageInfo.EmailAddr, True)
 
@@ -190,19 +190,19 @@ Partial Public Class SILMachine
                   totalGuestPackageInfo.SaveToSession()
                 Else
                   ' Audit unsuccessful guest login
-                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", totalGuestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 2025, "", "", "", "", "Incorrect password.", "", "", "", 0.0, "", "", "", "")
+                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, "Anonymous", "", "", totalGuestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 2025, "", "", "", "", "Incorrect password.", "", "", "", 0.0, "", "", "", "")
                   objXMLDoc = MakeXMLReplySkeleton(2025, siGlobs.objI11N.GetMsg(60047))
                   blnHandled = True
                 End If
               Else
                 ' Audit unsuccessful guest login
-                siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, 2976, "", "", "", "", siGlobs.objUser.ErrorDescription, "", "", "", 0.0, "", "", "", "")
+                siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, 2976, "", "", "", "", siGlobs.objUser.ErrorDescription, "", "", "", 0.0, "", "", "", "")
                 objXMLDoc = MakeXMLReplySkeleton(2025, siGlobs.objI11N.GetMsg(60047))
                 blnHandled = True
               End If
             Else
               ' Audit unsuccessful guest login
-              siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, 2025, "", "", "", "", "Invalid package access code.", "", "", "", 0.0, "", "", "", "")
+              siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, "Anonymous", "", "", "", "", "", "", siGlobs.objUser.IPAddress, 2025, "", "", "", "", "Invalid package access code.", "", "", "", 0.0, "", "", "", "")
               objXMLDoc = MakeXMLReplySkeleton(2025, siGlobs.objI11N.GetMsg(60047))
               blnHandled = True
             End If

@@ -28,7 +28,13 @@ CREATE TABLE institutions (
   HTTPSingleSignOn TINYINT NOT NULL DEFAULT 0,
   HTTPSingleSignOnField TINYINT NOT NULL DEFAULT 0,
   AuthMethod INT NOT NULL DEFAULT 0,
-  AllowPassChangeRequests TINYINT NOT NULL DEFAULT 0
+  AllowPassChangeRequests TINYINT NOT NULL DEFAULT 0,
+  SecBanner TEXT,
+  MOTD TEXT,
+  MessageUI INT NOT NULL DEFAULT 0,
+  DefaultFTPCertRequired TINYINT NOT NULL DEFAULT 0,
+  DefaultSSHCertRequired TINYINT NOT NULL DEFAULT 0,
+  SchemeID INT NOT NULL DEFAULT 1
 );
 
 CREATE TABLE users (
@@ -49,7 +55,10 @@ CREATE TABLE users (
   SSHCertRequired TINYINT NOT NULL DEFAULT 0,
   SSHCertPlusPW TINYINT NOT NULL DEFAULT 0,
   FTPCertRequired TINYINT NOT NULL DEFAULT 0,
-  FTPCertPlusPW TINYINT NOT NULL DEFAULT 0
+  FTPCertPlusPW TINYINT NOT NULL DEFAULT 0,
+  AllowedInterfaces INT NOT NULL DEFAULT 30,
+  Notes VARCHAR(1024) NOT NULL DEFAULT '',
+  HomeFolderPath VARCHAR(1024) NOT NULL DEFAULT ''
 );
 
 -- The user sessions: one row per signed-on ASP.NET session (a guest's with its access code).
