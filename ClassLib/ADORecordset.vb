@@ -68,6 +68,11 @@ Namespace ValvoVex.DMZ.Core
       m_position = m_table.Rows.Count - 1
     End Sub
 
+    ''' <summary>Lets the rows go; the recordset is at its end afterwards.</summary>
+    Public Sub CleanUp()
+      m_table.Rows.Clear()
+    End Sub
+
   End Class
 
 End Namespace
