@@ -1,0 +1,14 @@
+' STAND-IN for the product's back-end message engine (SILEngine.msgEngine): the count of new
+' packages that ThinPoll.aspx and machine.aspx's usergetnewcounts show.
+Namespace ValvoVex.DMZ.ClassLib
+
+  Partial Public Class MsgEngine
+
+    ''' <summary>How many packages sent to the current user it has not viewed yet.</summary>
+    Public Function MsgCountNew() As Integer
+      Return CInt(Wrap.Scalar("SELECT COUNT(DISTINCT PkgID) FROM recipients WHERE Username=@p0 AND Viewed=0", siGlobs.objUser.Username))
+    End Function
+
+  End Class
+
+End Namespace
