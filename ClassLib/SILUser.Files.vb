@@ -20,8 +20,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function MayXF(folder As SILFolder, right As String) As Boolean
       If folder Is Nothing OrElse Username = "" Then Return False
       If String.Equals(folder.Owner, Username, StringComparison.OrdinalIgnoreCase) Then Return True
-      Dim level As Object = siGlobs.objWrap.Scalar("SELECT Permission FROM users WHERE Username=@p0 AND InstID=@p1", Username, folder.InstID)
-      If level IsNot Nothing AndAlso CInt(level) >= 30 Then Return True
+      If Permission >= 30 AndAlso InstID = folder.InstID Then Return True
       Dim bit As Integer
       Select Case LCase(right)
         Case "read" : bit = 20

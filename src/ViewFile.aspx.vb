@@ -29,7 +29,7 @@ Public Class ViewFile
                Response.AddHeader("Content-Disposition", siV.HeaderContentDisposition)
 
             ' "stream it straight"-ish:
-            Response.BinaryWrite(siV.MemStream.GetBuffer())
+            Response.BinaryWrite(siV.MemStream.ToArray())
         End If
     End Sub
 End Class
