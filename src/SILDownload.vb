@@ -42,7 +42,7 @@ Public Class SILDownload
       siGlobs.objDebug.Log(20, "DownloadFile Error: " & ErrorCode & " " & ErrorDescription)
       FileContentsBuffer = ""
       siGlobs.SetHTTPToNoCaching()
-      parmResponse.Write(siGlobs.objUtility.XMerge(SILUtility.MakeTag("root", SILUtility.MakeTag("ErrorCode", ErrorCode), SILUtility.MakeTag("ErrorDescription", SILUtility.XHTMLClean(siGlobs.objI11N.GetMsg(42005) & " " & ErrorDescription, True))), "downloadfileerror25.xsl"))
+      parmResponse.Write(siGlobs.objUtility.XMerge(SILUtility.MakeTag("root", SILUtility.MakeTag("ErrorCode", ErrorCode), SILUtility.MakeTag("ErrorDescription", SILUtility.XHTMLClean(ErrorDescription, True))), "downloadfileerror25.xsl"))
       Cleanup(False)
     End If
   End Sub
