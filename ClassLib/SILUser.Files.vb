@@ -15,7 +15,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' <summary>
     ''' Whether the user has a right on the folder: "read", "write", "list", "delete", or
     ''' "admin"/"xsettings". The folder's owner and the organisation's administrators
-    ''' (permission 30 and up) have every right; others have what folderperms grants them.
+    ''' (permission 30 and up) have every right; others have what folderperms grants them or their groups.
     ''' </summary>
     Public Function MayXF(folder As SILFolder, right As String) As Boolean
       If folder Is Nothing OrElse Username = "" Then Return False
@@ -30,7 +30,8 @@ Namespace ValvoVex.DMZ.ClassLib
         Case "admin", "xsettings" : bit = 25
         Case Else : Return False
       End Select
-      Return siGlobs.objWrap.Scalar("SELECT 1 FROM folderperms WHERE FolderID=@p0 AND Username=@p1 AND (Permission & @p2)<>0", folder.ID, Username, 1 << bit) IsNot Nothing
+      Return siGlobs.objWrap.Scalar("SELECT 1 FROM folderperms WHERE FolderID=@p0 AND (Permission & @p2)<>0 AND (Username=@p1 OR (Username='' AND GroupID IN (SELECT GroupID FROM groupmembers WHERE Username=@p1)))",
+                                    folder.ID, Username, 1 << bit) IsNot Nothing
     End Function
 
   End Class

@@ -82,6 +82,15 @@ Public Class FilesTests
     Assert.Equal(content, Bytes(response))
     Assert.Equal("application/ValvoVex-x", response.Content.Headers.ContentType.MediaType)
     Assert.Null(response.Content.Headers.ContentDisposition)
+
+    ' A read right given to a group is its members' right.
+    Dim member As String = Nothing
+    Dim memberWeb As Web = SignedOn(member)
+    Dim folder As String = CStr(Web.Sql("SELECT FolderID FROM files WHERE ID=@p0", id))
+    Assert.Contains("You do not have permission", Web.Text(memberWeb.Get("/DownloadFile.aspx?Arg01=" & id)))
+    Web.Sql("INSERT INTO usergroups (InstID, Name) VALUES (1, 'readers'); INSERT INTO groupmembers (GroupID, Username) VALUES (LAST_INSERT_ID(), @p0); " &
+            "INSERT INTO folderperms (FolderID, GroupID, Permission) VALUES (@p1, LAST_INSERT_ID(), 1 << 20)", member, folder)
+    Assert.Equal(content, Bytes(memberWeb.Get("/DownloadFile.aspx?Arg01=" & id)))
   End Sub
 
   <Fact>

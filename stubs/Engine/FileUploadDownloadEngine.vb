@@ -73,7 +73,8 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim folder As SILFolder = SILFolder.FromID(siGlobs, CStr(file.FolderID))
       Dim readers As New List(Of String)
       If folder.Owner <> "" Then readers.Add(folder.Owner)
-      For Each row As DataRow In siGlobs.objWrap.Query("SELECT Username FROM folderperms WHERE FolderID=@p0 AND Username<>'' AND (Permission & @p1)<>0", folder.ID, 1 << 20).Rows
+      For Each row As DataRow In siGlobs.objWrap.Query("SELECT Username FROM folderperms WHERE FolderID=@p0 AND Username<>'' AND (Permission & @p1)<>0 UNION " &
+          "SELECT g.Username FROM folderperms p JOIN groupmembers g ON g.GroupID=p.GroupID WHERE p.FolderID=@p0 AND p.Username='' AND (p.Permission & @p1)<>0", folder.ID, 1 << 20).Rows
         readers.Add(CStr(row("Username")))
       Next
       For Each reader As String In readers.Distinct(StringComparer.OrdinalIgnoreCase)
