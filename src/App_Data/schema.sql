@@ -302,3 +302,52 @@ CREATE TABLE authsources (
   LDAPClientCertMatching_LDAPField VARCHAR(255) NOT NULL DEFAULT '',
   SSOClientCertSubjectMustMatchLDAPCert TINYINT NOT NULL DEFAULT 0
 );
+
+-- SAML single sign-on of an organisation: our service provider (EntityType 0) and the identity
+-- providers (EntityType 1), their endpoints and their certificates.
+CREATE TABLE samlentities (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  EntityType TINYINT NOT NULL DEFAULT 1,
+  EntityID VARCHAR(1024) NOT NULL DEFAULT '',
+  Name VARCHAR(255) NOT NULL DEFAULT '',
+  Enabled TINYINT NOT NULL DEFAULT 1
+);
+
+-- Service 1 single sign-on, 2 single logout; Binding 1 HTTP-POST, 2 HTTP-Redirect.
+CREATE TABLE samlendpoints (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  EntityRowID INT NOT NULL,
+  Service TINYINT NOT NULL DEFAULT 1,
+  Binding TINYINT NOT NULL DEFAULT 1,
+  URL VARCHAR(1024) NOT NULL DEFAULT '',
+  Enabled TINYINT NOT NULL DEFAULT 1
+);
+
+-- CertUse 1 signing, 2 encryption; CertData base64 of the DER certificate, or of a PKCS#12 file
+-- with an empty password when the private key is ours.
+CREATE TABLE samlcerts (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  EntityRowID INT NOT NULL,
+  CertUse TINYINT NOT NULL DEFAULT 1,
+  CertData MEDIUMTEXT NOT NULL,
+  Enabled TINYINT NOT NULL DEFAULT 1
+);
+
+-- Requests sent to identity providers that await an answer (RefType 1 sign-on, 2 logout).
+CREATE TABLE samlmessagerefs (
+  MessageID VARCHAR(128) NOT NULL,
+  RefType TINYINT NOT NULL,
+  Expires DATETIME NOT NULL,
+  PRIMARY KEY (MessageID, RefType)
+);
+
+-- User sessions signed on through SAML: the identity provider, the subject's NameID and the
+-- session index, for single logout.
+CREATE TABLE samlsessions (
+  SessionID VARCHAR(100) NOT NULL PRIMARY KEY,
+  IdPID INT NOT NULL,
+  NameID VARCHAR(1024) NOT NULL DEFAULT '',
+  NameIDXml TEXT NOT NULL,
+  SessionIndex VARCHAR(255) NOT NULL DEFAULT ''
+);
