@@ -8,7 +8,7 @@ Imports ValvoVex.DMZ.WebApp.Features
 ''' sign-on (by password, or by a registered client certificate), the page of the signed-on user,
 ''' sign-off, and the status a redirect left in the session (MyStatus), shown once.
 ''' </summary>
-Public Class SILHuman
+Partial Public Class SILHuman
 
   Private siGlobs As SILGlobals
 
@@ -81,8 +81,10 @@ Public Class SILHuman
     If siGlobs.objUser.IsAnonymous() Then Return ""
     Dim instID As Integer = siGlobs.objUser.InstID
     siGlobs.objUser.LogSignoff(siGlobs.objUser.Username, siGlobs.objUser.IPAddress)
+    Dim samlLogout = MakeSAMLLogoutRequest()
     siGlobs.objUser.RemoveSession()
     siGlobs.objUser.ActAsAnonymousInInst(instID)
+    If samlLogout IsNot Nothing AndAlso samlLogout.SendLogoutRequestAsync() Then siGlobs.MyResponse.End()
     Return siGlobs.objUtility.MakeStatusHTML("Info", siGlobs.objI11N.GetMsg(21000), "", "")
   End Function
 

@@ -148,7 +148,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
             Next
 
             SAMLStatus.StatusCode = New Protocols.StatusCode("urn:oasis:names:tc:SAML:2.0:status:Success")
-          Else
+          ElseIf SAMLStatus.StatusCode Is Nothing Then
             Globals.objDebug.Log(LogLevels.ErrorsAndExceptions,
                                  "BindingHandler.ProcessLogoutRequest: No encrypted name ID or name ID found in SAML logout request")
             SAMLStatus.StatusCode = New Protocols.StatusCode("urn:oasis:names:tc:SAML:2.0:status:Requester")
