@@ -2,7 +2,7 @@ Imports ComponentSpace.SAML2.Bindings
 
 Namespace Authentication.Federated.SAML.SingleLogout
 
-  ''' <summary>Single logout over HTTP-POST (web.config: */saml/slo/post.ashx): an identity provider's LogoutRequest, or its LogoutResponse to ours.</summary>
+  ''' <summary>Single logout over HTTP-POST (web.config: */saml-slo-post.ashx): an identity provider's LogoutRequest, or its LogoutResponse to ours.</summary>
   Public Class HTTPPostBindingHandler
     Inherits BindingHandler
 
@@ -28,7 +28,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
     End Sub
   End Class
 
-  ''' <summary>Single logout over HTTP-Redirect (web.config: */saml/slo/redirect.ashx); the message's signature is on the query string.</summary>
+  ''' <summary>Single logout over HTTP-Redirect (web.config: */saml-slo-redirect.ashx); the message's signature is on the query string.</summary>
   Public Class HTTPRedirectBindingHandler
     Inherits BindingHandler
 

@@ -3,7 +3,7 @@ Imports ComponentSpace.SAML2.Protocols
 
 Namespace Authentication.Federated.SAML.SingleSignon
 
-  ''' <summary>The assertion consumer for HTTP-POST (web.config: */saml/sso/post.ashx): the identity provider's posted Response signs the user on.</summary>
+  ''' <summary>The assertion consumer for HTTP-POST (web.config: */saml-sso-post.ashx): the identity provider's posted Response signs the user on.</summary>
   Public Class HTTPPostBindingHandler
     Inherits BindingHandler
 
@@ -28,7 +28,7 @@ Namespace Authentication.Federated.SAML.SingleSignon
     End Sub
   End Class
 
-  ''' <summary>The assertion consumer for HTTP-Redirect (web.config: */saml/sso/redirect.ashx): the Response's signature is on the query string.</summary>
+  ''' <summary>The assertion consumer for HTTP-Redirect (web.config: */saml-sso-redirect.ashx): the Response's signature is on the query string.</summary>
   Public Class HTTPRedirectBindingHandler
     Inherits BindingHandler
 
