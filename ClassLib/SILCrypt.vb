@@ -3,7 +3,7 @@ Imports System.Security.Cryptography
 Namespace ValvoVex.DMZ.ClassLib
 
   ''' <summary>The cryptographic helpers (objCrypt).</summary>
-  Public Class SILCrypt
+  Partial Public Class SILCrypt
 
     Private Shared ReadOnly m_rng As New RNGCryptoServiceProvider()
 

@@ -13,7 +13,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>Loads the folder; False when there is no such folder.</summary>
     Public Function RepopGivenFolder(wrap As SILDBWrap, folderID As Integer, Optional unused As Integer = -1) As Boolean
-      Dim rows As DataTable = wrap.Query("SELECT ID, InstID, ParentID, Name, FolderPath, FolderType, Owner FROM folders WHERE ID=@p0", folderID)
+      Dim rows As DataTable = wrap.Query("SELECT * FROM folders WHERE ID=@p0", folderID)
       If rows.Rows.Count = 0 Then Return False
       Dim row As DataRow = rows.Rows(0)
       ID = CInt(row("ID"))
@@ -23,6 +23,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Path = CStr(row("FolderPath"))
       FolderType = CInt(row("FolderType"))
       Owner = CStr(row("Owner"))
+      ReadResponse(row)
       Return True
     End Function
 

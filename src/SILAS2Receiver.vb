@@ -321,7 +321,7 @@ Public Class SILAS2Receiver
         ' The folder is located using the FROM header
         siGlobs.objDebug.Log(60, FuncName & "AS2-From:" & siGlobs.MyRequest.Headers("AS2-From"))
         TempFolderName = siGlobs.MyRequest.Headers("AS2-From")
-        TempFolderName = TempFolderName.Replace("""", Nothing)
+        TempFolderName = If(TempFolderName, "").Replace("""", Nothing)
         TempFolderName = SILUtility.XHTMLClean(TempFolderName, True)
         FuncFrag = FuncName & "Processing Folder Name '" & TempFolderName & "': "
         If (TempFolderName = "") Then
@@ -564,7 +564,7 @@ Public Class SILAS2Receiver
                 If Not bUseFSForMDNs Then
                     MDNRemove(MyPath)
                 End If
-                siGlobs.MyResponse.AddHeader("Content-Length", CStr(MyHTML.Length))
+                If ErrorCode = 0 Then siGlobs.MyResponse.AddHeader("Content-Length", CStr(MyHTML.Length))
             Else
                 siGlobs.objDebug.Log(60, FuncName & "No response reqeusted")
             End If

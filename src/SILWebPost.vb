@@ -93,13 +93,13 @@ Public Class SILWebPost
     'pick up information from the querystring
     For counter As Integer = 0 To siGlobs.MyRequest.QueryString.Count - 1
       TempName = siGlobs.MyRequest.QueryString.GetKey(counter)
-      If TempName.StartsWith("silock:") Or TempName.StartsWith("valvovex_") Then
+      If TempName IsNot Nothing AndAlso (TempName.StartsWith("silock:") Or TempName.StartsWith("valvovex_")) Then
         TempValue = SILUtility.XHTMLClean(siGlobs.MyRequest.QueryString.Get(TempName), True)
         siGlobs.objDebug.Log(60, FuncName & "MyRequest.QueryString(" & TempName & ")=" & TempValue)
-        ' Both accepted prefixes, "silock:" and "valvovex_", are 7 characters long, so Mid from
-        ' position 8 strips either one. For example "valvovex_FolderID" gives "folderid". StartsWith
-        ' is case-sensitive, so only the key after the prefix matches in any case.
-        Select Case LCase(Mid(TempName, 8))
+        ' Mid strips either accepted prefix, "silock:" (7 characters) or "valvovex_" (9). For example
+        ' "valvovex_FolderID" gives "folderid". StartsWith is case-sensitive, so only the key after
+        ' the prefix matches in any case.
+        Select Case LCase(Mid(TempName, If(TempName.StartsWith("silock:"), 8, 10)))
           Case "instid"
             TempInstID = TempValue
           Case "orgid" 'organization is the old name for institutions, so we'll support both for now
@@ -122,10 +122,10 @@ Public Class SILWebPost
     'pick up information from the form
     For counter As Integer = 0 To siGlobs.MyRequest.Form.Count - 1
       TempName = siGlobs.MyRequest.Form.GetKey(counter)
-      If TempName.StartsWith("silock:") Or TempName.StartsWith("valvovex_") Then
+      If TempName IsNot Nothing AndAlso (TempName.StartsWith("silock:") Or TempName.StartsWith("valvovex_")) Then
         TempValue = SILUtility.XHTMLClean(siGlobs.MyRequest.Form.Get(TempName), True)
         siGlobs.objDebug.Log(60, FuncName & "MyRequest.Form(" & TempName & ")=" & TempValue)
-        Select Case LCase(Mid(TempName, 8))
+        Select Case LCase(Mid(TempName, If(TempName.StartsWith("silock:"), 8, 10)))
           Case "instid"
             TempInstID = TempValue
           Case "orgid" 'organization is the old name for institutions, so we'll support both for now
@@ -216,6 +216,7 @@ Public Class SILWebPost
               errcode = 2100
               ErrorString = "Invalid Folder Name, cannot be blank."
               siGlobs.objDebug.Log(20, FuncFrag & "Failed")
+              FuncError = 30
             End If
           End If
           ' Folders are collected only while FuncError is still 40. Invalid or failed primary
@@ -391,7 +392,7 @@ Public Class SILWebPost
     ' Audited is set only when a save was attempted, because the file engine handles those
     ' entries. In every other case, exactly one entry with action 1016 records the outcome here.
     If Not Audited Then
-      If ErrorString = "" And siGlobs.objUtility.isValidEmail(TempEmail, True) Then ErrorString = "Sent email siGlobs.MyResponse to '" & TempEmail & "'."
+      If ErrorString = "" And siGlobs.objUtility.isValidEmail(TempEmail, True) Then ErrorString = "Sent email response to '" & TempEmail & "'."
       siGlobs.objEngine.LogAuditLong(CType(1016, AuditLogActions.File), TempInstID, "Anonymous", PrimaryFolderID, siGlobs.objWrap.GetValue("SELECT FolderPath FROM Folders WHERE ID='" & SqlID(PrimaryFolderID) & "'", ""), "0", "", "", "", PostIP, errcode, "", OrigFileName, "", "", ErrorString, "", "", "", 0, "", "", "", "")
     End If
     Return CInt(FuncError)

@@ -48,7 +48,7 @@ Public Class T_Webpost2XML
             Vals = siGlobs.MyRequest.QueryString.GetValues(Vname)
             ' Names beginning with "silock:" or "valvovex_", in any case, are not copied under their
             ' own name.
-            If LCase(Mid(Vname, 1, 7)) <> "silock:" And LCase(Mid(Vname, 1, 7)) <> "valvovex_" Then
+            If LCase(Mid(Vname, 1, 7)) <> "silock:" And LCase(Mid(Vname, 1, 9)) <> "valvovex_" Then
                 ' Tag names are lower-cased, so "Name" and "name" produce the same tag.
                 Vbase = LCase(Vname)
                 'now pick apart the QueryString entries
@@ -83,7 +83,7 @@ Public Class T_Webpost2XML
             ' Unlike the query loop, a form key with no values is skipped entirely, including the
             ' email check.
             If Not Vals Is Nothing Then
-                If LCase(Mid(Vname, 1, 7)) <> "silock:" And LCase(Mid(Vname, 1, 7)) <> "valvovex_" Then
+                If LCase(Mid(Vname, 1, 7)) <> "silock:" And LCase(Mid(Vname, 1, 9)) <> "valvovex_" Then
                     Vbase = LCase(Vname)
                     'now pick apart the Form entries
                     For Idx = 0 To UBound(Vals)

@@ -34,7 +34,9 @@ CREATE TABLE institutions (
   MessageUI INT NOT NULL DEFAULT 0,
   DefaultFTPCertRequired TINYINT NOT NULL DEFAULT 0,
   DefaultSSHCertRequired TINYINT NOT NULL DEFAULT 0,
-  SchemeID INT NOT NULL DEFAULT 1
+  SchemeID INT NOT NULL DEFAULT 1,
+  LangsOrgAllowed VARCHAR(255) NOT NULL DEFAULT 'en',
+  FormResponsePath VARCHAR(1024) NOT NULL DEFAULT ''
 );
 
 CREATE TABLE users (
@@ -138,6 +140,7 @@ CREATE TABLE addressbook (
 );
 
 -- Host permits: Rule 0 deny, 1 allow, 2 allow and add folders; tried by ascending Priority.
+-- PermitID 1 = web posts; Host is an address, a pattern with * and ?, address/bits or a host name.
 CREATE TABLE hostpermits (
   ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   InstID INT NOT NULL DEFAULT 0,
@@ -168,6 +171,9 @@ CREATE TABLE passchangeconfirmations (
 -- them (the content is kept encrypted under the data folder, files/<InstID>/<FolderID>/<ID>, its
 -- thumbnail beside it as <ID>t), the rights on folders (Permission: bit 20 read, 21 write,
 -- 22 list, 23 delete, 25 admin) and the files not yet seen by a user (newfiletokens).
+-- FolderType 19 = web-post folder, 119 = an organisation's root of them, 28 = AS2 partner folder,
+-- 128 = an organisation's root of those. Response* = a web-post folder's reply: ResponseType 0 or
+-- ResponseTime '0' redirect at once to ResponsePath, else the reply page shows ResponseText.
 CREATE TABLE folders (
   ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   InstID INT NOT NULL DEFAULT 0,
@@ -177,7 +183,12 @@ CREATE TABLE folders (
   FolderType INT NOT NULL DEFAULT 0,
   Owner VARCHAR(255) NOT NULL DEFAULT '',
   LinkID INT NOT NULL DEFAULT 0,
-  SystemType INT NOT NULL DEFAULT 0
+  SystemType INT NOT NULL DEFAULT 0,
+  ResponsePath VARCHAR(1024) NOT NULL DEFAULT '',
+  ResponseTime VARCHAR(10) NOT NULL DEFAULT '10',
+  ResponseType INT NOT NULL DEFAULT 1,
+  ResponseSubject TEXT,
+  ResponseText TEXT
 ) AUTO_INCREMENT=100000;
 
 -- A folder's named settings (FolderChangeSetting / FolderGetSetting, the maintenance and
@@ -223,9 +234,21 @@ CREATE TABLE newfiletokens (
   PRIMARY KEY (FileID, Username)
 );
 
+-- Notices of new web posts, recorded for the mailer.
+CREATE TABLE notices (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  FolderID INT NOT NULL DEFAULT 0,
+  FileID INT NOT NULL DEFAULT 0,
+  Recipient VARCHAR(255) NOT NULL DEFAULT '',
+  Subject TEXT,
+  Body TEXT,
+  Created TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
 -- The default organisation.
 INSERT INTO institutions (ID, Name, DefaultInst) VALUES (1, 'Default Organization', 1);
 INSERT INTO schemes (ID, Name, Stylesheet) VALUES (1, 'Standard', 'standard.css');
+INSERT INTO folders (InstID, Name, FolderType, FolderPath) VALUES (1, 'WebPosts', 119, '/WebPosts');
 
 -- Packages (secure messages): one row per package; recipients, attachments and guest access codes
 -- hang on its ID. Sender is the sending user's Username ('' for a guest, whose address is in

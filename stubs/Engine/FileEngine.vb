@@ -61,8 +61,16 @@ Namespace ValvoVex.DMZ.ClassLib
       Return CInt(siGlobs.objWrap.Scalar("SELECT COUNT(*) FROM newfiletokens t JOIN files f ON f.ID=t.FileID WHERE t.Username=@p0 AND f.Deleted=0 AND f.UploadComplete=1", siGlobs.objUser.Username))
     End Function
 
-    ''' <summary>Stores a buffer (text) as a new file of the folder; 40 on success.</summary>
+    ''' <summary>Stores a buffer (text) as a new file of the folder, with its audit entry; 40 on success.</summary>
     Public Function FileSaveBuffer(folderID As Integer, agentBrand As String, agentVersion As String, uploadType As String, access As String, comment As String, fileSize As Long, originalFilename As String, ip As String, buffer As String, ByRef newFileID As Integer, Optional unused1 As Boolean = False, Optional unused2 As Boolean = False) As Integer
+      Dim result As Integer = StoreBuffer(folderID, agentBrand, agentVersion, uploadType, access, comment, originalFilename, ip, buffer, newFileID)
+      Dim folderPath As String = CStr(siGlobs.objWrap.Scalar("SELECT FolderPath FROM folders WHERE ID=@p0", folderID))
+      Engine.LogAuditLong(AuditLogActions.File.Upload, CStr(siGlobs.objUser.InstID), siGlobs.objUser.Username, CStr(folderID), folderPath, CStr(newFileID), originalFilename, "", "", ip,
+                          If(result = 40, 0, Engine.ErrorCode), "", "", "", "", If(result = 40, "", Engine.ErrorDescription), "", "", "", fileSize, "", "", "", "")
+      Return result
+    End Function
+
+    Private Function StoreBuffer(folderID As Integer, agentBrand As String, agentVersion As String, uploadType As String, access As String, comment As String, originalFilename As String, ip As String, buffer As String, ByRef newFileID As Integer) As Integer
       Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(If(buffer, ""))
       Dim dfp As DataFilePath = Nothing
       Dim upload As FileUploadDownloadEngine = Engine.fileUploadDownloadEngine
