@@ -81,30 +81,6 @@ Namespace ValvoVex.DMZ.ClassLib
       Return If(first >= 0, parts(0).Substring(first + 2), parts(0))
     End Function
 
-    ''' <summary>Brand and version of the browser and of its system, from the user agent.</summary>
-    Public Sub DetectBrowser(userAgent As String, ByRef brand As String, ByRef version As String, ByRef osBrand As String, ByRef osVersion As String, Optional ByRef flag As Boolean = False)
-      brand = "" : version = "" : osBrand = "" : osVersion = ""
-      If String.IsNullOrEmpty(userAgent) Then Return
-      For Each name As String In {"Edg", "OPR", "Firefox", "Chrome", "Safari", "MSIE", "curl", "Wget"}
-        Dim m As Match = Regex.Match(userAgent, "\b" & name & "[/ ]([0-9][0-9.]*)")
-        If m.Success Then
-          brand = name : version = m.Groups(1).Value
-          Exit For
-        End If
-      Next
-      If brand = "" Then
-        Dim m As Match = Regex.Match(userAgent, "^([^/ ]+)(?:/([^ ]*))?")
-        brand = m.Groups(1).Value : version = m.Groups(2).Value
-      End If
-      For Each os As String In {"Windows NT", "Mac OS X", "Android", "Linux"}
-        Dim m As Match = Regex.Match(userAgent, os & "[ ]?([0-9][0-9._]*)?")
-        If m.Success Then
-          osBrand = os : osVersion = m.Groups(1).Value
-          Exit For
-        End If
-      Next
-    End Sub
-
     ''' <summary>True when the IP fits the rule: an address, a pattern with * and ? or address/bits.</summary>
     Public Function isIPincluded(ip As String, rule As String) As Boolean
       If String.IsNullOrEmpty(ip) OrElse String.IsNullOrEmpty(rule) Then Return False
@@ -161,12 +137,6 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' <summary>One byte per character (the characters' low bytes).</summary>
     Public Function StrToBuf(text As String) As Byte()
       Return System.Text.Encoding.GetEncoding("iso-8859-1").GetBytes(If(text, ""))
-    End Function
-
-    ''' <summary>Removes CR and LF (so that the text may go into a header).</summary>
-    Public Function CRLFClean(text As String, Optional unused As Boolean = True) As String
-      If text Is Nothing Then Return ""
-      Return text.Replace(vbCr, "").Replace(vbLf, "")
     End Function
 
   End Class
