@@ -6,7 +6,7 @@
     <html>
       <head>
         <title>Form received</title>
-        <xsl:if test="InstStylesheet != ''"><link rel="stylesheet" type="text/css" href="templates/{InstStylesheet}" /></xsl:if>
+        <xsl:if test="InstStylesheet != ''"><link rel="stylesheet" type="text/css" href="{InstStylesheet}" /></xsl:if>
         <xsl:if test="ResponsePath != '' and number(ResponseTime) &gt; 0">
           <meta http-equiv="refresh" content="{ResponseTime};url={ResponsePath}" />
         </xsl:if>

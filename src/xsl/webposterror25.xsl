@@ -4,7 +4,10 @@
   <xsl:output method="html" encoding="utf-8" />
   <xsl:template match="/Worksheet">
     <html>
-      <head><title>Form not accepted</title></head>
+      <head>
+        <title>Form not accepted</title>
+        <xsl:if test="Identity/StylesheetFile != ''"><link rel="stylesheet" type="text/css" href="{Identity/StylesheetFile}" /></xsl:if>
+      </head>
       <body>
         <h1>Form not accepted</h1>
         <p id="message"><xsl:value-of select="Message" /></p>
