@@ -3,7 +3,7 @@ Imports ValvoVex.DMZ.Core
 Imports Newtonsoft.Json.Linq
 
 
-Public Class SILAjax
+Partial Public Class SILAjax
 
 	Private m_globs As SILGlobals
 
