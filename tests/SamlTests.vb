@@ -222,6 +222,17 @@ Public Class SamlTests
   End Sub
 
   <Fact>
+  Public Sub AnEncryptedIDWeCannotDecryptIsAnsweredWithWhy()
+    Dim org As Integer = MakeOrg(1)
+    Dim request As XmlDocument = Sign(Message("LogoutRequest", Web.BaseUrl & "/" & org & "/saml-slo-post.ashx", IdPEntity, "",
+                                              "<saml:EncryptedID><xenc:EncryptedData xmlns:xenc=""http://www.w3.org/2001/04/xmlenc#""/></saml:EncryptedID>"))
+    Dim answer As HttpResponseMessage = New Web().Post("/" & org & "/saml-slo-post.ashx", "SAMLRequest", B64(request))
+    Dim response As XmlElement = Redirected(answer.Headers.Location, "SAMLResponse")
+    Assert.Equal("Unable to decrypt encrypted SAML logout request Name ID: No encryption certificate found in Service Provider configuration",
+                 response.GetElementsByTagName("StatusMessage", SAMLP)(0).InnerText)
+  End Sub
+
+  <Fact>
   Public Sub SignOffSendsALogoutRequestAndTheIdPsAnswerShowsTheStatus()
     Dim web As New Web()
     Dim org As Integer = MakeOrg(1)
