@@ -63,6 +63,7 @@ Public Class FilesTests
     Assert.Equal("report.txt", CStr(Web.Sql("SELECT OriginalFilename FROM files WHERE ID=@p0 AND FolderID=@p1 AND UploadComplete=1 AND FileSize=@p2", id, folder, content.Length)))
     Dim stored As Byte() = File.ReadAllBytes(Path.Combine(Web.Root, "src", "App_Data", "data", "files", "1", folder, id))
     Assert.DoesNotContain("plain report text", System.Text.Encoding.ASCII.GetString(stored))
+    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND FileID=@p0 AND Username=@p1 AND XferSize=@p2", id, owner, content.Length)))
   End Sub
 
   <Fact>
@@ -77,6 +78,7 @@ Public Class FilesTests
     Assert.Equal(content, Bytes(response))
     Assert.Equal("application/ValvoVex", response.Content.Headers.ContentType.MediaType)
     Assert.Equal("data.bin", response.Content.Headers.ContentDisposition.FileName.Trim(""""c))
+    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Download' AND FileID=@p0 AND Username=@p1 AND XferSize=9", id, reader)))
 
     response = readerWeb.Get("/DownloadFile.aspx?Arg01=" & id & "&Arg02=noattach&Arg03=x")
     Assert.Equal(content, Bytes(response))
