@@ -60,7 +60,11 @@ CREATE TABLE users (
   FTPCertPlusPW TINYINT NOT NULL DEFAULT 0,
   AllowedInterfaces INT NOT NULL DEFAULT 30,
   Notes VARCHAR(1024) NOT NULL DEFAULT '',
-  HomeFolderPath VARCHAR(1024) NOT NULL DEFAULT ''
+  HomeFolderPath VARCHAR(1024) NOT NULL DEFAULT '',
+  MsgEmailFormat INT NOT NULL DEFAULT 0,
+  MsgReceivesNotification TINYINT NOT NULL DEFAULT 1,
+  MsgDefaultExpiration INT NOT NULL DEFAULT 0,
+  MsgDefaultDownloadLimit INT NOT NULL DEFAULT 0
 );
 
 -- The user sessions: one row per signed-on ASP.NET session (a guest's with its access code).
@@ -262,7 +266,19 @@ CREATE TABLE packages (
   Subject VARCHAR(255) NOT NULL DEFAULT '',
   Body MEDIUMTEXT,
   NoReplyAll TINYINT NOT NULL DEFAULT 0,
-  Created DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+  Created DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
+  Cc VARCHAR(1024) NOT NULL DEFAULT '',
+  Bcc VARCHAR(1024) NOT NULL DEFAULT '',
+  CustomFields VARCHAR(1024) NOT NULL DEFAULT '',
+  Expiration INT NOT NULL DEFAULT 0,
+  DownloadLimit INT NOT NULL DEFAULT 0,
+  EmbargoUntil VARCHAR(40) NOT NULL DEFAULT '',
+  IsPrivate TINYINT NOT NULL DEFAULT 0,
+  DeleteFromSent TINYINT NOT NULL DEFAULT 0,
+  IsDraft TINYINT NOT NULL DEFAULT 0,
+  Recalled TINYINT NOT NULL DEFAULT 0,
+  RequestReceipt TINYINT NOT NULL DEFAULT 0,
+  NotifyOnExpire TINYINT NOT NULL DEFAULT 0
 );
 
 -- Username is '' for a recipient outside the organisation's users (a guest).
@@ -273,7 +289,28 @@ CREATE TABLE recipients (
   Name VARCHAR(255) NOT NULL DEFAULT '',
   Email VARCHAR(255) NOT NULL DEFAULT '',
   Viewed TINYINT NOT NULL DEFAULT 0,
+  Field VARCHAR(10) NOT NULL DEFAULT 'to',
   KEY (PkgID)
+);
+
+-- A user's copy of a package in one of his mailboxes (folders of FolderType 50, owned by him).
+CREATE TABLE mailboxitems (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  PkgID INT NOT NULL,
+  FolderID INT NOT NULL,
+  Username VARCHAR(255) NOT NULL,
+  IsNew TINYINT NOT NULL DEFAULT 1,
+  KEY (Username, FolderID)
+);
+
+-- The notifications of new packages, recorded instead of mailed.
+CREATE TABLE notifications (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  PkgID INT NOT NULL,
+  Email VARCHAR(255) NOT NULL DEFAULT '',
+  Subject VARCHAR(255) NOT NULL DEFAULT '',
+  Body TEXT,
+  Created DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
 );
 
 -- Files attached to a package; PkgID is 0 while the package is still being composed under the

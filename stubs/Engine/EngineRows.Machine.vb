@@ -33,7 +33,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' The SQL condition (folders aliased fo) that the caller holds the right bit on the folder, in
     ''' the caller's organisation; it reads @p0..@p3, which RightArgs gives.
     ''' </summary>
-    Friend Const RightSql As String = "fo.InstID=@p0 AND (@p2=1 OR fo.Owner=@p1 OR EXISTS(SELECT 1 FROM folderperms pe WHERE pe.FolderID=fo.ID AND pe.Username=@p1 AND (pe.Permission & @p3)<>0))"
+    Friend Const RightSql As String = "fo.InstID=@p0 AND (@p2=1 OR fo.Owner=@p1 OR EXISTS(SELECT 1 FROM folderperms pe WHERE pe.FolderID=fo.ID AND (pe.Username=@p1 OR (pe.Username='' AND pe.GroupID IN (SELECT GroupID FROM groupmembers WHERE Username=@p1))) AND (pe.Permission & @p3)<>0))"
 
     Function RightArgs(globs As SILGlobals, bit As Integer, ParamArray more As Object()) As Object()
       Dim args As New List(Of Object) From {globs.objUser.InstID, globs.objUser.Username, If(IsOrgAdmin(globs), 1, 0), 1 << bit}

@@ -7,6 +7,8 @@ Namespace ValvoVex.DMZ.ClassLib
     Private Const FolderColumns As String = "fo.ID, fo.InstID, fo.ParentID, fo.Name, fo.FolderPath, fo.FolderType, fo.Owner, fo.LinkID, fo.SystemType"
     Private Const FileColumns As String = "fi.ID, fi.FolderID, fo.FolderPath, fi.OriginalFilename, fi.FileSize, fi.UploadStamp, fi.UploadUsername, fi.Comment"
     Private Const AllRights As Integer = &H2F00005
+    ''' <summary>The folderperms rows (of a query whose @p1 is the user) that grant to the user or a group of his.</summary>
+    Friend Const PrincipalSql As String = "(Username=@p1 OR (Username='' AND GroupID IN (SELECT GroupID FROM groupmembers WHERE Username=@p1)))"
 
 #Region "Finding folders"
 
@@ -47,10 +49,22 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' </summary>
     Public Function FolderPathToFolder(path As String, unused As Boolean, owner As String) As SILFolder
       Dim folder As SILFolder = LoadFolder("fo.InstID=@p0 AND fo.FolderPath=@p1", siGlobs.objUser.InstID, NormalizePath(path))
-      If folder Is Nothing AndAlso Not String.IsNullOrEmpty(owner) Then
-        folder = LoadFolder("fo.InstID=@p0 AND fo.Owner=@p1 AND fo.FolderType=@p2 AND fo.Name=@p3", siGlobs.objUser.InstID, owner, SILFolder.TypeMailbox, If(path, "").Trim("/"c, " "c))
-      End If
+      If folder Is Nothing Then folder = MailboxFolder(If(String.IsNullOrEmpty(owner), siGlobs.objUser.Username, owner), path, False)
       Return folder
+    End Function
+
+    ''' <summary>
+    ''' The user's mailbox of that name (/Mailboxes/user/name); made when asked to, as a system
+    ''' mailbox when the name is one of Inbox, Sent, Drafts, Templates and Trash.
+    ''' </summary>
+    Friend Function MailboxFolder(owner As String, name As String, create As Boolean) As SILFolder
+      name = If(name, "").Trim("/"c, " "c)
+      Dim folder As SILFolder = LoadFolder("fo.InstID=@p0 AND fo.Owner=@p1 AND fo.FolderType=@p2 AND fo.Name=@p3", siGlobs.objUser.InstID, owner, SILFolder.TypeMailbox, name)
+      If folder IsNot Nothing OrElse Not create OrElse name = "" OrElse name.Contains("/") Then Return folder
+      Dim systemType As Integer = If(Array.IndexOf({"Inbox", "Sent", "Drafts", "Templates", "Trash"}, name) >= 0, 1, 0)
+      Dim id As Long = siGlobs.objWrap.Insert("INSERT INTO folders (InstID, Name, FolderPath, FolderType, Owner, SystemType) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+                                              siGlobs.objUser.InstID, name, "/Mailboxes/" & owner & "/" & name, SILFolder.TypeMailbox, owner, systemType)
+      Return FolderByID(id)
     End Function
 
     ''' <summary>The folder's ID as text, "0" when the path names none; a full path must start with "/".</summary>
@@ -83,7 +97,7 @@ Namespace ValvoVex.DMZ.ClassLib
       If folder Is Nothing Then Return 0
       If String.Equals(folder.Owner, siGlobs.objUser.Username, StringComparison.OrdinalIgnoreCase) OrElse IsOrgAdmin(siGlobs) Then Return AllRights
       Dim bits As Integer = 0
-      For Each row As DataRow In siGlobs.objWrap.Query("SELECT Permission FROM folderperms WHERE FolderID=@p0 AND Username=@p1", folder.ID, siGlobs.objUser.Username).Rows
+      For Each row As DataRow In siGlobs.objWrap.Query("SELECT Permission FROM folderperms WHERE FolderID=@p0 AND " & PrincipalSql, folder.ID, siGlobs.objUser.Username).Rows
         bits = bits Or CInt(row(0))
       Next
       Return bits
@@ -135,7 +149,7 @@ Namespace ValvoVex.DMZ.ClassLib
     End Function
 
     Public Function FolderGroupList(folderID As Integer, s1 As String, s2 As String, s3 As String, s4 As String) As String
-      Return RowsXml(siGlobs.objWrap.Query("SELECT GroupID, Permission FROM folderperms WHERE FolderID=@p0 AND Username='' ORDER BY GroupID", folderID), "Group")
+      Return RowsXml(siGlobs.objWrap.Query("SELECT p.GroupID, g.Name, p.Permission FROM folderperms p LEFT JOIN usergroups g ON g.ID=p.GroupID WHERE p.FolderID=@p0 AND p.Username='' ORDER BY g.Name", folderID), "Group")
     End Function
 
 #End Region
@@ -172,7 +186,7 @@ Namespace ValvoVex.DMZ.ClassLib
           If parent Is Nothing AndAlso Not IsOrgAdmin(siGlobs) Then Return CStr(CInt(Fail(siGlobs, 2020, "Only an administrator may add a top folder.")))
           If parent IsNot Nothing AndAlso Not Allowed(parent, "write") Then Return "0"
           Dim last As Boolean = i = parts.Length - 1
-          Dim id As Integer = AddFolder(parent, parts(i), If(last, folderType, 0), If(last AndAlso folderType = SILFolder.TypeMailbox, siGlobs.objUser.Username, ""), inheritMode, If(last, linkID, 0))
+          Dim id As Integer = AddFolder(parent, parts(i), If(last, folderType, 0), "", inheritMode, If(last, linkID, 0))
           If id = 0 Then Return "0"
           existing = FolderByID(id)
         End If
@@ -182,7 +196,10 @@ Namespace ValvoVex.DMZ.ClassLib
     End Function
 
     Public Function FolderAddByPath(path As String, b1 As Boolean, inheritMode As Integer, x As Object, y As Object, b2 As Boolean, isMailbox As Boolean) As String
-      Return AddByPath(path, inheritMode, If(isMailbox, SILFolder.TypeMailbox, 0), 0)
+      If Not isMailbox Then Return AddByPath(path, inheritMode, 0, 0)
+      If MailboxFolder(siGlobs.objUser.Username, path, False) IsNot Nothing Then Return CStr(CInt(Fail(siGlobs, 2850, "Mailbox " & path & " already exists.")))
+      Dim mailbox As SILFolder = MailboxFolder(siGlobs.objUser.Username, path, True)
+      Return If(mailbox Is Nothing, CStr(CInt(Fail(siGlobs, 2850, "'" & path & "' is not a mailbox name."))), CStr(mailbox.ID))
     End Function
 
     Public Function FolderAddVirtualByPath(path As String, targetID As Integer, inheritMode As Integer) As String
