@@ -36,20 +36,6 @@ Namespace ValvoVex.DMZ.ClassLib
       Return xml.ToString()
     End Function
 
-    ''' <summary>
-    ''' Keeps in the session what a message sent as the named user needs: its e-mail address,
-    ''' whether it is notified (when it has an address) and the organisation's defaults ("") for
-    ''' download limit, expiry and e-mail format.
-    ''' </summary>
-    Public Sub SetSendAsUserInfoIfNec(username As String)
-      Dim email As String = If(IsCurrentUser(username), Me.Email, CStr(If(siGlobs.objWrap.Scalar("SELECT Email FROM users WHERE Username=@p0", If(username, "")), "")))
-      siGlobs.objSession.SetValue("SendAsUserEmail", email)
-      siGlobs.objSession.SetValue("SendAsUserReceivesNotification", If(email = "", "0", "1"))
-      siGlobs.objSession.SetValue("SendAsUserDefaultCustomDownloadLimit", "")
-      siGlobs.objSession.SetValue("SendAsUserDefaultCustomMsgExpiration", "")
-      siGlobs.objSession.SetValue("SendAsUserEmailFormat", "0")
-    End Sub
-
   End Class
 
 End Namespace

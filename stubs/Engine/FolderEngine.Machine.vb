@@ -281,6 +281,7 @@ Namespace ValvoVex.DMZ.ClassLib
         Next
         siGlobs.objWrap.Execute("DELETE FROM folderperms WHERE FolderID=@p0", id)
         siGlobs.objWrap.Execute("DELETE FROM foldersettings WHERE FolderID=@p0", id)
+        siGlobs.objWrap.Execute("DELETE FROM mailboxitems WHERE FolderID=@p0", id)
         siGlobs.objWrap.Execute("DELETE FROM folders WHERE ID=@p0", id)
       Next
       Return True

@@ -1,6 +1,6 @@
 ' STAND-IN (part of the user engine stand-in, see UserEngine.vb): the userEngine members behind
-' machine.aspx's message transactions and folder home lookup: message settings (users' Msg*
-' columns), users by address, the users a package may go to, the home folder's ID.
+' machine.aspx's message transactions: message settings (users' Msg*
+' columns), users by address, the users a package may go to.
 Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class UserEngine
@@ -54,14 +54,6 @@ Namespace ValvoVex.DMZ.ClassLib
               "UNION ALL SELECT 'group', g.Name, '', g.Description, '' FROM addressbook a JOIN usergroups g ON g.Name=a.Entry AND g.InstID=@p0 WHERE a.OwnerType='user' AND a.Owner=@p1 AND a.EntryType='group'"
       End If
       Return SILUtility.MakeTag("Users", RowsXml(Wrap.Query(sql & " ORDER BY Name", siGlobs.objUser.InstID, owner), "User"))
-    End Function
-
-    ''' <summary>The ID of the user's home folder, "" when he has none.</summary>
-    Public Function UserGetHomeFolderID(username As String) As String
-      Dim path As String = UserGetHomeFolder(username)
-      If path = "" Then Return ""
-      Dim id As String = siGlobs.objEngine.folderEngine.FolderPathToID(path, Nothing, False, True)
-      Return If(id = "0", "", id)
     End Function
 
   End Class
