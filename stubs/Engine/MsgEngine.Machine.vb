@@ -295,12 +295,10 @@ Namespace ValvoVex.DMZ.ClassLib
       Return RowsXml(Wrap.Query("SELECT " & ItemColumns & " FROM mailboxitems m JOIN packages p ON p.ID=m.PkgID WHERE m.FolderID=@p0 AND m.Username=@p1 ORDER BY p.Created DESC, p.ID DESC", folderID, owner), "Message")
     End Function
 
+    ''' <summary>The packages sent to the caller that he has not read yet (those MsgCountNew counts).</summary>
     Public Function MsgListNew(b As Boolean, n As Integer) As String
-      Return RowsXml(Wrap.Query("SELECT " & ItemColumns & " FROM mailboxitems m JOIN packages p ON p.ID=m.PkgID WHERE m.Username=@p0 AND m.IsNew=1 ORDER BY p.Created DESC, p.ID DESC", Caller), "Message")
-    End Function
-
-    Public Function MsgCountNew() As Integer
-      Return CInt(Wrap.Scalar("SELECT COUNT(*) FROM mailboxitems WHERE Username=@p0 AND IsNew=1", Caller))
+      Return RowsXml(Wrap.Query("SELECT DISTINCT p.ID, p.Subject, p.Sender, p.SenderName, p.SenderEmail, p.Created, (SELECT COUNT(*) FROM attachments a WHERE a.PkgID=p.ID) AS Attachments " &
+                                "FROM recipients r JOIN packages p ON p.ID=r.PkgID WHERE r.Username=@p0 AND r.Viewed=0 AND p.Recalled=0 ORDER BY p.Created DESC, p.ID DESC", Caller), "Message")
     End Function
 
     ''' <summary>Deletes the owner's copy of the package (from the one mailbox when its ID is given).</summary>

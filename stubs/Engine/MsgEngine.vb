@@ -239,6 +239,7 @@ Namespace ValvoVex.DMZ.ClassLib
         CInt(pkgInfo.InstID), fromEmail, SILUtility.XHTMLUnClean(subject), message.Value)
       For Each r As String() In recips
         Wrap.Execute("INSERT INTO recipients (PkgID, Username, Name, Email) VALUES (@p0, @p1, @p2, @p3)", newID, r(0), r(1), r(2))
+        If r(0) <> "" Then PlaceItem(newID, r(0), "Inbox", True)
       Next
       For Each id As Integer In IDList(attachList)
         Wrap.Execute("UPDATE attachments SET PkgID=@p0 WHERE ID=@p1 AND PkgID=0", newID, id)
