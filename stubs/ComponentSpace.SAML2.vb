@@ -350,7 +350,6 @@ Namespace ComponentSpace.SAML2.Protocols
 
     Public Sub New(xml As XmlElement)
       MyBase.New(xml)
-      Reason = Attr(xml, "Reason")
       Dim nameXml As XmlElement = Child(xml, AssertionNS, "NameID")
       If nameXml IsNot Nothing Then NameID = New NameID(nameXml)
       Dim encXml As XmlElement = Child(xml, AssertionNS, "EncryptedID")

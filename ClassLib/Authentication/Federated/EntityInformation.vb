@@ -90,19 +90,12 @@ Namespace ValvoVex.DMZ.ClassLib.Authentication.Federated
     Public ReadOnly Property SingleSignonEndpoints As New List(Of EndpointInformation)
     Public ReadOnly Property SingleLogoutEndpoints As New List(Of EndpointInformation)
 
-    ''' <summary>&lt;IdP&gt; with ID, Name and EntityID, and with its endpoints when withEndpoints is set.</summary>
-    Public Function ToXML(doc As XmlDocument, withEndpoints As Boolean) As XmlElement
+    ''' <summary>&lt;IdP&gt; with its ID, Name and EntityID.</summary>
+    Public Function ToXML(doc As XmlDocument, unused As Boolean) As XmlElement
       Dim idp As XmlElement = doc.CreateElement("IdP")
       idp.AppendChild(doc.CreateElement("ID")).InnerText = DatabaseID
       idp.AppendChild(doc.CreateElement("Name")).InnerText = Name
       idp.AppendChild(doc.CreateElement("EntityID")).InnerText = EntityID
-      If withEndpoints Then
-        For Each endpoint As EndpointInformation In SingleSignonEndpoints.FindAll(Function(e) e.Enabled)
-          Dim sso As XmlElement = CType(idp.AppendChild(doc.CreateElement("SingleSignonEndpoint")), XmlElement)
-          sso.SetAttribute("Binding", endpoint.Binding.ToString())
-          sso.InnerText = endpoint.EndPoint
-        Next
-      End If
       Return idp
     End Function
   End Class
