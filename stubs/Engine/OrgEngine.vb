@@ -76,6 +76,15 @@ Namespace ValvoVex.DMZ.ClassLib
       Return org
     End Function
 
+    ''' <summary>&lt;SAMLEntities&gt; with the loaded organisation's identity providers (InstGetSAMLEntities), a client's sign-on choices.</summary>
+    Public Function InstGetSAMLEntitiesXML(includeSP As Boolean, enabledOnly As Boolean, doc As XmlDocument) As XmlNode
+      Dim list As XmlElement = doc.CreateElement("SAMLEntities")
+      For Each idp As Authentication.Federated.IdPInformation In InstGetSAMLEntities(includeSP, enabledOnly).OfType(Of Authentication.Federated.IdPInformation)()
+        list.AppendChild(idp.ToXML(doc, False))
+      Next
+      Return list
+    End Function
+
     ''' <summary>The organisations: ID, Name, Hostname, DefaultInst, filtered on the name.</summary>
     Public Function InstListQuick(filter As String, sortColumn As String, sortOrder As String, s4 As String) As String
       Dim sql As String = "SELECT ID, Name, Hostname, DefaultInst FROM institutions"
