@@ -53,14 +53,19 @@ Namespace ValvoVex.DMZ.ClassLib
       End Select
     End Function
 
+    ''' <summary>The text as a LIKE pattern that matches only itself.</summary>
+    Function LikeEscape(text As String) As String
+      Return If(text, "").Replace("\", "\\").Replace("%", "\%").Replace("_", "\_")
+    End Function
+
     Function LikeText(text As String) As String
-      Return "%" & If(text, "").Replace("\", "\\").Replace("%", "\%").Replace("_", "\_") & "%"
+      Return "%" & LikeEscape(text) & "%"
     End Function
 
     ''' <summary>A wildcard pattern (* and ?) as a LIKE pattern.</summary>
     Function WildcardLike(pattern As String) As String
       If String.IsNullOrEmpty(pattern) Then Return "%"
-      Return pattern.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_").Replace("*", "%").Replace("?", "_")
+      Return LikeEscape(pattern).Replace("*", "%").Replace("?", "_")
     End Function
 
   End Module

@@ -262,7 +262,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim newPath As String = target.Path.Substring(0, target.Path.LastIndexOf("/"c) + 1) & newName
       If FolderPathToFolder(newPath, False, "") IsNot Nothing Then Return Fail(siGlobs, 2850, "Folder " & newPath & " already exists.")
       siGlobs.objWrap.Execute("UPDATE folders SET FolderPath=CONCAT(@p0, SUBSTRING(FolderPath, @p1)) WHERE InstID=@p2 AND FolderPath LIKE @p3",
-                              newPath, target.Path.Length + 1, target.InstID, target.Path.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_") & "/%")
+                              newPath, target.Path.Length + 1, target.InstID, LikeEscape(target.Path) & "/%")
       siGlobs.objWrap.Execute("UPDATE folders SET Name=@p0, FolderPath=@p1 WHERE ID=@p2", newName, newPath, target.ID)
       Return True
     End Function
@@ -272,7 +272,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim folder As SILFolder = CheckedFolder(folderID, pathHash)
       If folder Is Nothing OrElse Not Allowed(folder, "delete") Then Return False
       Dim ids As New List(Of Integer) From {folder.ID}
-      For Each row As DataRow In siGlobs.objWrap.Query("SELECT ID FROM folders WHERE InstID=@p0 AND FolderPath LIKE @p1", folder.InstID, WildcardLike(folder.Path) & "/%").Rows
+      For Each row As DataRow In siGlobs.objWrap.Query("SELECT ID FROM folders WHERE InstID=@p0 AND FolderPath LIKE @p1", folder.InstID, LikeEscape(folder.Path) & "/%").Rows
         ids.Add(CInt(row(0)))
       Next
       For Each id As Integer In ids
@@ -305,7 +305,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Private Function FolderRows(where As String, sortKey As String, args As Object()) As DataTable
       Dim order As String = If(LCase(If(sortKey, "")).StartsWith("path"), "fo.FolderPath", If(LCase(If(sortKey, "")) = "id", "fo.ID", "fo.Name"))
-      Return siGlobs.objWrap.Query("SELECT " & FolderColumns & " FROM folders fo WHERE " & RightSql & " AND " & where & " ORDER BY " & order, args)
+      Return siGlobs.objWrap.Query("SELECT " & FolderColumns & " FROM folders fo WHERE " & RightSql & " AND fo.FolderType<>" & SILFolder.TypeMailbox & " AND " & where & " ORDER BY " & order, args)
     End Function
 
     Public Function FolderGetDetailsXml(folder As Object) As String
@@ -322,7 +322,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' <summary>The folders under the parent path ("" for all) the caller may list, named like the filter; long or short rows.</summary>
     Public Function FolderListSummaryXml(parentPath As String, loadFrom As String, filter As String, sortKey As String, scope As String, s5 As String, longForm As Boolean, b2 As Boolean) As String
       Dim prefix As String = If(String.IsNullOrEmpty(parentPath), "", NormalizePath(parentPath))
-      Dim rows As DataTable = FolderRows("fo.FolderPath LIKE @p4 AND fo.Name LIKE @p5", sortKey, RightArgs(siGlobs, 22, WildcardLike(prefix) & "/%", LikeText(filter)))
+      Dim rows As DataTable = FolderRows("fo.FolderPath LIKE @p4 AND fo.Name LIKE @p5", sortKey, RightArgs(siGlobs, 22, LikeEscape(prefix) & "/%", LikeText(filter)))
       If Not longForm Then
         For Each col As String In {"InstID", "ParentID", "Owner", "LinkID", "SystemType"}
           rows.Columns.Remove(col)
@@ -340,7 +340,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim sb As New Text.StringBuilder()
       For i As Integer = 0 To count - 1
         Dim path As String = NormalizePath(paths(i))
-        sb.Append(RowsXml(FolderRows("(fo.FolderPath=@p4 OR fo.FolderPath LIKE @p5) AND fo.Name LIKE @p6", sortKey, RightArgs(siGlobs, 22, path, WildcardLike(path) & "/%", LikeText(filter))), "Folder"))
+        sb.Append(RowsXml(FolderRows("(fo.FolderPath=@p4 OR fo.FolderPath LIKE @p5) AND fo.Name LIKE @p6", sortKey, RightArgs(siGlobs, 22, path, LikeEscape(path) & "/%", LikeText(filter))), "Folder"))
       Next
       Return sb.ToString()
     End Function
@@ -390,7 +390,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function FolderFindFiles(folderPath As String, namePattern As String, includeSubfolders As String, sortKey As String, s5 As String, s6 As String) As String
       Dim path As String = NormalizePath(folderPath)
       Dim under As String = If(SILUtility.StrToBool(includeSubfolders) OrElse path = "/", " OR fo.FolderPath LIKE @p6", "")
-      Return RowsXml(FileRows("(fo.FolderPath=@p4" & under & ") AND fi.OriginalFilename LIKE @p5", sortKey, RightArgs(siGlobs, 20, path, WildcardLike(namePattern), WildcardLike(path.TrimEnd("/"c)) & "/%")), "File")
+      Return RowsXml(FileRows("(fo.FolderPath=@p4" & under & ") AND fi.OriginalFilename LIKE @p5", sortKey, RightArgs(siGlobs, 20, path, WildcardLike(namePattern), LikeEscape(path.TrimEnd("/"c)) & "/%")), "File")
     End Function
 
     ''' <summary>Files whose folder path fits the folder wildcard and whose names fit the name wildcard.</summary>
