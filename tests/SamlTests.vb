@@ -164,7 +164,8 @@ Public Class SamlTests
   <Fact>
   Public Sub SeveralIdPsGetTheChooserAndTheChosenOneGetsTheRequest()
     Dim org As Integer = MakeOrg(1, 2)
-    Dim chooser As String = Web.Text(New Web().Get("/samlsignon.aspx?OrgID=" & org))
+    Dim chooser As String = Web.Text(New Web().Get("/samlsignon.aspx?OrgID=" & org & "&x=a%26b"))
+    Assert.Contains("name=""x"" value=""a&amp;b""", chooser)
     Assert.Contains(">IdP1</button>", chooser)
     Assert.Contains(">IdP2</button>", chooser)
     Dim second As String = Regex.Matches(chooser, "name=""idpid"" value=""(\d+)""")(1).Groups(1).Value

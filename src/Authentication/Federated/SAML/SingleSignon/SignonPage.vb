@@ -246,8 +246,8 @@ Public Class SignonPage
 			Dim queryHash As SILDictionary(Of String, String) = objGlobals.MakeQueryDict(Integer.MaxValue)
 			For Each key As String In queryHash.Keys
 				SILUtility.MakeTag(sb, "QueryParam",
-				 SILUtility.MakeTag("Name", key),
-				 SILUtility.MakeTag("Value", queryHash(key)))
+				 SILUtility.MakeTag("Name", SILUtility.XHTMLClean(key)),
+				 SILUtility.MakeTag("Value", SILUtility.XHTMLClean(queryHash(key))))
 			Next
 			SILUtility.WrapWithTag(sb, "root")
 
