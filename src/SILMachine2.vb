@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Web.SessionState
 Imports ValvoVex.DMZ.Application.Contracts.FileSystem
 Imports ValvoVex.DMZ.ClassLib
+Imports ValvoVex.DMZ.Core
 Imports ValvoVex.DMZ.Core.Cryptography
 
 ''' <summary>
@@ -52,7 +53,10 @@ Public Class SILMachine2
     ErrorDescription = description
   End Sub
 
-  ''' <summary>Stores the posted file in folder Arg01; returns the new file ID ("" on error).</summary>
+  ''' <summary>
+  ''' Stores the posted file in folder Arg01 and audits the upload (File.Upload, also when it
+  ''' fails), as AS2Receiver does; returns the new file ID ("" on error).
+  ''' </summary>
   Private Function FileUpload() As String
     If siGlobs.MyRequest.Files.Count = 0 Then
       SetError(2850, siGlobs.objI11N.GetMsg(42011))
@@ -63,17 +67,20 @@ Public Class SILMachine2
     Dim newFileID As Integer
     Dim dfp As DataFilePath = Nothing
     Dim upload As FileUploadDownloadEngine = siGlobs.objEngine.fileUploadDownloadEngine
-    If upload.FileStartOfUpload(siGlobs.Arg01, siGlobs.AgentBrand, siGlobs.AgentVersion, 1, 0, fileName, posted.ContentLength, "", siGlobs.MyRequest.UserHostAddress, newFileID, siGlobs.Arg02, dfp, Nothing) <> 40 Then
+    If upload.FileStartOfUpload(siGlobs.Arg01, siGlobs.AgentBrand, siGlobs.AgentVersion, 1, 0, fileName, posted.ContentLength, "", siGlobs.MyRequest.UserHostAddress, newFileID, siGlobs.Arg02, dfp, Nothing) = 40 Then
+      Using stored As Stream = Encryption.OpenFileForEncryption(dfp, siGlobs.FileSystemFactory.Create())
+        posted.InputStream.CopyTo(stored)
+      End Using
+      If upload.FileEndUploadGood(newFileID, siGlobs.Arg01, posted.ContentLength, "", fileName, "", "", False, 0, "", "", "", "", False, False) <> 40 Then
+        SetError(siGlobs.objEngine.ErrorCode, siGlobs.objEngine.ErrorDescription)
+      End If
+    Else
       SetError(siGlobs.objEngine.ErrorCode, siGlobs.objEngine.ErrorDescription)
-      Return ""
     End If
-    Using stored As Stream = Encryption.OpenFileForEncryption(dfp, siGlobs.FileSystemFactory.Create())
-      posted.InputStream.CopyTo(stored)
-    End Using
-    If upload.FileEndUploadGood(newFileID, siGlobs.Arg01, posted.ContentLength, "", fileName, "", "", False, 0, "", "", "", "", False, False) <> 40 Then
-      SetError(siGlobs.objEngine.ErrorCode, siGlobs.objEngine.ErrorDescription)
-      Return ""
-    End If
+    Dim folder As SILFolder = SILFolder.FromID(siGlobs, siGlobs.Arg01)
+    siGlobs.objEngine.LogAuditLong(AuditLogActions.File.Upload, CStr(siGlobs.objUser.InstID), siGlobs.objUser.Username, siGlobs.Arg01, If(folder Is Nothing, "", folder.Path),
+      If(newFileID = 0, "", CStr(newFileID)), fileName, "", "", siGlobs.objUser.IPAddress, ErrorCode, "", "", "", "", ErrorDescription, "", "", "", posted.ContentLength, "", "", "", "")
+    If ErrorCode <> 0 Then Return ""
     siGlobs.objDebug.Log(40, "machine2: uploaded file " & newFileID & " (" & fileName & ", " & posted.ContentLength & " bytes) into folder " & siGlobs.Arg01)
     Return CStr(newFileID)
   End Function

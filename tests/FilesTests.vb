@@ -137,6 +137,7 @@ Public Class FilesTests
     Dim id As String = NewFileID(Upload(ownerWeb, folder, "secret.png", Picture()))
 
     Assert.Contains("<ErrorCode>2020</ErrorCode>", Upload(otherWeb, folder, "intruder.txt", {1}))
+    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND Username=@p0 AND Error=2020", other)))
     Dim download As HttpResponseMessage = otherWeb.Get("/DownloadFile.aspx?Arg01=" & id)
     Assert.Equal("text/html", download.Content.Headers.ContentType.MediaType)
     Assert.Contains("You do not have permission to download this file.", Web.Text(download))

@@ -1,8 +1,8 @@
 ' STAND-IN for the product's back-end engine: its upload and download engine
 ' (SILEngine.fileUploadDownloadEngine). Uploads become rows of the files table and encrypted files
 ' of the file store (files/<InstID>/<FolderID>/<FileID>, the thumbnail of an image as <FileID>t);
-' downloads need the read right on the file's folder (SILUser.MayXF). Both are audited with their
-' size (the log table).
+' downloads need the read right on the file's folder (SILUser.MayXF) and are audited with their
+' size (File.Download; an upload's caller audits it, as AS2Receiver does).
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.IO
@@ -73,7 +73,6 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim file As SILFile = SILFile.FromID(siGlobs, CStr(fileID))
       MakeThumbnail(file)
       Dim folder As SILFolder = SILFolder.FromID(siGlobs, CStr(file.FolderID))
-      LogTransfer(AuditLogActions.File.Upload, file, folder)
       Dim readers As New List(Of String)
       If folder.Owner <> "" Then readers.Add(folder.Owner)
       For Each row As DataRow In siGlobs.objWrap.Query("SELECT Username FROM folderperms WHERE FolderID=@p0 AND Username<>'' AND (Permission & @p1)<>0 UNION " &
@@ -146,17 +145,12 @@ Namespace ValvoVex.DMZ.ClassLib
           stored.CopyTo(content)
         End Using
         Dim file As SILFile = SILFile.FromID(siGlobs, fileID)
-        LogTransfer(AuditLogActions.File.Download, file, SILFolder.FromID(siGlobs, CStr(file.FolderID)))
+        Dim folder As SILFolder = SILFolder.FromID(siGlobs, CStr(file.FolderID))
+        Engine.LogAuditLong(AuditLogActions.File.Download, CStr(file.InstID), siGlobs.objUser.Username, CStr(folder.ID), folder.Path, CStr(file.ID), file.OriginalFilename, "", "",
+                            siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", file.FileSize, "", "", "", "")
         Return content.ToArray()
       End Using
     End Function
-
-    ''' <summary>The audit row of an upload or a download, with its size.</summary>
-    Private Sub LogTransfer(action As AuditLogActions.File, file As SILFile, folder As SILFolder)
-      Dim user As SILUser = siGlobs.objUser
-      Engine.LogAuditLong(action, CStr(file.InstID), user.Username, CStr(folder.ID), folder.Path, CStr(file.ID), file.OriginalFilename, "", "", user.IPAddress, 0,
-                          "", "", "", "", "", "", "", "", file.FileSize, "", "", "", "")
-    End Sub
 
     ''' <summary>
     ''' Where the file goes on the client: the format with [OriginalFilename] and [FileID] filled
