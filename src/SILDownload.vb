@@ -5,6 +5,7 @@ Imports ValvoVex.DMZ.ClassLib
 ''' DownloadFile.aspx: the file Arg01 names, for the signed-on user. Arg02 names the download
 ''' (default: the file's own name; "noattach" sends it inline), Arg03 is the MIME field
 ''' (application/ValvoVex-Arg03). A refusal writes its own page and leaves ContainerName empty.
+''' Transaction guestattachment: a guest's download of an attachment of his package.
 ''' </summary>
 Public Class SILDownload
   Private siGlobs As SILGlobals
@@ -23,7 +24,20 @@ Public Class SILDownload
     siGlobs.objDebug.Log(50, "---------------------- DownloadFile.aspx starting ------------------------")
     siGlobs.GetIncomingVariables(False)
 
-    If Not SILFilesPage.SignOnFromSession(siGlobs) Then
+    Dim GuestInstID As String = "", GuestAccessCode As String = ""
+    If siGlobs.Transaction = "guestattachment" Then
+      ' A guest's download of an attachment (Arg01) of the package his session was opened for.
+      If siGlobs.objUser.LookupActiveSession(siGlobs.objSession.GetValue("MyUsername"), siGlobs.objSession.SessionId, GuestInstID, GuestAccessCode) <> "Guest" Then
+        ErrorCode = 2050
+        ErrorDescription = siGlobs.objI11N.GetMsg(42001)
+      ElseIf siGlobs.objEngine.msgEngine.MsgReadAttachmentForGuest(GuestAccessCode, siGlobs.Arg01, ContainerName, FileContentsBuffer) Then
+        ContainerName = siGlobs.objUtility.CRLFClean(ContainerName, True)
+        parmResponse.ContentEncoding = Text.Encoding.GetEncoding("iso-8859-1")
+      Else
+        ErrorCode = siGlobs.objEngine.ErrorCode
+        ErrorDescription = siGlobs.objEngine.ErrorDescription
+      End If
+    ElseIf Not SILFilesPage.SignOnFromSession(siGlobs) Then
       ErrorCode = 2050
       ErrorDescription = siGlobs.objI11N.GetMsg(42001)
     ElseIf siGlobs.objEngine.fileEngine.FileReadRaw(siGlobs.Arg01, siGlobs.AgentBrand, siGlobs.AgentVersion, parmRequest.UserHostAddress, RawContents, False, Nothing, FileContentsBuffer, True, -1) Then

@@ -42,6 +42,27 @@ Public Class GuestTests
   End Sub
 
   <Fact>
+  Public Sub GuestDownloadsTheAttachmentOfHisPackageOnly()
+    Dim code As String = MakePackage("pw1")
+    Dim other As String = MakePackage("pw1")
+    Dim web As New Web()
+    Dim ids As New List(Of Long)
+    For Each c As String In {code, other}
+      Web.Sql("INSERT INTO attachments (PkgID, OriginalFilename, FileSize) SELECT PkgID, 'report.bin', 5 FROM guestfileaccess WHERE AccessCode=@p0", c)
+      ids.Add(CLng(Web.Sql("SELECT MAX(ID) FROM attachments")))
+      Dim folder As String = IO.Path.Combine(Web.Root, "src", "App_Data", "data", "attachments")
+      IO.Directory.CreateDirectory(folder)
+      IO.File.WriteAllBytes(IO.Path.Combine(folder, CStr(ids.Last())), New Byte() {1, 0, 255, 65, 10})
+    Next
+    Assert.Contains("<a href=""DownloadFile.aspx?Transaction=guestattachment&amp;Arg01=" & ids(0) & """>report.bin</a>", Open(web, code, "pw1"))
+    Dim response As Net.Http.HttpResponseMessage = web.Get("/DownloadFile.aspx?Transaction=guestattachment&Arg01=" & ids(0))
+    Assert.Equal(New Byte() {1, 0, 255, 65, 10}, response.Content.ReadAsByteArrayAsync().Result)
+    Assert.Equal("report.bin", response.Content.Headers.ContentDisposition.FileName.Trim(""""c))
+    Assert.Contains("The attachment could not be found.", Web.Text(web.Get("/DownloadFile.aspx?Transaction=guestattachment&Arg01=" & ids(1))))
+    Assert.Contains("You are not signed on.", Web.Text(New Web().Get("/DownloadFile.aspx?Transaction=guestattachment&Arg01=" & ids(0))))
+  End Sub
+
+  <Fact>
   Public Sub WrongPasswordOrUnknownCodeIsRefusedAndAudited()
     Dim code As String = MakePackage("pw1")
     Dim body As String = Open(New Web(), code, "nope")

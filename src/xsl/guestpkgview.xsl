@@ -12,7 +12,7 @@
         <xsl:if test="Attachments/Attachment">
           <ul id="attachments">
             <xsl:for-each select="Attachments/Attachment">
-              <li><a href="guestaccess.aspx?Arg12=attachment&amp;Arg03={ID}"><xsl:value-of select="Name" /></a> (<xsl:value-of select="Size" /> bytes)</li>
+              <li><a href="DownloadFile.aspx?Transaction=guestattachment&amp;Arg01={ID}"><xsl:value-of select="Name" /></a> (<xsl:value-of select="Size" /> bytes)</li>
             </xsl:for-each>
           </ul>
         </xsl:if>

@@ -165,6 +165,23 @@ Namespace ValvoVex.DMZ.ClassLib
       Next
     End Sub
 
+    ''' <summary>
+    ''' The name and content (a string of bytes, one character a byte) of an attachment of the
+    ''' package the access code opens; False with an error for any other attachment.
+    ''' </summary>
+    Public Function MsgReadAttachmentForGuest(accessCode As String, attachID As String, ByRef name As String, ByRef contents As String) As Boolean
+      m_engine.ClearError()
+      Dim rows As DataTable = Wrap.Query("SELECT a.ID, a.OriginalFilename FROM attachments a JOIN guestfileaccess g ON g.PkgID=a.PkgID WHERE a.PkgID<>0 AND g.AccessCode=@p0 AND a.ID=@p1", If(accessCode, ""), CInt(Val(attachID)))
+      Dim file As String = Path.Combine(AttachmentFolder, CStr(CInt(Val(attachID))))
+      If rows.Rows.Count = 0 OrElse Not IO.File.Exists(file) Then
+        m_engine.SetError(4404, siGlobs.objI11N.GetMsg(29012))
+        Return False
+      End If
+      name = CStr(rows.Rows(0)("OriginalFilename"))
+      contents = Text.Encoding.GetEncoding("iso-8859-1").GetString(IO.File.ReadAllBytes(file))
+      Return True
+    End Function
+
     ''' <summary>The package as an XML document (&lt;Message&gt; with sender, subject, body); Nothing for an unknown package.</summary>
     Public Function MsgGetDoc(pkgID As String, withRecipients As Boolean) As XmlDocument
       Dim pkg As SILDictionary(Of String, String) = PackageRow(pkgID)
