@@ -76,6 +76,19 @@ Public Class GuestTests
   End Sub
 
   <Fact>
+  Public Sub SignOnPageHandsTheGuestOverAndBack()
+    Dim code As String = MakePackage("pw1")
+    Dim web As New Web()
+    Dim response As Net.Http.HttpResponseMessage = web.Post("/guestaccess.aspx", "Transaction", "msgpassword", "FromSignon", "1", "Arg02", code, "Arg06", code, "Arg01", "nope")
+    Assert.Equal("/human.aspx?OrgID=1&Language=&Arg06=" & code, response.Headers.Location.ToString())
+    Dim form As String = Web.Text(web.Get(response.Headers.Location.ToString()))
+    Assert.Contains("<input type=""hidden"" name=""Arg02"" value=""" & code & """>", form)
+    Assert.Contains("Subject " & code, Web.Text(web.Post("/guestaccess.aspx", "Transaction", "msgpassword", "FromSignon", "1", "Arg02", code, "Arg06", code, "Arg01", "pw1")))
+    ' Without an access code the page sends the visitor to the sign-on page.
+    Assert.Equal("/human.aspx?OrgID=1&Language=", New Web().Get("/guestaccess.aspx").Headers.Location.ToString())
+  End Sub
+
+  <Fact>
   Public Sub GuestRepliesToTheSender()
     Dim code As String = MakePackage("pw1")
     Dim web As New Web()

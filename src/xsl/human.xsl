@@ -19,6 +19,7 @@
               <input type="hidden" name="FromSignon" value="1" />
               <input type="hidden" name="OrgID" value="{OrgID}" />
               <input type="hidden" name="Arg02" value="{Arg06}" />
+              <input type="hidden" name="Arg06" value="{Arg06}" />
               <input type="hidden" name="Arg12" value="{Arg12}" />
               <input type="hidden" name="LoginName" value="{LoginName}" />
               <p>Password for <xsl:value-of select="LoginName" />: <input type="password" name="Arg01" /></p>
