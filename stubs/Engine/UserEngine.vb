@@ -314,7 +314,9 @@ Namespace ValvoVex.DMZ.ClassLib
         Return
       End If
       Dim address As String = If(String.IsNullOrEmpty(email), CStr(user("Email")), email)
-      siGlobs.objDebug.Log(20, "UserSendImmediateWelcomeMessage: welcome message for " & CStr(user("LoginName")) & " to " & address & If(String.IsNullOrEmpty(lang), "", " (" & lang & ")"))
+      Wrap.Execute("INSERT INTO notifications (PkgID, Email, Subject, Body) VALUES (0, @p0, @p1, @p2)", address, "Welcome",
+                   "Your account " & CStr(user("LoginName")) & " is ready." & If(String.IsNullOrEmpty(password), "", " Your password is " & password & ".") &
+                   If(String.IsNullOrEmpty(lang), "", " (" & lang & ")"))
     End Sub
 
 #End Region
