@@ -305,7 +305,7 @@ Public Class SILGraph
         g = Nothing
 
         GI.Save(MemStream, System.Drawing.Imaging.ImageFormat.Gif)
-        Return MemStream.GetBuffer()
+        Return MemStream.ToArray()
     End Function
 
 #End Region
@@ -491,7 +491,7 @@ Public Class SILGraph
         g = Nothing
 
         GI.Save(MemStream, System.Drawing.Imaging.ImageFormat.Gif)
-        Return MemStream.GetBuffer()
+        Return MemStream.ToArray()
     End Function
 
 #End Region
@@ -545,7 +545,7 @@ Public Class SILGraph
         g = Nothing
 
         GI.Save(MemStream, System.Drawing.Imaging.ImageFormat.Gif)
-        Return MemStream.GetBuffer()
+        Return MemStream.ToArray()
     End Function
 #End Region
 
@@ -596,7 +596,7 @@ Public Class SILGraph
         g.DrawString("ValvoVex Transfer Graph Viewer", fnt, Brushes.Green, 2, 2)
 
         GI.Save(MemStream, System.Drawing.Imaging.ImageFormat.Gif)
-        Return MemStream.GetBuffer()
+        Return MemStream.ToArray()
     End Function
 #End Region
 

@@ -26,7 +26,8 @@ Public Class ViewGraph
         If siV.HeaderContentDisposition <> "" Then Response.AddHeader("Content-Disposition", siV.HeaderContentDisposition)
 
         ' "stream it straight"-ish:
-        Response.BinaryWrite(siV.MemStream.GetBuffer())
+        ' (Mono's response stream refuses an empty buffer, so an empty stream writes nothing.)
+        If siV.MemStream.Length > 0 Then Response.BinaryWrite(siV.MemStream.ToArray())
 
     End Sub
 

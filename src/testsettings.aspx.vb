@@ -330,7 +330,7 @@ Public Class SILTestSettings
             retVal = retVal & "Be sure to save your authentication source settings if you have not already." & vbNewLine & vbNewLine
             retVal = retVal & "Diagnostic messages" & vbNewLine
             retVal = retVal & "-------------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            retVal = retVal & ldapClient.DiagnosticMessages
         Catch ex As Exception
             retVal = "Test Failed: " & ldapClient.ErrorMessage & vbNewLine & vbNewLine
             retVal = retVal & "Exception message" & vbNewLine
@@ -338,10 +338,10 @@ Public Class SILTestSettings
             retVal = retVal & ex.Message & vbNewLine & vbNewLine
             retVal = retVal & "Errors reported" & vbNewLine
             retVal = retVal & "---------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.ErrorMessages, True) & vbNewLine & vbNewLine
+            retVal = retVal & ldapClient.ErrorMessages & vbNewLine & vbNewLine
             retVal = retVal & "Diagnostic messages" & vbNewLine
             retVal = retVal & "-------------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            retVal = retVal & ldapClient.DiagnosticMessages
         End Try
 
         siGlobs.objDebug.Log(40, retVal)
@@ -376,14 +376,14 @@ Public Class SILTestSettings
                 'We found a user. This means we have a username, but that username
                 'may need to be mapped to a login string to send to the external
                 'mail system. Try to do that now.
-                logString = siGlobs.objUtility.XHTMLClean(siGlobs.objUtility.ProcessMacros(ldapUserLoginTemplate, siltable, SILUtility.ProcessMacros_UseMask.USEMASK_fALL, False), True)
+                logString = siGlobs.objUtility.ProcessMacros(ldapUserLoginTemplate, siltable, SILUtility.ProcessMacros_UseMask.USEMASK_fALL, False)
 
                 ' An empty result means the template produced nothing for the found user.
                 If logString <> "" Then
                     retVal = "Test Successful" & vbNewLine & vbNewLine
                     ' The username is recovered by running "[field]" through ProcessMacros with
                     ' the literal mask.
-                    retVal = retVal & "Found username '" & siGlobs.objUtility.XHTMLClean(siGlobs.objUtility.ProcessMacros("[" & ldapUsernameField & "]", siltable, SILUtility.ProcessMacros_UseMask.USEMASK_fLITERAL, False), True) & "'" & vbNewLine
+                    retVal = retVal & "Found username '" & siGlobs.objUtility.ProcessMacros("[" & ldapUsernameField & "]", siltable, SILUtility.ProcessMacros_UseMask.USEMASK_fLITERAL, False) & "'" & vbNewLine
                     retVal = retVal & "Derived login string '" & logString & "'" & vbNewLine & vbNewLine
                     retVal = retVal & "Be sure to save your authentication source settings if you have not already." & vbNewLine & vbNewLine
                 Else
@@ -395,7 +395,7 @@ Public Class SILTestSettings
 
             retVal = retVal & "Diagnostic messages" & vbNewLine
             retVal = retVal & "-------------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            retVal = retVal & ldapClient.DiagnosticMessages
         Catch ex As Exception
             ' This appends, so any text built in the Try before the failure stays in front of the
             ' failure report.
@@ -405,10 +405,10 @@ Public Class SILTestSettings
             retVal = retVal & ex.Message & vbNewLine & vbNewLine
             retVal = retVal & "Errors reported" & vbNewLine
             retVal = retVal & "---------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.ErrorMessages, True) & vbNewLine & vbNewLine
+            retVal = retVal & ldapClient.ErrorMessages & vbNewLine & vbNewLine
             retVal = retVal & "Diagnostic messages" & vbNewLine
             retVal = retVal & "-------------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            retVal = retVal & ldapClient.DiagnosticMessages
         End Try
 
         siGlobs.objDebug.Log(40, retVal)
@@ -430,11 +430,11 @@ Public Class SILTestSettings
                 retVal = "Connection successful, but unable to authenticate user" & vbNewLine & vbNewLine
                 retVal = retVal & "Errors reported" & vbNewLine
                 retVal = retVal & "---------------" & vbNewLine
-                retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.ErrorMessages, True) & vbNewLine & vbNewLine
+                retVal = retVal & ldapClient.ErrorMessages & vbNewLine & vbNewLine
             End If
             retVal = retVal & "Diagnostic messages" & vbNewLine
             retVal = retVal & "-------------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            retVal = retVal & ldapClient.DiagnosticMessages
         Catch ex As Exception
             retVal = "Test Failed: " & ldapClient.ErrorMessage & vbNewLine & vbNewLine
             retVal = retVal & "Exception message" & vbNewLine
@@ -442,10 +442,10 @@ Public Class SILTestSettings
             retVal = retVal & ex.Message & vbNewLine & vbNewLine
             retVal = retVal & "Errors reported" & vbNewLine
             retVal = retVal & "---------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.ErrorMessages, True) & vbNewLine & vbNewLine
+            retVal = retVal & ldapClient.ErrorMessages & vbNewLine & vbNewLine
             retVal = retVal & "Diagnostic messages" & vbNewLine
             retVal = retVal & "-------------------" & vbNewLine
-            retVal = retVal & siGlobs.objUtility.XHTMLClean(ldapClient.DiagnosticMessages, True)
+            retVal = retVal & ldapClient.DiagnosticMessages
         End Try
 
         siGlobs.objDebug.Log(40, retVal)

@@ -138,8 +138,8 @@ Public Class GuestTests
     Open(web, code, "pw1")
     Dim sessions As String = "SELECT COUNT(*) FROM usersessions WHERE AccessCode=@p0"
     Assert.Equal(1L, CLng(Web.Sql(sessions, code)))
-    Dim response As Net.Http.HttpResponseMessage = web.Get("/guestaccess.aspx?Transaction=signoff")
-    Assert.Equal(Net.HttpStatusCode.Found, response.StatusCode)
+    Dim response As System.Net.Http.HttpResponseMessage = web.Get("/guestaccess.aspx?Transaction=signoff")
+    Assert.Equal(System.Net.HttpStatusCode.Found, response.StatusCode)
     Assert.Contains("OrgID=1", response.Headers.Location.ToString())
     Assert.Equal(0L, CLng(Web.Sql(sessions, code)))
     Dim body As String = Web.Text(web.Get("/guestaccess.aspx?Arg06=" & code))

@@ -36,7 +36,9 @@ CREATE TABLE institutions (
   DefaultSSHCertRequired TINYINT NOT NULL DEFAULT 0,
   SchemeID INT NOT NULL DEFAULT 1,
   LangsOrgAllowed VARCHAR(255) NOT NULL DEFAULT 'en',
-  FormResponsePath VARCHAR(1024) NOT NULL DEFAULT ''
+  FormResponsePath VARCHAR(1024) NOT NULL DEFAULT '',
+  -- The key of the organisation's encrypted fields (SILUtility.DBFieldDecryptByOrg).
+  DBFieldKey VARCHAR(64) NOT NULL DEFAULT (SHA2(UUID(), 256))
 );
 
 CREATE TABLE users (
@@ -360,7 +362,29 @@ CREATE TABLE authsources (
   LDAPClientCertField VARCHAR(255) NOT NULL DEFAULT '',
   LDAPClientCertMatching_CertValue INT NOT NULL DEFAULT 0,
   LDAPClientCertMatching_LDAPField VARCHAR(255) NOT NULL DEFAULT '',
-  SSOClientCertSubjectMustMatchLDAPCert TINYINT NOT NULL DEFAULT 0
+  SSOClientCertSubjectMustMatchLDAPCert TINYINT NOT NULL DEFAULT 0,
+  PrimarySecret VARCHAR(255) NOT NULL DEFAULT '',
+  BackupSecret VARCHAR(255) NOT NULL DEFAULT ''
+);
+
+-- An organisation's reports over the audit log (reportEngine stand-in): output format csv, xml,
+-- html or xhtml, the actions listed ('' = all) and the days back (0 = all).
+CREATE TABLE reports (
+  ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  Name VARCHAR(255) NOT NULL DEFAULT '',
+  Format VARCHAR(10) NOT NULL DEFAULT 'csv',
+  Actions VARCHAR(1024) NOT NULL DEFAULT '',
+  Days INT NOT NULL DEFAULT 0
+);
+
+-- An organisation's certificates by hash ID (base64, PKCS#12 where the key is kept): CertType 10
+-- SAML service-provider signing, 11 service-provider encryption.
+CREATE TABLE instcerts (
+  HashID VARCHAR(64) NOT NULL PRIMARY KEY,
+  InstID INT NOT NULL DEFAULT 0,
+  CertType INT NOT NULL DEFAULT 0,
+  CertData MEDIUMTEXT NOT NULL
 );
 
 -- SAML single sign-on of an organisation: our service provider (EntityType 0) and the identity

@@ -11,4 +11,14 @@
       </body>
     </html>
   </xsl:template>
+  <!-- ViewGraph.aspx's error: the user's identity and the message. -->
+  <xsl:template match="/Worksheet">
+    <html>
+      <head><title>Error</title></head>
+      <body>
+        <h1>Error</h1>
+        <p id="message"><xsl:value-of select="Message" /></p>
+      </body>
+    </html>
+  </xsl:template>
 </xsl:stylesheet>

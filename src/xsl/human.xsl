@@ -7,6 +7,7 @@
       <head>
         <title><xsl:value-of select="Identity/InstName" /></title>
         <xsl:if test="Identity/StylesheetFile != ''"><link rel="stylesheet" href="{Identity/StylesheetFile}" /></xsl:if>
+        <xsl:if test="Identity/CsrfToken != ''"><meta name="csrftoken" content="{Identity/CsrfToken}" /></xsl:if>
       </head>
       <body>
         <h1><xsl:value-of select="Identity/InstName" /></h1>
