@@ -132,7 +132,7 @@ Public Class SamlTests
   End Function
 
   Private Shared Function Follow(web As Web, response As HttpResponseMessage) As String
-    Assert.Equal(Net.HttpStatusCode.Found, response.StatusCode)
+    Assert.Equal(System.Net.HttpStatusCode.Found, response.StatusCode)
     Return Web.Text(web.Get(response.Headers.Location.PathAndQuery))
   End Function
 
