@@ -20,7 +20,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' <summary>The host name the address resolves back to, or Nothing.</summary>
     Public Function ReverseIPLookup(ip As String) As String
       Try
-        Return Net.Dns.GetHostEntry(Net.IPAddress.Parse(ip)).HostName
+        Return System.Net.Dns.GetHostEntry(System.Net.IPAddress.Parse(ip)).HostName
       Catch ex As Exception
         Return Nothing
       End Try

@@ -85,9 +85,9 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function isIPincluded(ip As String, rule As String) As Boolean
       If String.IsNullOrEmpty(ip) OrElse String.IsNullOrEmpty(rule) Then Return False
       If rule.Contains("/") Then
-        Dim network As Net.IPAddress = Nothing, address As Net.IPAddress = Nothing, bits As Integer
+        Dim network As System.Net.IPAddress = Nothing, address As System.Net.IPAddress = Nothing, bits As Integer
         Dim parts As String() = rule.Split("/"c)
-        If Not (Net.IPAddress.TryParse(parts(0), network) AndAlso Net.IPAddress.TryParse(ip, address) AndAlso Integer.TryParse(parts(1), bits)) Then Return False
+        If Not (System.Net.IPAddress.TryParse(parts(0), network) AndAlso System.Net.IPAddress.TryParse(ip, address) AndAlso Integer.TryParse(parts(1), bits)) Then Return False
         Dim a As Byte() = address.GetAddressBytes(), n As Byte() = network.GetAddressBytes()
         If a.Length <> n.Length Then Return False
         For i As Integer = 0 To a.Length - 1
