@@ -50,9 +50,9 @@ Public Class AjaxTests
   Public Sub CspReportIsLoggedAndAnsweredWithNothing()
     Dim web As New Web()
     Dim marker As String = Guid.NewGuid().ToString("N")
-    Dim post As Func(Of String, Net.Http.HttpResponseMessage) = Function(body) web.Client.PostAsync(Web.BaseUrl & "/ajax.aspx/csp-report", New Net.Http.StringContent(body, Text.Encoding.UTF8, "application/csp-report")).Result
-    Dim response As Net.Http.HttpResponseMessage = post("{""csp-report"":{""blocked-uri"":""https://" & marker & "/x.js""}}")
-    Assert.Equal(Net.HttpStatusCode.OK, response.StatusCode)
+    Dim post As Func(Of String, System.Net.Http.HttpResponseMessage) = Function(body) web.Client.PostAsync(Web.BaseUrl & "/ajax.aspx/csp-report", New System.Net.Http.StringContent(body, Text.Encoding.UTF8, "application/csp-report")).Result
+    Dim response As System.Net.Http.HttpResponseMessage = post("{""csp-report"":{""blocked-uri"":""https://" & marker & "/x.js""}}")
+    Assert.Equal(System.Net.HttpStatusCode.OK, response.StatusCode)
     Assert.Equal("", Web.Text(response))
     Assert.Equal("", Web.Text(post("{not json " & marker)))
     Dim log As String = File.ReadAllText(Path.Combine(Web.Root, "src", "App_Data", "data", "logs", "debug.log"))
