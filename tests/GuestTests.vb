@@ -55,7 +55,7 @@ Public Class GuestTests
       IO.File.WriteAllBytes(IO.Path.Combine(folder, CStr(ids.Last())), New Byte() {1, 0, 255, 65, 10})
     Next
     Assert.Contains("<a href=""DownloadFile.aspx?Transaction=guestattachment&amp;Arg01=" & ids(0) & """>report.bin</a>", Open(web, code, "pw1"))
-    Dim response As Net.Http.HttpResponseMessage = web.Get("/DownloadFile.aspx?Transaction=guestattachment&Arg01=" & ids(0))
+    Dim response As System.Net.Http.HttpResponseMessage = web.Get("/DownloadFile.aspx?Transaction=guestattachment&Arg01=" & ids(0))
     Assert.Equal(New Byte() {1, 0, 255, 65, 10}, response.Content.ReadAsByteArrayAsync().Result)
     Assert.Equal("report.bin", response.Content.Headers.ContentDisposition.FileName.Trim(""""c))
     Assert.Contains("The attachment could not be found.", Web.Text(web.Get("/DownloadFile.aspx?Transaction=guestattachment&Arg01=" & ids(1))))
