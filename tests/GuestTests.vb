@@ -79,7 +79,7 @@ Public Class GuestTests
   Public Sub SignOnPageHandsTheGuestOverAndBack()
     Dim code As String = MakePackage("pw1")
     Dim web As New Web()
-    Dim response As Net.Http.HttpResponseMessage = web.Post("/guestaccess.aspx", "Transaction", "msgpassword", "FromSignon", "1", "Arg02", code, "Arg06", code, "Arg01", "nope")
+    Dim response As System.Net.Http.HttpResponseMessage = web.Post("/guestaccess.aspx", "Transaction", "msgpassword", "FromSignon", "1", "Arg02", code, "Arg06", code, "Arg01", "nope")
     Assert.Equal("/human.aspx?OrgID=1&Language=&Arg06=" & code, response.Headers.Location.ToString())
     Dim form As String = Web.Text(web.Get(response.Headers.Location.ToString()))
     Assert.Contains("<input type=""hidden"" name=""Arg02"" value=""" & code & """>", form)
