@@ -27,11 +27,12 @@ Namespace ValvoVex.DMZ.ClassLib
       Return True
     End Function
 
-    ''' <summary>The folder with this ID, or Nothing.</summary>
+    ''' <summary>The folder with this ID (and path hash, when one is given), or Nothing.</summary>
     Public Shared Function FromID(globs As SILGlobals, folderID As String, Optional pathHash As String = "", Optional unused As Integer = -1) As SILFolder
       If Not IsNumeric(folderID) Then Return Nothing
       Dim folder As New SILFolder()
       If Not folder.RepopGivenFolder(globs.objWrap, CInt(folderID)) Then Return Nothing
+      If Not String.IsNullOrEmpty(pathHash) AndAlso pathHash <> folder.PathHash Then Return Nothing
       Return folder
     End Function
 

@@ -160,6 +160,8 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function FolderAdd(name As String, unused1 As Object, folderType As Object, unused2 As Object, owner As String, notes As String, b1 As Boolean,
                               parent As Object, b2 As Boolean, b3 As Boolean, b4 As Boolean, inheritMode As Object, b5 As Boolean) As String
       Dim parentFolder As SILFolder = If(TypeOf parent Is SILFolder, CType(parent, SILFolder), If(IsNumeric(parent) AndAlso CLng(parent) > 0, FolderByID(parent), Nothing))
+      ' A top folder is added for an administrator, or for the anonymous poster of a web form or AS2 message.
+      If parentFolder Is Nothing AndAlso Not siGlobs.objUser.IsAnonymous() AndAlso Not IsOrgAdmin(siGlobs) Then Return CStr(CInt(Fail(siGlobs, 2020, "Only an administrator may add a top folder.")))
       Return CStr(AddFolder(parentFolder, name, CInt(Val(folderType)), owner, CInt(Val(inheritMode)), 0))
     End Function
 
