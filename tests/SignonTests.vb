@@ -1,3 +1,5 @@
+Imports System.Diagnostics
+Imports System.Security.Cryptography.X509Certificates
 Imports Xunit
 
 Public Class SignonTests
@@ -62,6 +64,34 @@ Public Class SignonTests
     Dim body As String = SignOn(New Web(), bound, "right")
     Assert.Contains("is not allowed for this account.", body)
     Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Username=@p0 AND Error=2977", bound)))
+  End Sub
+
+  Private Shared Function Run(exe As String, args As String) As String
+    Dim psi As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+    Using p As Process = Process.Start(psi)
+      Dim output As String = p.StandardOutput.ReadToEnd()
+      p.WaitForExit()
+      Return output
+    End Using
+  End Function
+
+  <Fact>
+  Public Sub ARegisteredClientCertificateSignsOnThroughCertToUserAndHumancc()
+    Dim name As String = MakeUser("not used")
+    Dim dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), name)).FullName
+    Dim ca As String = IO.Path.Combine(Web.Root, ".run", "tls", "client-ca")
+    Run("openssl", $"req -newkey rsa:2048 -nodes -subj /CN={name} -keyout {dir}/c.key -out {dir}/c.csr")
+    Run("openssl", $"x509 -req -in {dir}/c.csr -CA {ca}.pem -CAkey {ca}.key -set_serial {DateTime.Now.Ticks} -days 1 -out {dir}/c.pem")
+    Dim hash As String = New X509Certificate2($"{dir}/c.pem").GetCertHashString()
+    Web.Sql("UPDATE institutions SET AllowUsernameFromClientCert=1 WHERE ID=1")
+    Web.Sql("INSERT INTO certinfo (ID, Username, InstID, CertType, DataType, CertData) VALUES (@p0, @p1, 1, '1', '1', @p2)", name, "1-" & name, hash)
+    Dim https As String = "https://127.0.0.1:" & (New Uri(Web.BaseUrl).Port + 2000)
+    Dim curl As String = $"-sk -L --cert {dir}/c.pem --key {dir}/c.key"
+    ' certtouser.aspx finds the user by the certificate's hash and hands over to humancc.aspx, which signs on.
+    Assert.Contains("<span id=""loginname"">" & name & "</span>", Run("curl", $"{curl} -c {dir}/jar1 -b {dir}/jar1 {https}/certtouser.aspx"))
+    ' A sign-on on humancc.aspx needs no password with the certificate, and fails without it.
+    Assert.Contains("<span id=""loginname"">" & name & "</span>", Run("curl", $"{curl} -d Transaction=signon&LoginName={name} {https}/humancc.aspx"))
+    Assert.Contains("Invalid username or password.", Run("curl", $"-sk -d Transaction=signon&LoginName={name} {https}/humancc.aspx"))
   End Sub
 
 End Class
