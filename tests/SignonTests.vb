@@ -66,6 +66,17 @@ Public Class SignonTests
     Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Username=@p0 AND Error=2977", bound)))
   End Sub
 
+  <Fact>
+  Public Sub AStatusLeftInTheSessionByARedirectIsShownOnce()
+    ' A SAML response that is no response: the handler keeps a warning in the session and redirects here.
+    Dim web As New Web()
+    Dim redirect As Net.Http.HttpResponseMessage = web.Post("/1/saml-sso-post.ashx", "SAMLResponse", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("<x/>")))
+    Assert.Contains("/human.aspx?", redirect.Headers.Location.ToString())
+    Dim body As String = Web.Text(web.Client.GetAsync(redirect.Headers.Location).Result)
+    Assert.Contains("<div class=""status statusWarning"">", body)
+    Assert.DoesNotContain("<div class=""status", Web.Text(web.Get("/human.aspx")))
+  End Sub
+
   Private Shared Function Run(exe As String, args As String) As String
     Dim psi As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
     Using p As Process = Process.Start(psi)
