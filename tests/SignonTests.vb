@@ -70,7 +70,7 @@ Public Class SignonTests
   Public Sub AStatusLeftInTheSessionByARedirectIsShownOnce()
     ' A SAML response that is no response: the handler keeps a warning in the session and redirects here.
     Dim web As New Web()
-    Dim redirect As Net.Http.HttpResponseMessage = web.Post("/1/saml-sso-post.ashx", "SAMLResponse", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("<x/>")))
+    Dim redirect As System.Net.Http.HttpResponseMessage = web.Post("/1/saml-sso-post.ashx", "SAMLResponse", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("<x/>")))
     Assert.Contains("/human.aspx?", redirect.Headers.Location.ToString())
     Dim body As String = Web.Text(web.Client.GetAsync(redirect.Headers.Location).Result)
     Assert.Contains("<div class=""status statusWarning"">", body)
