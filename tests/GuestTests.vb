@@ -96,7 +96,7 @@ Public Class GuestTests
     Dim form As String = Web.Text(web.Get("/guestaccess.aspx?Arg12=pkgreply"))
     Assert.Contains("value=""Re: Subject " & code & """", form)
     Assert.Contains("Sam Sender (sam@example.com)", form)
-    Dim body As String = Web.Text(web.Post("/guestaccess.aspx", "Transaction", "secmsgpost", "csrftoken", Token(form), "Arg01", "Re: " & code, "Arg04", "Thanks", "Arg05", "send", "Arg08", "gus@guest.example"))
+    Dim body As String = Web.Text(web.Post("/guestaccess.aspx", "Transaction", "secmsgpost", "csrftoken", Token(form), "Arg01", "Re: " & code, "Arg04", "Thanks", "Arg05", "send", "Arg08", "boss@elsewhere.example"))
     Assert.Contains("Your package was sent.", body)
     Dim pkgID As Object = Web.Sql("SELECT ID FROM packages WHERE Subject=@p0", "Re: " & code)
     Assert.Equal("1-sender", CStr(Web.Sql("SELECT Username FROM recipients WHERE PkgID=@p0", pkgID)))

@@ -251,7 +251,8 @@ Namespace ValvoVex.DMZ.ClassLib
         m_engine.SetError(4401, siGlobs.objI11N.GetMsg(29009))
         Return "0"
       End If
-      If String.IsNullOrEmpty(fromEmail) Then fromEmail = pkgInfo.EmailAddr
+      ' The package goes out from the guest's own address, whatever address the form carried.
+      If pkgInfo.EmailAddr <> "" Then fromEmail = pkgInfo.EmailAddr
       Dim newID As Long = Wrap.Insert("INSERT INTO packages (InstID, Sender, SenderName, SenderEmail, Subject, Body) VALUES (@p0, '', @p1, @p1, @p2, @p3)",
         CInt(pkgInfo.InstID), fromEmail, SILUtility.XHTMLUnClean(subject), message.Value)
       For Each r As String() In recips
