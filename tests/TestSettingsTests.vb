@@ -40,6 +40,8 @@ Public Class AuthServers
       Catch ex As ArgumentException
       End Try
     Next
+    Threading.Thread.Sleep(500)
+    IO.Directory.Delete(Dir, True)
   End Sub
 End Class
 
