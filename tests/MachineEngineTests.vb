@@ -168,6 +168,7 @@ Public Class MachineEngineTests
     Assert.Equal("0", SignedOn(MakeUser(10)).objEngine.msgEngine.MsgSaveAsDraft("", "x", "", "", "", "", New CleanedMessage("", True), "", "", "", "", "0", "0", "0", "0", owner))
     Dim drafts As SILFolder = g.objEngine.folderEngine.FolderPathToFolder("Drafts", False, owner)
     Assert.True(drafts.IsMailbox AndAlso drafts.SystemType = 1)
+    Assert.False(g.objEngine.folderEngine.FolderRename(drafts, "Old", False, -1, Nothing))
     Assert.Contains("<Subject>Draft 2</Subject>", me1.MsgList(drafts.ID, "", "", owner, True, True))
 
     Dim projects As String = g.objEngine.folderEngine.FolderAddByPath("Projects", False, 2, Nothing, Nothing, True, True)

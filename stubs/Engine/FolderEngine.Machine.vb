@@ -259,6 +259,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim target As SILFolder = If(TypeOf folder Is SILFolder, CType(folder, SILFolder), FolderByID(folder))
       If target Is Nothing Then Return Fail(siGlobs, 2850, "The folder was not found.")
       If Not Allowed(target, "admin") Then Return False
+      If target.SystemType = 1 Then Return Fail(siGlobs, 2020, siGlobs.objI11N.GetMsg(60016))
       newName = If(newName, "").Trim()
       If newName = "" OrElse newName.IndexOfAny("/\".ToCharArray()) >= 0 Then Return Fail(siGlobs, 2850, "'" & newName & "' is not a folder name.")
       Dim newPath As String = target.Path.Substring(0, target.Path.LastIndexOf("/"c) + 1) & newName
