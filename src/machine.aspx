@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="ValvoVex.DMZ.WebApp.machine" %>
