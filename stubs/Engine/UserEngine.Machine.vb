@@ -35,10 +35,10 @@ Namespace ValvoVex.DMZ.ClassLib
       If Len(newPassword) < Math.Max(1, siGlobs.objUser.InstPassLength) Then Return Fail(2850, "The password must have at least " & siGlobs.objUser.InstPassLength & " characters.")
       If oldPassword <> vbNullChar Then
         Dim user As DataRow = UserRow(username)
-        If user Is Nothing OrElse HashPassword(CStr(user("Salt")), oldPassword) <> CStr(user("Password")) Then Return Fail(2025, siGlobs.objI11N.GetMsg(20006))
+        If user Is Nothing OrElse SILCrypt.HashPassword(CStr(user("Salt")), oldPassword) <> CStr(user("Password")) Then Return Fail(2025, siGlobs.objI11N.GetMsg(20006))
       End If
       Dim salt As String = Guid.NewGuid().ToString("N")
-      If Wrap.Execute("UPDATE users SET Salt=@p1, Password=@p2, MustChangePassword=0 WHERE Username=@p0", username, salt, HashPassword(salt, newPassword)) = 0 Then
+      If Wrap.Execute("UPDATE users SET Salt=@p1, Password=@p2, MustChangePassword=0 WHERE Username=@p0", username, salt, SILCrypt.HashPassword(salt, newPassword)) = 0 Then
         Return Fail(2850, siGlobs.objI11N.GetMsg(60001))
       End If
       Return True

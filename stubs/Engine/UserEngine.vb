@@ -1,9 +1,6 @@
 ' STAND-IN for the product's user sub-engine (objEngine.userEngine), which is not part of this
 ' code: users, their address books, certificates and keys, group membership and password change
 ' requests, kept in the users, addressbook, certinfo, groupmembers and passchangerequests tables.
-Imports System.Security.Cryptography
-
-
 Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class SILEngine
@@ -55,13 +52,6 @@ Namespace ValvoVex.DMZ.ClassLib
         sb.Append("</" & rowTag & ">")
       Next
       Return sb.Append("</" & listTag & ">").ToString()
-    End Function
-
-    Friend Shared Function HashPassword(salt As String, password As String) As String
-      Using sha As SHA256 = SHA256.Create()
-        Dim hash As Byte() = sha.ComputeHash(Text.Encoding.UTF8.GetBytes(salt & password))
-        Return BitConverter.ToString(hash).Replace("-", "").ToLower()
-      End Using
     End Function
 
     ''' <summary>The username of a login name in the current organisation; "" when there is none.</summary>
@@ -144,7 +134,7 @@ Namespace ValvoVex.DMZ.ClassLib
       If String.IsNullOrEmpty(password) Then password = Guid.NewGuid().ToString("N")
       Wrap.Execute("INSERT INTO users (Username, LoginName, InstID, Permission, RealName, Email, Notes, Salt, Password, Status, HomeFolderPath) " &
                    "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, 'active', @p9)",
-                   username, loginName, inst, permission, If(fullName, loginName), If(email, ""), If(notes, ""), salt, HashPassword(salt, password),
+                   username, loginName, inst, permission, If(fullName, loginName), If(email, ""), If(notes, ""), salt, SILCrypt.HashPassword(salt, password),
                    If(homeFolderPath, ""))
       newUsername = username
       Return True
