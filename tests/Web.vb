@@ -1,6 +1,9 @@
 Imports System.Net
 Imports System.Net.Http
 
+' The tests share one running program and its database: they run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Requests to the running program, with a cookie jar per instance.</summary>
 Public Class Web
   Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("DMZ_URL"), "http://127.0.0.1:8080").TrimEnd("/"c)
