@@ -1,10 +1,294 @@
 ' STAND-IN for the maker's LDAP client library ValvoVex.Net.Ldap (LdapClient, LdapAdminClient),
-' which no registry serves. It hands the protocol work on to Mono's Novell.Directory.Ldap.
+' which no registry serves. It speaks LDAPv3 itself (simple bind, search and unbind over TCP or
+' TLS, BER-encoded) through LdapConnection below: Mono's Novell.Directory.Ldap aborts its reader
+' thread on disconnect, which on this Mono brings the whole web host down.
 ' The server path is an LDAP URL or host[:port][/base DN] ("ldaps://" for TLS): ldap://127.0.0.1:389/dc=example,dc=org.
 ' A login string names the bind DN; "[username]" in it stands for the user, or the user is appended.
-Imports Novell.Directory.Ldap
+Imports System.IO
+Imports System.Net.Security
+Imports System.Net.Sockets
 
 Namespace ValvoVex.Net.Ldap
+
+  ''' <summary>An LDAP result other than success.</summary>
+  Public Class LdapException
+    Inherits Exception
+
+    Public Const INAPPROPRIATE_AUTHENTICATION As Integer = 48
+    Public Const INVALID_CREDENTIALS As Integer = 49
+    Public Const UNWILLING_TO_PERFORM As Integer = 53
+
+    Public ReadOnly Property ResultCode As Integer
+    Public ReadOnly Property LdapErrorMessage As String
+
+    Public Sub New(resultCode As Integer, message As String)
+      MyBase.New("LDAP result " & resultCode & If(String.IsNullOrEmpty(message), "", ": " & message))
+      Me.ResultCode = resultCode
+      LdapErrorMessage = message
+    End Sub
+
+    Public Function resultCodeToString() As String
+      Select Case ResultCode
+        Case 32 : Return "No Such Object"
+        Case INAPPROPRIATE_AUTHENTICATION : Return "Inappropriate Authentication"
+        Case INVALID_CREDENTIALS : Return "Invalid Credentials"
+        Case 50 : Return "Insufficient Access Rights"
+        Case UNWILLING_TO_PERFORM : Return "Unwilling To Perform"
+        Case 81 : Return "Server Down"
+        Case 87 : Return "Filter Error"
+        Case 91 : Return "Connect Error"
+        Case Else : Return "LDAP Error"
+      End Select
+    End Function
+  End Class
+
+  ''' <summary>A directory entry: its DN and its attributes' values.</summary>
+  Public Class LdapEntry
+    Public Property DN As String
+    Public ReadOnly Attributes As New Dictionary(Of String, List(Of Byte()))(StringComparer.OrdinalIgnoreCase)
+
+    Public Function StringValue(name As String) As String
+      If Not Attributes.ContainsKey(name) OrElse Attributes(name).Count = 0 Then Return Nothing
+      Return Text.Encoding.UTF8.GetString(Attributes(name)(0))
+    End Function
+  End Class
+
+  ''' <summary>One LDAPv3 connection: simple bind, search and unbind, BER-encoded.</summary>
+  Public Class LdapConnection
+    Implements IDisposable
+
+    Public Const SCOPE_BASE As Integer = 0
+    Public Const SCOPE_SUB As Integer = 2
+
+    Private m_client As TcpClient
+    Private m_stream As Stream
+    Private m_messageID As Integer
+
+    Public Property SecureSocketLayer As Boolean
+
+    Public ReadOnly Property Connected As Boolean
+      Get
+        Return m_client IsNot Nothing AndAlso m_client.Connected
+      End Get
+    End Property
+
+    Public Sub Connect(host As String, port As Integer)
+      m_client = New TcpClient()
+      Try
+        If Not m_client.ConnectAsync(host, port).Wait(10000) Then Throw New LdapException(91, "Timed out connecting to " & host & ":" & port)
+      Catch ex As AggregateException
+        Throw New LdapException(91, ex.InnerException.Message)
+      End Try
+      m_client.ReceiveTimeout = 30000
+      m_stream = m_client.GetStream()
+      If SecureSocketLayer Then
+        Dim ssl As New SslStream(m_stream)
+        ssl.AuthenticateAsClient(host)
+        m_stream = ssl
+      End If
+    End Sub
+
+    Public Sub Bind(dn As String, password As String)
+      Send(Tlv(&H60, Int(2, 3), Str(4, dn), Str(&H80, password)))
+      CheckResult(Receive())
+    End Sub
+
+    ''' <summary>The entries under baseDN (scope 0 the base itself, 2 the whole subtree) that fit the filter.</summary>
+    Public Function Search(baseDN As String, scope As Integer, filter As String, attrs As String(), typesOnly As Boolean) As List(Of LdapEntry)
+      Dim attrList As New List(Of Byte())
+      For Each a As String In If(attrs, New String() {})
+        attrList.Add(Str(4, a))
+      Next
+      Dim pos As Integer = 0
+      Send(Tlv(&H63, Str(4, baseDN), Int(10, scope), Int(10, 0), Int(2, 0), Int(2, 0), Tlv(1, New Byte() {If(typesOnly, CByte(255), CByte(0))}), ParseFilter(filter, pos), Tlv(&H30, attrList.ToArray())))
+      Dim entries As New List(Of LdapEntry)
+      Do
+        Dim op As Ber = Receive()
+        If op.Tag = &H64 Then
+          Dim entry As New LdapEntry With {.DN = op.Children(0).Text}
+          For Each attr As Ber In op.Children(1).Children
+            entry.Attributes(attr.Children(0).Text) = attr.Children(1).Children.Select(Function(v) v.Content).ToList()
+          Next
+          entries.Add(entry)
+        ElseIf op.Tag = &H65 Then
+          CheckResult(op)
+          Return entries
+        End If
+      Loop
+    End Function
+
+    Public Function Read(dn As String) As LdapEntry
+      Dim found As List(Of LdapEntry) = Search(dn, SCOPE_BASE, "(objectClass=*)", Nothing, False)
+      If found.Count = 0 Then Throw New LdapException(32, "No such object: " & dn)
+      Return found(0)
+    End Function
+
+    ''' <summary>Sends the unbind request and closes the connection.</summary>
+    Public Sub Disconnect()
+      Try
+        If Connected Then Send(New Byte() {&H42, 0})
+      Catch ex As IOException
+      End Try
+      Dispose()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      If m_stream IsNot Nothing Then m_stream.Dispose()
+      If m_client IsNot Nothing Then m_client.Close()
+      m_client = Nothing
+    End Sub
+
+    Private Sub Send(op As Byte())
+      m_messageID += 1
+      Dim message As Byte() = Tlv(&H30, Int(2, m_messageID), op)
+      m_stream.Write(message, 0, message.Length)
+      m_stream.Flush()
+    End Sub
+
+    ''' <summary>The protocol operation of the next message.</summary>
+    Private Function Receive() As Ber
+      Return Ber.Read(m_stream).Children(1)
+    End Function
+
+    Private Shared Sub CheckResult(op As Ber)
+      Dim code As Integer = op.Children(0).Content.Aggregate(0, Function(acc, b) acc * 256 + b)
+      If code <> 0 Then Throw New LdapException(code, op.Children(2).Text)
+    End Sub
+
+    Private Shared Function Tlv(tag As Integer, ParamArray parts As Byte()()) As Byte()
+      Dim content As Byte() = parts.SelectMany(Function(p) p).ToArray()
+      Dim length As New List(Of Byte)
+      If content.Length < 128 Then
+        length.Add(CByte(content.Length))
+      Else
+        Dim n As Integer = content.Length
+        While n > 0
+          length.Insert(0, CByte(n And 255))
+          n >>= 8
+        End While
+        length.Insert(0, CByte(&H80 Or length.Count))
+      End If
+      Return New Byte() {CByte(tag)}.Concat(length).Concat(content).ToArray()
+    End Function
+
+    Private Shared Function Str(tag As Integer, value As String) As Byte()
+      Return Tlv(tag, Text.Encoding.UTF8.GetBytes(If(value, "")))
+    End Function
+
+    Private Shared Function Int(tag As Integer, value As Integer) As Byte()
+      Dim bytes As New List(Of Byte) From {CByte(value And 255)}
+      value >>= 8
+      While value > 0 OrElse bytes(0) >= 128
+        bytes.Insert(0, CByte(value And 255))
+        value >>= 8
+      End While
+      Return Tlv(tag, bytes.ToArray())
+    End Function
+
+    ''' <summary>An RFC 4515 filter string, read from pos, in its BER form.</summary>
+    Private Shared Function ParseFilter(filter As String, ByRef pos As Integer) As Byte()
+      If pos >= filter.Length OrElse filter(pos) <> "("c Then Throw New LdapException(87, "Bad search filter: " & filter)
+      pos += 1
+      Dim result As Byte()
+      If "&|!".IndexOf(filter(pos)) >= 0 Then
+        Dim tag As Integer = &HA0 + "&|!".IndexOf(filter(pos))
+        pos += 1
+        Dim parts As New List(Of Byte())
+        While pos < filter.Length AndAlso filter(pos) = "("c
+          parts.Add(ParseFilter(filter, pos))
+        End While
+        result = Tlv(tag, parts.ToArray())
+      Else
+        Dim close As Integer = filter.IndexOf(")"c, pos)
+        If close < 0 Then Throw New LdapException(87, "Bad search filter: " & filter)
+        Dim item As String = filter.Substring(pos, close - pos)
+        Dim eq As Integer = item.IndexOf("="c)
+        Dim attr As String = item.Substring(0, eq)
+        Dim value As String = item.Substring(eq + 1)
+        If attr.EndsWith(">") OrElse attr.EndsWith("<") OrElse attr.EndsWith("~") Then
+          result = Tlv(If(attr.EndsWith(">"), &HA5, If(attr.EndsWith("<"), &HA6, &HA8)), Str(4, attr.Substring(0, attr.Length - 1)), Tlv(4, Unescape(value)))
+        ElseIf value = "*" Then
+          result = Str(&H87, attr)
+        ElseIf value.Contains("*") Then
+          Dim pieces As String() = value.Split("*"c)
+          Dim subs As New List(Of Byte())
+          For i As Integer = 0 To pieces.Length - 1
+            If pieces(i) <> "" Then subs.Add(Tlv(If(i = 0, &H80, If(i = pieces.Length - 1, &H82, &H81)), Unescape(pieces(i))))
+          Next
+          result = Tlv(&HA4, Str(4, attr), Tlv(&H30, subs.ToArray()))
+        Else
+          result = Tlv(&HA3, Str(4, attr), Tlv(4, Unescape(value)))
+        End If
+        pos = close
+      End If
+      pos += 1
+      Return result
+    End Function
+
+    ''' <summary>A filter value's bytes with its \XX escapes undone.</summary>
+    Private Shared Function Unescape(value As String) As Byte()
+      Dim bytes As New List(Of Byte)
+      Dim i As Integer = 0
+      While i < value.Length
+        If value(i) = "\"c AndAlso i + 2 < value.Length Then
+          bytes.Add(Convert.ToByte(value.Substring(i + 1, 2), 16))
+          i += 3
+        Else
+          bytes.AddRange(Text.Encoding.UTF8.GetBytes(value(i)))
+          i += 1
+        End If
+      End While
+      Return bytes.ToArray()
+    End Function
+
+    ''' <summary>A decoded BER element.</summary>
+    Private Class Ber
+      Public Tag As Integer
+      Public Content As Byte()
+      Public Children As New List(Of Ber)
+
+      Public ReadOnly Property Text As String
+        Get
+          Return System.Text.Encoding.UTF8.GetString(Content)
+        End Get
+      End Property
+
+      Public Shared Function Read(stream As Stream) As Ber
+        Dim tag As Integer = ReadByte(stream)
+        Dim length As Integer = ReadByte(stream)
+        If length >= 128 Then
+          Dim n As Integer = length And 127
+          length = 0
+          For i As Integer = 1 To n
+            length = length * 256 + ReadByte(stream)
+          Next
+        End If
+        Dim content(length - 1) As Byte
+        Dim got As Integer = 0
+        While got < length
+          Dim r As Integer = stream.Read(content, got, length - got)
+          If r <= 0 Then Throw New LdapException(81, "The server closed the connection")
+          got += r
+        End While
+        Dim element As New Ber With {.Tag = tag, .Content = content}
+        If (tag And &H20) <> 0 Then
+          Using inner As New MemoryStream(content)
+            While inner.Position < inner.Length
+              element.Children.Add(Read(inner))
+            End While
+          End Using
+        End If
+        Return element
+      End Function
+
+      Private Shared Function ReadByte(stream As Stream) As Integer
+        Dim b As Integer = stream.ReadByte()
+        If b < 0 Then Throw New LdapException(81, "The server closed the connection")
+        Return b
+      End Function
+    End Class
+
+  End Class
 
   ''' <summary>What both clients share: the server path, the connection and the messages.</summary>
   Public MustInherit Class LdapClientBase
@@ -174,20 +458,18 @@ Namespace ValvoVex.Net.Ldap
       Dim found As Hashtable = Nothing
       Try
         Diag("Searching '" & BaseDN & "' for " & filter)
-        Dim results As LdapSearchResults = conn.Search(BaseDN, LdapConnection.SCOPE_SUB, filter, attrs, False)
         Dim count As Integer = 0
-        While results.hasMore()
-          Dim entry As LdapEntry = results.next()
+        For Each entry As LdapEntry In conn.Search(BaseDN, LdapConnection.SCOPE_SUB, filter, attrs, False)
           count += 1
           Diag("Found '" & entry.DN & "'")
           If found Is Nothing Then
             found = New Hashtable()
             found("dn") = entry.DN
-            For Each attr As LdapAttribute In entry.getAttributeSet()
-              found(attr.Name.ToLower()) = attr.StringValue
+            For Each name As String In entry.Attributes.Keys
+              found(name.ToLower()) = entry.StringValue(name)
             Next
           End If
-        End While
+        Next
         Diag(count & " entries found")
       Catch ex As LdapException
         Fail("Search failed: " & Describe(ex))

@@ -1,8 +1,8 @@
 ' STAND-IN for the back-end engine's look-up of a client certificate's user in an organisation's
-' LDAP directory (part of SILEngine, see SILEngine.vb). The protocol work is Mono's
-' Novell.Directory.Ldap. A server is an LDAP URL or host[:port][/base DN] ("ldaps://" for TLS).
+' LDAP directory (part of SILEngine, see SILEngine.vb). The protocol work is the LDAP stand-in's
+' LdapConnection (stubs/Ldap.vb). A server is an LDAP URL or host[:port][/base DN] ("ldaps://" for TLS).
 Imports System.Security.Cryptography.X509Certificates
-Imports Novell.Directory.Ldap
+Imports ValvoVex.Net.Ldap
 
 Namespace ValvoVex.DMZ.ClassLib
 
@@ -48,25 +48,21 @@ Namespace ValvoVex.DMZ.ClassLib
       Try
         conn.Connect(url.Host, If(url.IsDefaultPort OrElse url.Port <= 0, If(conn.SecureSocketLayer, 636, 389), url.Port))
         conn.Bind(login, password)
-        Dim results As LdapSearchResults = conn.Search(Uri.UnescapeDataString(url.AbsolutePath.TrimStart("/"c)), LdapConnection.SCOPE_SUB, filter, {usernameField, certField}, False)
-        While results.hasMore()
-          Dim entry As LdapEntry = results.next()
-          Dim name As LdapAttribute = entry.getAttribute(usernameField)
-          If name Is Nothing Then Continue While
-          If mustHoldCert IsNot Nothing AndAlso Not HoldsCert(entry.getAttribute(certField), mustHoldCert) Then Continue While
-          Return name.StringValue
-        End While
+        For Each entry As LdapEntry In conn.Search(Uri.UnescapeDataString(url.AbsolutePath.TrimStart("/"c)), LdapConnection.SCOPE_SUB, filter, {usernameField, certField}, False)
+          Dim name As String = entry.StringValue(usernameField)
+          If name Is Nothing Then Continue For
+          If mustHoldCert IsNot Nothing AndAlso Not HoldsCert(If(entry.Attributes.ContainsKey(certField), entry.Attributes(certField), Nothing), mustHoldCert) Then Continue For
+          Return name
+        Next
         Return ""
       Finally
         If conn.Connected Then conn.Disconnect()
       End Try
     End Function
 
-    Private Shared Function HoldsCert(attr As LdapAttribute, cert As X509Certificate2) As Boolean
-      If attr Is Nothing Then Return False
-      For Each value As SByte() In attr.ByteValueArray
-        Dim bytes(value.Length - 1) As Byte
-        Buffer.BlockCopy(value, 0, bytes, 0, value.Length)
+    Private Shared Function HoldsCert(values As List(Of Byte()), cert As X509Certificate2) As Boolean
+      If values Is Nothing Then Return False
+      For Each bytes As Byte() In values
         If bytes.SequenceEqual(cert.RawData) Then Return True
       Next
       Return False
