@@ -43,6 +43,20 @@ Public Class SignonTests
   End Sub
 
   <Fact>
+  Public Sub SignOnMovesTheSessionToANewIDAndTheOldOneCarriesNoUser()
+    Dim name As String = MakeUser("right")
+    Dim web As New Web()
+    web.Get("/human.aspx")
+    Dim oldId As String = web.Cookies.GetCookies(New Uri(Web.BaseUrl))("ASP.NET_SessionId").Value
+    SignOn(web, name, "right")
+    Assert.Contains("<span id=""loginname"">" & name & "</span>", Web.Text(web.Get("/human.aspx")))
+    Assert.NotEqual(oldId, web.Cookies.GetCookies(New Uri(Web.BaseUrl))("ASP.NET_SessionId").Value)
+    Dim fixated As New Web()
+    fixated.Cookies.Add(New Uri(Web.BaseUrl), New System.Net.Cookie("ASP.NET_SessionId", oldId))
+    Assert.Contains("<form id=""signon""", Web.Text(fixated.Get("/human.aspx")))
+  End Sub
+
+  <Fact>
   Public Sub SignOffEndsTheSession()
     Dim name As String = MakeUser("right")
     Dim web As New Web()
