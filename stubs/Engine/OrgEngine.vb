@@ -13,26 +13,11 @@ Namespace ValvoVex.DMZ.ClassLib
   End Class
 
   Partial Public Class OrgEngine
-
-    Protected ReadOnly Parent As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
-      Parent = parentEngine
-      siGlobs = globals
+      MyBase.New(parentEngine, globals)
     End Sub
-
-    Private ReadOnly Property Wrap As SILDBWrap
-      Get
-        Return siGlobs.objWrap
-      End Get
-    End Property
-
-    Private Function Fail(code As Integer, description As String) As Boolean
-      Parent.ErrorCode = code
-      Parent.ErrorDescription = description
-      Return False
-    End Function
 
     Public Function InstDefaultID() As String
       Return CStr(If(Wrap.Scalar("SELECT ID FROM institutions WHERE DefaultInst=1"), "0"))

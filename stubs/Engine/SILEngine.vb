@@ -28,4 +28,29 @@ Namespace ValvoVex.DMZ.ClassLib
 
   End Class
 
+  ''' <summary>What the sub-engines share: their engine, which keeps the error, and the request's globals.</summary>
+  Public MustInherit Class SubEngine
+
+    Protected ReadOnly Parent As SILEngine
+    Protected ReadOnly siGlobs As SILGlobals
+
+    Protected Sub New(parentEngine As SILEngine, globals As SILGlobals)
+      Parent = parentEngine
+      siGlobs = globals
+    End Sub
+
+    Protected ReadOnly Property Wrap As SILDBWrap
+      Get
+        Return siGlobs.objWrap
+      End Get
+    End Property
+
+    Protected Function Fail(code As Integer, description As String) As Boolean
+      Parent.ErrorCode = code
+      Parent.ErrorDescription = description
+      Return False
+    End Function
+
+  End Class
+
 End Namespace

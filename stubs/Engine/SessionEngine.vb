@@ -15,13 +15,10 @@ Namespace ValvoVex.DMZ.ClassLib
   End Class
 
   Partial Public Class SessionEngine
-
-    Protected ReadOnly Parent As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
-      Parent = parentEngine
-      siGlobs = globals
+      MyBase.New(parentEngine, globals)
     End Sub
 
     ''' <summary>Ends the session: its row goes, and the sign-off is audited with the engine's ErrorDescription as the reason.</summary>

@@ -13,13 +13,10 @@ Namespace ValvoVex.DMZ.ClassLib
   End Class
 
   Partial Public Class SysEngine
-
-    Protected ReadOnly Parent As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
-      Parent = parentEngine
-      siGlobs = globals
+      MyBase.New(parentEngine, globals)
     End Sub
 
     ''' <summary>The licence status for a client agent brand: never licensed.</summary>

@@ -14,32 +14,17 @@ Namespace ValvoVex.DMZ.ClassLib
   End Class
 
   Partial Public Class UserEngine
-
-    Protected ReadOnly Parent As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
-      Parent = parentEngine
-      siGlobs = globals
+      MyBase.New(parentEngine, globals)
     End Sub
-
-    Private ReadOnly Property Wrap As SILDBWrap
-      Get
-        Return siGlobs.objWrap
-      End Get
-    End Property
 
     Private ReadOnly Property InstID As Integer
       Get
         Return siGlobs.objUser.InstID
       End Get
     End Property
-
-    Private Function Fail(code As Integer, description As String) As Boolean
-      Parent.ErrorCode = code
-      Parent.ErrorDescription = description
-      Return False
-    End Function
 
     ''' <summary>Rows as &lt;listTag&gt;&lt;rowTag&gt;&lt;Column&gt;value...&lt;/listTag&gt;, values escaped.</summary>
     Friend Shared Function TableXml(table As DataTable, listTag As String, rowTag As String) As String

@@ -14,26 +14,11 @@ Namespace ValvoVex.DMZ.ClassLib
   End Class
 
   Partial Public Class UserGroupEngine
-
-    Protected ReadOnly Parent As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
-      Parent = parentEngine
-      siGlobs = globals
+      MyBase.New(parentEngine, globals)
     End Sub
-
-    Private ReadOnly Property Wrap As SILDBWrap
-      Get
-        Return siGlobs.objWrap
-      End Get
-    End Property
-
-    Private Function Fail(code As Integer, description As String) As Boolean
-      Parent.ErrorCode = code
-      Parent.ErrorDescription = description
-      Return False
-    End Function
 
     Private Function NoGroup(groupID As Object) As Boolean
       Return Fail(2850, siGlobs.objI11N.GetMsg(60020, groupID))
