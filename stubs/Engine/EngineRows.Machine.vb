@@ -17,13 +17,6 @@ Namespace ValvoVex.DMZ.ClassLib
       Return sb.ToString()
     End Function
 
-    ''' <summary>Sets the engine's error and gives False, as the members report a refusal.</summary>
-    Function Fail(globs As SILGlobals, code As Integer, description As String) As Boolean
-      globs.objEngine.ErrorCode = code
-      globs.objEngine.ErrorDescription = description
-      Return False
-    End Function
-
     Function IsOrgAdmin(globs As SILGlobals) As Boolean
       Dim level As Object = globs.objWrap.Scalar("SELECT Permission FROM users WHERE Username=@p0", globs.objUser.Username)
       Return level IsNot Nothing AndAlso CInt(level) >= 30

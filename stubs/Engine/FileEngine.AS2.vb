@@ -8,9 +8,9 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>Deletes a file of the folder; 40 when done.</summary>
     Public Function FileDelete(fileID As String, folder As SILFolder, b1 As Boolean, b2 As Boolean) As Integer
-      Engine.ClearError()
+      Parent.ClearError()
       If Not IsNumeric(fileID) OrElse folder Is Nothing Then
-        Engine.ErrorCode = 2850 : Engine.ErrorDescription = "The file " & fileID & " does not exist."
+        Parent.ErrorCode = 2850 : Parent.ErrorDescription = "The file " & fileID & " does not exist."
         Return 20
       End If
       siGlobs.objWrap.Execute("UPDATE files SET Deleted=1 WHERE ID=@p0 AND FolderID=@p1", CLng(fileID), folder.ID)

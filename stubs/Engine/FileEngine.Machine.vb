@@ -10,7 +10,7 @@ Namespace ValvoVex.DMZ.ClassLib
   Partial Public Class FileEngine
 
     Private Function Folders() As FolderEngine
-      Return Engine.folderEngine
+      Return Parent.folderEngine
     End Function
 
     ''' <summary>The file, when it is in the caller's organisation and the caller holds the right on its folder.</summary>
@@ -18,11 +18,11 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim file As SILFile = SILFile.FromID(siGlobs, fileID)
       If file IsNot Nothing Then folder = Folders().FolderByID(file.FolderID)
       If file Is Nothing OrElse folder Is Nothing Then
-        Fail(siGlobs, 2058, "File " & fileID & " was not found.")
+        Fail(2058, "File " & fileID & " was not found.")
         Return Nothing
       End If
       If Not siGlobs.objUser.MayXF(folder, right) Then
-        Fail(siGlobs, 2020, "You may not " & right & " in folder " & folder.Path & ".")
+        Fail(2020, "You may not " & right & " in folder " & folder.Path & ".")
         Return Nothing
       End If
       Return file
@@ -33,7 +33,7 @@ Namespace ValvoVex.DMZ.ClassLib
     End Function
 
     Private Function ReadStored(fileID As Integer) As Byte()
-      Return Engine.fileUploadDownloadEngine.ReadStoredFile(CStr(fileID))
+      Return Parent.fileUploadDownloadEngine.ReadStoredFile(CStr(fileID))
     End Function
 
     Private Sub CopyStored(from As DataFilePath, [to] As DataFilePath)
@@ -79,7 +79,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Private Function MayWrite(target As SILFolder) As Boolean
       If siGlobs.objUser.MayXF(target, "write") Then Return True
-      Return Fail(siGlobs, 2020, "You may not write in folder " & target.Path & ".")
+      Return Fail(2020, "You may not write in folder " & target.Path & ".")
     End Function
 
     ''' <summary>Moves the file into the target folder, renamed when a new name is given.</summary>
@@ -104,7 +104,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim folder As SILFolder = Nothing
       Dim file As SILFile = FileWithRight(fileID, "delete", folder)
       If file Is Nothing Then Return False
-      If CStr(file.FolderID) <> folderID OrElse Folders().CheckedFolder(folderID, pathHash) Is Nothing Then Return Fail(siGlobs, 2058, "File " & fileID & " is not in folder " & folderID & ".")
+      If CStr(file.FolderID) <> folderID OrElse Folders().CheckedFolder(folderID, pathHash) Is Nothing Then Return Fail(2058, "File " & fileID & " is not in folder " & folderID & ".")
       RemoveFile(file.ID)
       Return True
     End Function
@@ -121,9 +121,9 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim folder As SILFolder = Nothing
       Dim file As SILFile = FileWithRight(fileID, "write", folder)
       If file Is Nothing Then Return False
-      If folderID <> "" AndAlso (CStr(file.FolderID) <> folderID OrElse Folders().CheckedFolder(folderID, pathHash) Is Nothing) Then Return Fail(siGlobs, 2058, "File " & fileID & " is not in folder " & folderID & ".")
+      If folderID <> "" AndAlso (CStr(file.FolderID) <> folderID OrElse Folders().CheckedFolder(folderID, pathHash) Is Nothing) Then Return Fail(2058, "File " & fileID & " is not in folder " & folderID & ".")
       newName = If(newName, "").Trim()
-      If newName = "" OrElse newName.IndexOfAny("/\".ToCharArray()) >= 0 Then Return Fail(siGlobs, 2850, "'" & newName & "' is not a file name.")
+      If newName = "" OrElse newName.IndexOfAny("/\".ToCharArray()) >= 0 Then Return Fail(2850, "'" & newName & "' is not a file name.")
       siGlobs.objWrap.Execute("UPDATE files SET OriginalFilename=@p0 WHERE ID=@p1", newName, file.ID)
       Return True
     End Function
@@ -164,7 +164,7 @@ Namespace ValvoVex.DMZ.ClassLib
         If file Is Nothing Then Return False
         files.Add(file)
       Next
-      If files.Count = 0 Then Return Fail(siGlobs, 2058, "No file was named.")
+      If files.Count = 0 Then Return Fail(2058, "No file was named.")
       If files.Count = 1 Then
         contents = SILUtility.ByteChars.GetString(ReadStored(files(0).ID))
       Else

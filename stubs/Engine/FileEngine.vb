@@ -20,15 +20,13 @@ Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class FileEngine
 
-    Protected ReadOnly Engine As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     ''' <summary>Strings of bytes, one character a byte, as the callers hand file content on.</summary>
     Friend Shared ReadOnly ByteChars As Text.Encoding = Text.Encoding.GetEncoding("iso-8859-1")
 
-    Public Sub New(parent As SILEngine, globals As SILGlobals)
-      Engine = parent
-      siGlobs = globals
+    Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
+      MyBase.New(parentEngine, globals)
     End Sub
 
     Public Function FileIsValidThumbnailExt(ext As String) As Boolean
@@ -65,15 +63,15 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function FileSaveBuffer(folderID As Integer, agentBrand As String, agentVersion As String, uploadType As String, access As String, comment As String, fileSize As Long, originalFilename As String, ip As String, buffer As String, ByRef newFileID As Integer, Optional unused1 As Boolean = False, Optional unused2 As Boolean = False) As Integer
       Dim result As Integer = StoreBuffer(folderID, agentBrand, agentVersion, uploadType, access, comment, originalFilename, ip, buffer, newFileID)
       Dim folderPath As String = CStr(siGlobs.objWrap.Scalar("SELECT FolderPath FROM folders WHERE ID=@p0", folderID))
-      Engine.LogAuditLong(AuditLogActions.File.Upload, CStr(siGlobs.objUser.InstID), siGlobs.objUser.Username, CStr(folderID), folderPath, CStr(newFileID), originalFilename, "", "", ip,
-                          If(result = 40, 0, Engine.ErrorCode), "", "", "", "", If(result = 40, "", Engine.ErrorDescription), "", "", "", fileSize, "", "", "", "")
+      Parent.LogAuditLong(AuditLogActions.File.Upload, CStr(siGlobs.objUser.InstID), siGlobs.objUser.Username, CStr(folderID), folderPath, CStr(newFileID), originalFilename, "", "", ip,
+                          If(result = 40, 0, Parent.ErrorCode), "", "", "", "", If(result = 40, "", Parent.ErrorDescription), "", "", "", fileSize, "", "", "", "")
       Return result
     End Function
 
     Private Function StoreBuffer(folderID As Integer, agentBrand As String, agentVersion As String, uploadType As String, access As String, comment As String, originalFilename As String, ip As String, buffer As String, ByRef newFileID As Integer) As Integer
       Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(If(buffer, ""))
       Dim dfp As DataFilePath = Nothing
-      Dim upload As FileUploadDownloadEngine = Engine.fileUploadDownloadEngine
+      Dim upload As FileUploadDownloadEngine = Parent.fileUploadDownloadEngine
       Dim result As Integer = upload.FileStartOfUpload(CStr(folderID), agentBrand, agentVersion, CInt(Val(uploadType)), CInt(Val(access)), originalFilename, bytes.Length, "", ip, newFileID, comment, dfp, Nothing)
       If result <> 40 Then Return result
       Try
@@ -81,8 +79,8 @@ Namespace ValvoVex.DMZ.ClassLib
           stored.Write(bytes, 0, bytes.Length)
         End Using
       Catch ex As Exception
-        Engine.ErrorCode = 2700
-        Engine.ErrorDescription = ex.Message
+        Parent.ErrorCode = 2700
+        Parent.ErrorDescription = ex.Message
         Return 30
       End Try
       Return upload.FileEndUploadGood(newFileID, CStr(folderID), bytes.Length, "", originalFilename, "", "", False, 0, "", "", "", "", False, False)
@@ -93,7 +91,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' contents the same, or with makeDOSText its text (in the given encoding) with CR LF line ends.
     ''' </summary>
     Public Function FileReadRaw(fileID As String, agentBrand As String, agentVersion As String, ip As String, ByRef raw As String, makeDOSText As Boolean, encoding As Text.Encoding, ByRef contents As String, Optional includeChildren As Boolean = True, Optional unused As Integer = -1) As Boolean
-      Dim bytes As Byte() = Engine.fileUploadDownloadEngine.ReadStoredFile(fileID)
+      Dim bytes As Byte() = Parent.fileUploadDownloadEngine.ReadStoredFile(fileID)
       If bytes Is Nothing Then Return False
       raw = ByteChars.GetString(bytes)
       If makeDOSText Then

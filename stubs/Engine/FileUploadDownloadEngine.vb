@@ -24,21 +24,18 @@ Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class FileUploadDownloadEngine
 
-    Protected ReadOnly Engine As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
     ''' <summary>Images larger than this get no thumbnail when they are uploaded.</summary>
     Private Const ThumbnailMaxSource As Long = 10 * 1024 * 1024
     Private Const ThumbnailSize As Integer = 120
 
-    Public Sub New(parent As SILEngine, globals As SILGlobals)
-      Engine = parent
-      siGlobs = globals
+    Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
+      MyBase.New(parentEngine, globals)
     End Sub
 
-    Private Function Fail(code As Integer, description As String, result As Integer) As Integer
-      Engine.ErrorCode = code
-      Engine.ErrorDescription = description
+    Private Overloads Function Fail(code As Integer, description As String, result As Integer) As Integer
+      MyBase.Fail(code, description)
       Return result
     End Function
 
@@ -47,7 +44,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' anyone's posts), adds the file's row and gives its ID and where to store it. 40 = started.
     ''' </summary>
     Public Function FileStartOfUpload(folderID As String, agentBrand As String, agentVersion As String, uploadType As Integer, access As Integer, fileName As String, sizeAllocated As Long, header As String, ip As String, ByRef fileID As Integer, description As String, ByRef dfp As DataFilePath, folder As SILFolder) As Integer
-      Engine.ClearError()
+      Parent.ClearError()
       If folder Is Nothing Then folder = SILFolder.FromID(siGlobs, folderID)
       If folder Is Nothing Then Return Fail(2850, "The folder " & folderID & " does not exist.", 20)
       Select Case folder.FolderType
@@ -66,7 +63,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' when it is an image, and is new to every other user who may read the folder. 40 = done.
     ''' </summary>
     Public Function FileEndUploadGood(fileID As Integer, folderID As String, fileSize As Long, hash As String, fileName As String, header As String, s7 As String, b8 As Boolean, n9 As Integer, s10 As String, s11 As String, s12 As String, s13 As String, b14 As Boolean, b15 As Boolean) As Integer
-      Engine.ClearError()
+      Parent.ClearError()
       If siGlobs.objWrap.Execute("UPDATE files SET FileSize=@p0, OriginalFilename=@p1, UploadComplete=1 WHERE ID=@p2", fileSize, If(fileName, ""), fileID) = 0 Then
         Return Fail(2850, "The file " & fileID & " does not exist.", 30)
       End If
@@ -88,7 +85,7 @@ Namespace ValvoVex.DMZ.ClassLib
     End Function
 
     Private Sub MakeThumbnail(file As SILFile)
-      If Not Engine.fileEngine.FileIsValidThumbnailExt(siGlobs.objUtility.GetFileExtension(file.OriginalFilename)) OrElse file.FileSize > ThumbnailMaxSource Then Return
+      If Not Parent.fileEngine.FileIsValidThumbnailExt(siGlobs.objUtility.GetFileExtension(file.OriginalFilename)) OrElse file.FileSize > ThumbnailMaxSource Then Return
       Dim fs As IFileSystem = siGlobs.FileSystemFactory.Create()
       Dim dfp As New DataFilePath(file.InstID, file.FolderID, CStr(file.ID))
       Try
@@ -121,7 +118,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' where it is stored. On refusal the engine's error is set.
     ''' </summary>
     Public Function CheckOKToDownload(fileID As String, currentFolder As SILFolder, ByRef pathAndName As String, ByRef dfp As DataFilePath) As Boolean
-      Engine.ClearError()
+      Parent.ClearError()
       Dim file As SILFile = SILFile.FromID(siGlobs, fileID)
       If file Is Nothing Then
         Fail(2850, "The file " & fileID & " does not exist.", 0)
@@ -146,7 +143,7 @@ Namespace ValvoVex.DMZ.ClassLib
         End Using
         Dim file As SILFile = SILFile.FromID(siGlobs, fileID)
         Dim folder As SILFolder = SILFolder.FromID(siGlobs, CStr(file.FolderID))
-        Engine.LogAuditLong(AuditLogActions.File.Download, CStr(file.InstID), siGlobs.objUser.Username, CStr(folder.ID), folder.Path, CStr(file.ID), file.OriginalFilename, "", "",
+        Parent.LogAuditLong(AuditLogActions.File.Download, CStr(file.InstID), siGlobs.objUser.Username, CStr(folder.ID), folder.Path, CStr(file.ID), file.OriginalFilename, "", "",
                             siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", file.FileSize, "", "", "", "")
         Return content.ToArray()
       End Using

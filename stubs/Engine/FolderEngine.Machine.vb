@@ -37,7 +37,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Friend Function CheckedFolder(id As Object, pathHash As String) As SILFolder
       Dim folder As SILFolder = FolderByID(id)
       If folder Is Nothing OrElse (Not String.IsNullOrEmpty(pathHash) AndAlso pathHash <> folder.PathHash) Then
-        Fail(siGlobs, 2850, "Folder " & CStr(id) & " was not found.")
+        Fail(2850, "Folder " & CStr(id) & " was not found.")
         Return Nothing
       End If
       Return folder
@@ -113,7 +113,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Private Function Allowed(folder As SILFolder, right As String) As Boolean
       If siGlobs.objUser.MayXF(folder, right) Then Return True
-      Return Fail(siGlobs, 2020, "You may not " & right & " in folder " & folder.Path & ".")
+      Return Fail(2020, "You may not " & right & " in folder " & folder.Path & ".")
     End Function
 
     Private Function SetPermission(folderID As String, pathHash As String, userName As String, groupID As Integer, access As Integer) As Boolean
@@ -161,15 +161,15 @@ Namespace ValvoVex.DMZ.ClassLib
                               parent As Object, b2 As Boolean, b3 As Boolean, b4 As Boolean, inheritMode As Object, b5 As Boolean) As String
       Dim parentFolder As SILFolder = If(TypeOf parent Is SILFolder, CType(parent, SILFolder), If(IsNumeric(parent) AndAlso CLng(parent) > 0, FolderByID(parent), Nothing))
       ' A top folder is added for an administrator, or for the anonymous poster of a web form or AS2 message.
-      If parentFolder Is Nothing AndAlso Not siGlobs.objUser.IsAnonymous() AndAlso Not IsOrgAdmin(siGlobs) Then Return CStr(CInt(Fail(siGlobs, 2020, "Only an administrator may add a top folder.")))
+      If parentFolder Is Nothing AndAlso Not siGlobs.objUser.IsAnonymous() AndAlso Not IsOrgAdmin(siGlobs) Then Return CStr(CInt(Fail(2020, "Only an administrator may add a top folder.")))
       Return CStr(AddFolder(parentFolder, name, CInt(Val(folderType)), owner, CInt(Val(inheritMode)), 0))
     End Function
 
     Private Function AddFolder(parent As SILFolder, name As String, folderType As Integer, owner As String, inheritMode As Integer, linkID As Integer) As Integer
       name = If(name, "").Trim()
-      If name = "" OrElse name.IndexOfAny("/\".ToCharArray()) >= 0 Then Return CInt(Fail(siGlobs, 2850, "'" & name & "' is not a folder name."))
+      If name = "" OrElse name.IndexOfAny("/\".ToCharArray()) >= 0 Then Return CInt(Fail(2850, "'" & name & "' is not a folder name."))
       Dim path As String = If(parent Is Nothing, "", parent.Path.TrimEnd("/"c)) & "/" & name
-      If FolderPathToFolder(path, False, "") IsNot Nothing Then Return CInt(Fail(siGlobs, 2850, "Folder " & path & " already exists."))
+      If FolderPathToFolder(path, False, "") IsNot Nothing Then Return CInt(Fail(2850, "Folder " & path & " already exists."))
       Dim id As Long = siGlobs.objWrap.Insert("INSERT INTO folders (InstID, ParentID, Name, FolderPath, FolderType, Owner, LinkID) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
                                                siGlobs.objUser.InstID, If(parent Is Nothing, 0, parent.ID), name, path, folderType, If(owner, ""), linkID)
       If parent IsNot Nothing AndAlso inheritMode > 0 Then
@@ -185,7 +185,7 @@ Namespace ValvoVex.DMZ.ClassLib
       For i As Integer = 0 To parts.Length - 1
         Dim existing As SILFolder = FolderPathToFolder(If(parent Is Nothing, "", parent.Path) & "/" & parts(i), False, "")
         If existing Is Nothing Then
-          If parent Is Nothing AndAlso Not IsOrgAdmin(siGlobs) Then Return CStr(CInt(Fail(siGlobs, 2020, "Only an administrator may add a top folder.")))
+          If parent Is Nothing AndAlso Not IsOrgAdmin(siGlobs) Then Return CStr(CInt(Fail(2020, "Only an administrator may add a top folder.")))
           If parent IsNot Nothing AndAlso Not Allowed(parent, "write") Then Return "0"
           Dim last As Boolean = i = parts.Length - 1
           Dim id As Integer = AddFolder(parent, parts(i), If(last, folderType, 0), "", inheritMode, If(last, linkID, 0))
@@ -199,13 +199,13 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Public Function FolderAddByPath(path As String, b1 As Boolean, inheritMode As Integer, x As Object, y As Object, b2 As Boolean, isMailbox As Boolean) As String
       If Not isMailbox Then Return AddByPath(path, inheritMode, 0, 0)
-      If MailboxFolder(siGlobs.objUser.Username, path, False) IsNot Nothing Then Return CStr(CInt(Fail(siGlobs, 2850, "Mailbox " & path & " already exists.")))
+      If MailboxFolder(siGlobs.objUser.Username, path, False) IsNot Nothing Then Return CStr(CInt(Fail(2850, "Mailbox " & path & " already exists.")))
       Dim mailbox As SILFolder = MailboxFolder(siGlobs.objUser.Username, path, True)
-      Return If(mailbox Is Nothing, CStr(CInt(Fail(siGlobs, 2850, "'" & path & "' is not a mailbox name."))), CStr(mailbox.ID))
+      Return If(mailbox Is Nothing, CStr(CInt(Fail(2850, "'" & path & "' is not a mailbox name."))), CStr(mailbox.ID))
     End Function
 
     Public Function FolderAddVirtualByPath(path As String, targetID As Integer, inheritMode As Integer) As String
-      If FolderByID(targetID) Is Nothing Then Return CStr(CInt(Fail(siGlobs, 2850, "Folder " & targetID & " was not found.")))
+      If FolderByID(targetID) Is Nothing Then Return CStr(CInt(Fail(2850, "Folder " & targetID & " was not found.")))
       Return AddByPath(path, inheritMode, 0, targetID)
     End Function
 
@@ -243,7 +243,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function FolderChangeSetting(folderID As String, pathHash As String, name As String, value As String) As Boolean
       Dim folder As SILFolder = CheckedFolder(folderID, pathHash)
       If folder Is Nothing OrElse Not Allowed(folder, "admin") Then Return False
-      If String.IsNullOrEmpty(name) Then Return Fail(siGlobs, 2850, "No setting was named.")
+      If String.IsNullOrEmpty(name) Then Return Fail(2850, "No setting was named.")
       SaveSetting(folder.ID, name, value)
       Return True
     End Function
@@ -257,13 +257,13 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' <summary>Renames the folder (a SILFolder or an ID); the paths of the folders under it follow.</summary>
     Public Function FolderRename(folder As Object, newName As String, b As Boolean, n As Integer, x As Object) As Boolean
       Dim target As SILFolder = If(TypeOf folder Is SILFolder, CType(folder, SILFolder), FolderByID(folder))
-      If target Is Nothing Then Return Fail(siGlobs, 2850, "The folder was not found.")
+      If target Is Nothing Then Return Fail(2850, "The folder was not found.")
       If Not Allowed(target, "admin") Then Return False
-      If target.SystemType = 1 Then Return Fail(siGlobs, 2020, siGlobs.objI11N.GetMsg(60016))
+      If target.SystemType = 1 Then Return Fail(2020, siGlobs.objI11N.GetMsg(60016))
       newName = If(newName, "").Trim()
-      If newName = "" OrElse newName.IndexOfAny("/\".ToCharArray()) >= 0 Then Return Fail(siGlobs, 2850, "'" & newName & "' is not a folder name.")
+      If newName = "" OrElse newName.IndexOfAny("/\".ToCharArray()) >= 0 Then Return Fail(2850, "'" & newName & "' is not a folder name.")
       Dim newPath As String = target.Path.Substring(0, target.Path.LastIndexOf("/"c) + 1) & newName
-      If FolderPathToFolder(newPath, False, "") IsNot Nothing Then Return Fail(siGlobs, 2850, "Folder " & newPath & " already exists.")
+      If FolderPathToFolder(newPath, False, "") IsNot Nothing Then Return Fail(2850, "Folder " & newPath & " already exists.")
       siGlobs.objWrap.Execute("UPDATE folders SET FolderPath=CONCAT(@p0, SUBSTRING(FolderPath, @p1)) WHERE InstID=@p2 AND FolderPath LIKE @p3",
                               newPath, target.Path.Length + 1, target.InstID, LikeEscape(target.Path) & "/%")
       siGlobs.objWrap.Execute("UPDATE folders SET Name=@p0, FolderPath=@p1 WHERE ID=@p2", newName, newPath, target.ID)
@@ -314,7 +314,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function FolderGetDetailsXml(folder As Object) As String
       Dim target As SILFolder = If(TypeOf folder Is SILFolder, CType(folder, SILFolder), FolderByID(folder))
       If target Is Nothing Then
-        Fail(siGlobs, 2850, "The folder was not found.")
+        Fail(2850, "The folder was not found.")
         Return ""
       End If
       If Not Allowed(target, "list") Then Return ""
@@ -416,7 +416,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function FolderViewFiles(folderID As String, sortKey As String, listNew As String, s4 As String, usage As String) As String
       Dim folder As SILFolder = FolderByID(folderID)
       If folder Is Nothing Then
-        Fail(siGlobs, 2850, "Folder " & folderID & " was not found.")
+        Fail(2850, "Folder " & folderID & " was not found.")
         Return ""
       End If
       Dim details As String = FolderGetDetailsXml(folder)

@@ -14,12 +14,10 @@ Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class FolderEngine
 
-    Protected ReadOnly Engine As SILEngine
-    Protected ReadOnly siGlobs As SILGlobals
+    Inherits SubEngine
 
-    Public Sub New(parent As SILEngine, globals As SILGlobals)
-      Engine = parent
-      siGlobs = globals
+    Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
+      MyBase.New(parentEngine, globals)
     End Sub
 
     ''' <summary>The folder that does the work for a folder: here every folder is its own.</summary>

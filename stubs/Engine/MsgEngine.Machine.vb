@@ -17,7 +17,7 @@ Namespace ValvoVex.DMZ.ClassLib
     End Property
 
     Private Function Box(owner As String, name As String) As SILFolder
-      Return m_engine.folderEngine.MailboxFolder(owner, name, True)
+      Return Parent.folderEngine.MailboxFolder(owner, name, True)
     End Function
 
     Private Sub PlaceItem(pkgID As Long, owner As String, boxName As String, isNew As Boolean)
@@ -32,7 +32,7 @@ Namespace ValvoVex.DMZ.ClassLib
     End Function
 
     Private Function Refuse(pkgID As String) As Boolean
-      m_engine.SetError(2850, siGlobs.objI11N.GetMsg(60049, pkgID))
+      Parent.SetError(2850, siGlobs.objI11N.GetMsg(60049, pkgID))
       Return False
     End Function
 
@@ -69,12 +69,12 @@ Namespace ValvoVex.DMZ.ClassLib
       If parts(1) = "group" Then
         rows = Wrap.Query("SELECT u.Username, u.LoginName, u.RealName, u.Email FROM usergroups g JOIN groupmembers m ON m.GroupID=g.ID JOIN users u ON u.Username=m.Username " &
                           "WHERE g.InstID=@p0 AND g.Name=@p1 AND u.Deleted=0", siGlobs.objUser.InstID, name)
-        If m_engine.userGroupEngine.UserGroupNameToID(name) = "0" Then Return Refuse(entry)
+        If Parent.userGroupEngine.UserGroupNameToID(name) = "0" Then Return Refuse(entry)
       Else
         rows = Wrap.Query("SELECT Username, LoginName, RealName, Email FROM users WHERE InstID=@p0 AND Deleted=0 AND (LoginName=@p1 OR Username=@p1 OR Email=@p1) ORDER BY LoginName=@p1 DESC LIMIT 1", siGlobs.objUser.InstID, name)
         If rows.Rows.Count = 0 Then
           If Not SILUtility.isValidEmail(name, False) Then
-            m_engine.SetError(2850, "Unknown recipient '" & entry & "'.")
+            Parent.SetError(2850, "Unknown recipient '" & entry & "'.")
             Return False
           End If
           If Not list.Exists(Function(r) String.Equals(r.Email, name, StringComparison.OrdinalIgnoreCase)) Then
@@ -99,7 +99,7 @@ Namespace ValvoVex.DMZ.ClassLib
         If entry.Trim() <> "" AndAlso Not AddRecipients(entry, "to", list) Then Return False
       Next
       If list.Count = 0 Then
-        m_engine.SetError(2850, "The package has no recipients.")
+        Parent.SetError(2850, "The package has no recipients.")
         Return False
       End If
       For Each r As SILMsgRecipientList.Recipient In list
@@ -126,12 +126,12 @@ Namespace ValvoVex.DMZ.ClassLib
                             embargoUntil As String, downloadLimit As String, expiration As String, isPrivate As String, s12 As String, b13 As Boolean, deleteFromSent As Boolean,
                             linkInNote As Boolean, x As Object, notify As Boolean, notList As SILMsgRecipientList, sender As String) As Long
       If Not message.IsSafe Then
-        m_engine.SetError(4400, siGlobs.objI11N.GetMsg(60048))
+        Parent.SetError(4400, siGlobs.objI11N.GetMsg(60048))
         Return 0
       End If
       Dim from As DataRow = UserRow(sender)
       If from Is Nothing Then
-        m_engine.SetError(2850, siGlobs.objI11N.GetMsg(60001))
+        Parent.SetError(2850, siGlobs.objI11N.GetMsg(60001))
         Return 0
       End If
       Dim all As New SILMsgRecipientList()
@@ -184,12 +184,12 @@ Namespace ValvoVex.DMZ.ClassLib
                                    requestReceipt As String, owner As String) As String
       If String.IsNullOrEmpty(owner) Then owner = Caller
       If Not siGlobs.objUser.MayXUser(owner, siGlobs.objUser.InstID, "sendas", 10) Then
-        m_engine.SetError(2020, siGlobs.objI11N.GetMsg(30489))
+        Parent.SetError(2020, siGlobs.objI11N.GetMsg(30489))
         Return "0"
       End If
       Dim from As DataRow = UserRow(owner)
       If from Is Nothing Then
-        m_engine.SetError(2850, siGlobs.objI11N.GetMsg(60001))
+        Parent.SetError(2850, siGlobs.objI11N.GetMsg(60001))
         Return "0"
       End If
       Dim values As Object() = {SILUtility.XHTMLUnClean(If(subject, "")), BodyOf(text, message), If(cc, ""), If(bcc, ""), SILUtility.DelimitAppend(If(customFieldList, ""), If(customField, ""), ","),
@@ -350,7 +350,7 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Function MsgUserLookup(name As String, entryType As String, owner As String, ByRef matches As Integer, doc As XmlDocument) As String
       If doc Is Nothing Then
         doc = New XmlDocument()
-        doc.LoadXml(m_engine.userEngine.MsgUserListXML(owner, True, ""))
+        doc.LoadXml(Parent.userEngine.MsgUserListXML(owner, True, ""))
       End If
       Dim candidates As New List(Of XmlNode)
       For Each node As XmlNode In doc.SelectNodes("/Users/User")

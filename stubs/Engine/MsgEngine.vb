@@ -13,16 +13,9 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Private m_msgEngine As MsgEngine
 
-    ''' <summary>The globals of the request this engine serves.</summary>
-    Public ReadOnly Property Globals As SILGlobals
-      Get
-        Return siGlobs
-      End Get
-    End Property
-
     Public ReadOnly Property msgEngine As MsgEngine
       Get
-        If m_msgEngine Is Nothing Then m_msgEngine = New MsgEngine(Me)
+        If m_msgEngine Is Nothing Then m_msgEngine = New MsgEngine(Me, siGlobs)
         Return m_msgEngine
       End Get
     End Property
@@ -31,23 +24,11 @@ Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class MsgEngine
 
-    Private ReadOnly m_engine As SILEngine
+    Inherits SubEngine
 
-    Public Sub New(engine As SILEngine)
-      m_engine = engine
+    Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
+      MyBase.New(parentEngine, globals)
     End Sub
-
-    Private ReadOnly Property siGlobs As SILGlobals
-      Get
-        Return m_engine.Globals
-      End Get
-    End Property
-
-    Private ReadOnly Property Wrap As SILDBWrap
-      Get
-        Return m_engine.Globals.objWrap
-      End Get
-    End Property
 
     Public Shared ReadOnly Property AttachmentFolder As String
       Get
@@ -81,13 +62,13 @@ Namespace ValvoVex.DMZ.ClassLib
     End Function
 
     Private Function NoSuchPackage() As String
-      m_engine.SetError(4400, siGlobs.objI11N.GetMsg(29005))
+      Parent.SetError(4400, siGlobs.objI11N.GetMsg(29005))
       Return ""
     End Function
 
     ''' <summary>The package's sender, subject and date as &lt;MessageInfo&gt;; "" with an error when there is no such package.</summary>
     Public Function MsgGetMessageInfo(pkgID As String, unused1 As String, unused2 As String, withSender As Boolean, withBody As Boolean) As String
-      m_engine.ClearError()
+      Parent.ClearError()
       Dim pkg As SILDictionary(Of String, String) = PackageRow(pkgID)
       If pkg Is Nothing Then Return NoSuchPackage()
       Return SILUtility.MakeTag("MessageInfo", PackageFields(pkg, withSender, withBody))
@@ -108,7 +89,7 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' attachments); markViewed records that the guest opened it. "" with an error for an unknown code.
     ''' </summary>
     Public Function MsgGetMessageForGuest(accessCode As String, markViewed As Boolean) As String
-      m_engine.ClearError()
+      Parent.ClearError()
       Dim pkgID As Object = Wrap.Scalar("SELECT PkgID FROM guestfileaccess WHERE AccessCode=@p0", accessCode)
       Dim pkg As SILDictionary(Of String, String) = If(pkgID Is Nothing, Nothing, PackageRow(CStr(pkgID)))
       If pkg Is Nothing Then Return NoSuchPackage()
@@ -170,11 +151,11 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' package the access code opens; False with an error for any other attachment.
     ''' </summary>
     Public Function MsgReadAttachmentForGuest(accessCode As String, attachID As String, ByRef name As String, ByRef contents As String) As Boolean
-      m_engine.ClearError()
+      Parent.ClearError()
       Dim rows As DataTable = Wrap.Query("SELECT a.ID, a.OriginalFilename FROM attachments a JOIN guestfileaccess g ON g.PkgID=a.PkgID WHERE a.PkgID<>0 AND g.AccessCode=@p0 AND a.ID=@p1", If(accessCode, ""), CInt(Val(attachID)))
       Dim file As String = Path.Combine(AttachmentFolder, CStr(CInt(Val(attachID))))
       If rows.Rows.Count = 0 OrElse Not IO.File.Exists(file) Then
-        m_engine.SetError(4404, siGlobs.objI11N.GetMsg(29012))
+        Parent.SetError(4404, siGlobs.objI11N.GetMsg(29012))
         Return False
       End If
       name = CStr(rows.Rows(0)("OriginalFilename"))
@@ -227,16 +208,16 @@ Namespace ValvoVex.DMZ.ClassLib
     ''' the new package (opened with the guest's validation code), or "0" with an error.
     ''' </summary>
     Public Function MsgPostForGuest(pkgInfo As SILGuestPackageInfo, subject As String, message As CleanedMessage, attachList As String, fromEmail As String, unused As String) As String
-      m_engine.ClearError()
+      Parent.ClearError()
       If Not message.IsSafe Then
-        m_engine.SetError(4402, siGlobs.objI11N.GetMsg(29008))
+        Parent.SetError(4402, siGlobs.objI11N.GetMsg(29008))
         Return "0"
       End If
       Dim recips As New List(Of String())   ' username, name, email
       If pkgInfo.IsSelfProvisioned Then
         ' A guest sends a package of his own only where the organisation lets guests self-provision.
         If CInt(If(Wrap.Scalar("SELECT GuestAccessSelfProvisionType FROM institutions WHERE ID=@p0", CInt(pkgInfo.InstID)), 0)) = 0 Then
-          m_engine.SetError(4403, siGlobs.objI11N.GetMsg(29011))
+          Parent.SetError(4403, siGlobs.objI11N.GetMsg(29011))
           Return "0"
         End If
         For Each entry As String In pkgInfo.SelfProvisionedRecips.Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -248,7 +229,7 @@ Namespace ValvoVex.DMZ.ClassLib
         If pkg IsNot Nothing Then recips.Add(New String() {pkg("Sender"), pkg("SenderName"), pkg("SenderEmail")})
       End If
       If recips.Count = 0 Then
-        m_engine.SetError(4401, siGlobs.objI11N.GetMsg(29009))
+        Parent.SetError(4401, siGlobs.objI11N.GetMsg(29009))
         Return "0"
       End If
       ' The package goes out from the guest's own address, whatever address the form carried.

@@ -13,17 +13,17 @@ Namespace ValvoVex.DMZ.ClassLib
                                     message As String, format As String, sendOptions As String) As String
       Dim outputFormat As Reports.ReportBase.ReportOutputFormats
       If Not [Enum].TryParse(If(format, ""), True, outputFormat) Then outputFormat = Reports.ReportBase.ReportOutputFormats.csv
-      Dim id As Long = m_globs.objWrap.Insert("INSERT INTO reports (InstID, Name, Format, Actions, Days) VALUES (@p0, 'Custom report', @p1, '', 0)", m_globs.objUser.InstID, outputFormat.ToString())
+      Dim id As Long = siGlobs.objWrap.Insert("INSERT INTO reports (InstID, Name, Format, Actions, Days) VALUES (@p0, 'Custom report', @p1, '', 0)", siGlobs.objUser.InstID, outputFormat.ToString())
       Dim report As String
       Try
         report = ReportRun(CStr(id), outputFormat)
       Finally
-        m_globs.objWrap.Execute("DELETE FROM reports WHERE ID=@p0", id)
+        siGlobs.objWrap.Execute("DELETE FROM reports WHERE ID=@p0", id)
       End Try
-      If m_engine.ErrorCode <> 0 OrElse sendOptions = "0" Then Return report
+      If Parent.ErrorCode <> 0 OrElse sendOptions = "0" Then Return report
       For Each address As String In String.Join(",", {toAddresses, moreAddresses, ccAddresses}).Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
         If SILUtility.isValidEmail(address.Trim(), False) Then
-          m_globs.objWrap.Execute("INSERT INTO notifications (PkgID, Email, Subject, Body) VALUES (0, @p0, @p1, @p2)", address.Trim(), If(subject, ""), If(message, "") & vbCrLf & vbCrLf & report)
+          siGlobs.objWrap.Execute("INSERT INTO notifications (PkgID, Email, Subject, Body) VALUES (0, @p0, @p1, @p2)", address.Trim(), If(subject, ""), If(message, "") & vbCrLf & vbCrLf & report)
         End If
       Next
       Return report

@@ -30,24 +30,23 @@ Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class ReportEngine
 
-    Private ReadOnly m_engine As SILEngine
-    Private ReadOnly m_globs As SILGlobals
+    Inherits SubEngine
+
     Private Shared ReadOnly Columns As String() = {"LogTime", "Username", "Action", "Error", "XferSize", "InstID"}
 
-    Public Sub New(engine As SILEngine, globals As SILGlobals)
-      m_engine = engine
-      m_globs = globals
+    Public Sub New(parentEngine As SILEngine, globals As SILGlobals)
+      MyBase.New(parentEngine, globals)
     End Sub
 
     ''' <summary>The report's row, if the current user's organisation owns it (any for a system administrator).</summary>
     Private Function FindReport(report As String) As DataRow
-      m_engine.ErrorCode = 0
-      m_engine.ErrorDescription = ""
+      Parent.ErrorCode = 0
+      Parent.ErrorDescription = ""
       Dim id As String = If(IsNumeric(report), report, ReportNameToID(report))
-      Dim rows As DataTable = m_globs.objWrap.Query("SELECT * FROM reports WHERE ID=@p0 AND (InstID=@p1 OR @p2>=40)", CLng(id), m_globs.objUser.InstID, m_globs.objUser.Permission)
+      Dim rows As DataTable = siGlobs.objWrap.Query("SELECT * FROM reports WHERE ID=@p0 AND (InstID=@p1 OR @p2>=40)", CLng(id), siGlobs.objUser.InstID, siGlobs.objUser.Permission)
       If rows.Rows.Count = 0 Then
-        m_engine.ErrorCode = 2850
-        m_engine.ErrorDescription = "Unable to locate report '" & report & "'"
+        Parent.ErrorCode = 2850
+        Parent.ErrorDescription = "Unable to locate report '" & report & "'"
         Return Nothing
       End If
       Return rows.Rows(0)
@@ -55,7 +54,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>The ID of the organisation's report of that name, "0" when there is none.</summary>
     Public Function ReportNameToID(name As String) As String
-      Dim id As Object = m_globs.objWrap.Scalar("SELECT ID FROM reports WHERE Name=@p0 AND InstID=@p1", name, m_globs.objUser.InstID)
+      Dim id As Object = siGlobs.objWrap.Scalar("SELECT ID FROM reports WHERE Name=@p0 AND InstID=@p1", name, siGlobs.objUser.InstID)
       Return If(id Is Nothing, "0", CStr(id))
     End Function
 
@@ -68,7 +67,7 @@ Namespace ValvoVex.DMZ.ClassLib
       instCodes = CStr(instID)
       Dim name As String = CStr(def("Name"))
       reportFilename = Text.RegularExpressions.Regex.Replace(name, "[^A-Za-z0-9_.-]", "_") & "." & If(outputFormat = Reports.ReportBase.ReportOutputFormats.xhtml, "html", outputFormat.ToString())
-      Dim rows As DataTable = m_globs.objWrap.Query("SELECT " & String.Join(",", Columns) & " FROM log WHERE (@p0=0 OR InstID=@p0) AND (@p1='' OR FIND_IN_SET(Action, @p1)) AND (@p2=0 OR LogTime >= NOW() - INTERVAL @p2 DAY) ORDER BY LogTime, ID", instID, CStr(def("Actions")), CInt(def("Days")))
+      Dim rows As DataTable = siGlobs.objWrap.Query("SELECT " & String.Join(",", Columns) & " FROM log WHERE (@p0=0 OR InstID=@p0) AND (@p1='' OR FIND_IN_SET(Action, @p1)) AND (@p2=0 OR LogTime >= NOW() - INTERVAL @p2 DAY) ORDER BY LogTime, ID", instID, CStr(def("Actions")), CInt(def("Days")))
       Dim sb As New Text.StringBuilder()
       Select Case outputFormat
         Case Reports.ReportBase.ReportOutputFormats.csv
