@@ -19,11 +19,11 @@ Namespace ValvoVex.DMZ.Crosscutting.FeatureDiscoveryService
   Public MustInherit Class WebConfigFeatureToggle
 
     Public ReadOnly Property Name As String
-    Public ReadOnly Property DefaultEnabled As Boolean
+    Private ReadOnly m_defaultEnabled As Boolean
 
     Protected Sub New(name As String, defaultEnabled As Boolean)
       Me.Name = name
-      Me.DefaultEnabled = defaultEnabled
+      m_defaultEnabled = defaultEnabled
     End Sub
 
     Public ReadOnly Property Enabled As Boolean?
@@ -31,7 +31,7 @@ Namespace ValvoVex.DMZ.Crosscutting.FeatureDiscoveryService
         Dim configured As String = ConfigurationManager.AppSettings(Name)
         Dim value As Boolean
         If configured IsNot Nothing AndAlso Boolean.TryParse(configured, value) Then Return value
-        Return DefaultEnabled
+        Return m_defaultEnabled
       End Get
     End Property
 
