@@ -6,7 +6,7 @@ Namespace ValvoVex.DMZ.ClassLib
   Partial Public Class SILCrypt
 
     ''' <summary>Hex SHA-256 of the text's UTF-8 bytes.</summary>
-    Public Function DMZHashOfString(text As String) As String
+    Public Shared Function DMZHashOfString(text As String) As String
       Using sha As SHA256 = SHA256.Create()
         Return BitConverter.ToString(sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(If(text, "")))).Replace("-", "").ToLower()
       End Using

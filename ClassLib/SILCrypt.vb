@@ -9,10 +9,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>lower(hex(SHA-256(UTF-8 of salt and password))), as users.Password keeps it.</summary>
     Public Shared Function HashPassword(salt As String, password As String) As String
-      Using sha As SHA256 = SHA256.Create()
-        Dim hash As Byte() = sha.ComputeHash(Text.Encoding.UTF8.GetBytes(salt & password))
-        Return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant()
-      End Using
+      Return DMZHashOfString(salt & password)
     End Function
 
     Public Function CheckPassword(salt As String, password As String, storedHash As String) As Boolean

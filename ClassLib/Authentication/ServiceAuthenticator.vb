@@ -8,11 +8,10 @@ Namespace ValvoVex.DMZ.ClassLib.Authentication
     ''' <summary>A new random challenge bound to the session (hex of SHA-256 over the session ID and a nonce).</summary>
     Public Shared Function CreateChallenge(sessionID As String) As String
       Dim nonce(15) As Byte
-      Using rng As RandomNumberGenerator = RandomNumberGenerator.Create(), sha As SHA256 = SHA256.Create()
+      Using rng As RandomNumberGenerator = RandomNumberGenerator.Create()
         rng.GetBytes(nonce)
-        Dim data As Byte() = Text.Encoding.UTF8.GetBytes(If(sessionID, "") & ":" & Convert.ToBase64String(nonce))
-        Return BitConverter.ToString(sha.ComputeHash(data)).Replace("-", "").ToLower()
       End Using
+      Return SILCrypt.DMZHashOfString(If(sessionID, "") & ":" & Convert.ToBase64String(nonce))
     End Function
 
   End Class

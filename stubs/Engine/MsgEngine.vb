@@ -3,7 +3,6 @@
 ' them by access code, on the tables packages, recipients, attachments and guestfileaccess.
 ' Attachment contents are the files attachments/<ID> under the data folder.
 Imports System.IO
-Imports System.Security.Cryptography
 Imports ValvoVex.DMZ.ClassLib.Dto
 Imports ValvoVex.DMZ.Core
 
@@ -38,10 +37,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>The validation code of a guest's access code and password: hex SHA-256 of both.</summary>
     Public Function MsgMakeGuestFileValidationCode(accessCode As String, password As String) As String
-      Using sha As SHA256 = SHA256.Create()
-        Dim hash As Byte() = sha.ComputeHash(Text.Encoding.UTF8.GetBytes(accessCode & password))
-        Return BitConverter.ToString(hash).Replace("-", "").ToLower()
-      End Using
+      Return SILCrypt.DMZHashOfString(accessCode & password)
     End Function
 
     ''' <summary>A new access code: 20 random letters and digits.</summary>
