@@ -23,7 +23,8 @@ Namespace ValvoVex.DMZ.Core
     Default Public Shadows Property Item(key As TKey) As TValue
       Get
         Dim value As TValue
-        If TryGetValue(key, value) OrElse Not m_hasDefault Then Return MyBase.Item(key)
+        If TryGetValue(key, value) Then Return value
+        If Not m_hasDefault Then Return MyBase.Item(key)
         Return m_default
       End Get
       Set(value As TValue)
