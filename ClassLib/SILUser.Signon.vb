@@ -268,7 +268,7 @@ Namespace ValvoVex.DMZ.ClassLib
 
     Public Sub ActAsAnonymousInInst(instID As Integer)
       ActAsAnonymous()
-      Me.InstID = instID
+      Me.InstID = 0 ' GetInstInfo sets it where the organisation exists
       GetInstInfo(instID)
     End Sub
 

@@ -36,7 +36,7 @@ Namespace ValvoVex.DMZ.ClassLib
       doc.LoadXml(xml)
       Using writer As New StringWriter()
         transform.Transform(doc, Nothing, writer)
-        Return writer.ToString()
+        Return writer.ToString().Replace(ChrW(160), "&nbsp;") ' as HTML output writes it
       End Using
     End Function
 
@@ -67,10 +67,11 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>
     ''' A setting may hold one text per language as "code::text" parts joined by "||"; this picks
-    ''' the part of the given language, else the first (the default language's). A text with no
-    ''' parts is returned whole.
+    ''' the part of the given language (by default the current one), else the first (the default
+    ''' language's). A text with no parts is returned whole.
     ''' </summary>
     Public Function GetSubstrForLang(text As String, Optional lang As String = "") As String
+      If lang = "" AndAlso siGlobs IsNot Nothing Then lang = siGlobs.objI11N.GetLang()
       If text Is Nothing OrElse Not Regex.IsMatch(text, "^[A-Za-z_-]{2,10}::") Then Return If(text, "")
       Dim parts As String() = Split(text, "||")
       For Each part As String In parts

@@ -34,7 +34,7 @@ Public Class WebPostTests
   End Function
 
   <Fact>
-  Public Sub AFormPostIsSavedInItsFolderWithTheReplyPageAndANotice()
+  Public Sub AFormPostIsSavedInItsFolderWithTheReplyPageAndANoticeAndDownloads()
     Dim folder As Integer = MakeFolder(1, responseText:="Thanks [name], your number is [trackingid].")
     Dim body As String = Web.Text(New Web().Post("/webpost.aspx", "silock:FolderID", CStr(folder), "Name", "Ann & Bo", "msg", "Hi", "silock:email", "ann@example.com"))
     Dim fileID As Object = Web.Sql("SELECT ID FROM files WHERE FolderID=@p0", folder)
@@ -42,6 +42,24 @@ Public Class WebPostTests
     Assert.Equal("<name>Ann &amp; Bo</name><msg>Hi</msg><email>ann@example.com</email>", StoredText(fileID))
     Assert.Equal("Thanks Ann & Bo, your number is " & CStr(fileID) & ".", CStr(Web.Sql("SELECT Body FROM notices WHERE FileID=@p0 AND Recipient='ann@example.com'", fileID)))
     Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND FileID=@p0 AND Error=0", CStr(fileID))))
+    ' A reader of the folder downloads the saved post under a name made from its ID.
+    Dim reader As String = SignonTests.MakeUser("pw")
+    Web.Sql("INSERT INTO folderperms (FolderID, Username, Permission) VALUES (@p0, CONCAT('1-', @p1), 1 << 20)", folder, reader)
+    Dim readerWeb As New Web()
+    readerWeb.Post("/human.aspx", "Transaction", "signon", "LoginName", reader, "Password", "pw")
+    Dim download As HttpResponseMessage = readerWeb.Get("/DownloadFile.aspx?Arg01=" & CStr(fileID))
+    Assert.Equal("<name>Ann &amp; Bo</name><msg>Hi</msg><email>ann@example.com</email>", Web.Text(download))
+    Assert.Contains(CStr(fileID) & ".xml", download.Content.Headers.ContentDisposition.ToString())
+  End Sub
+
+  <Fact>
+  Public Sub TheReplyAndTheNoticeAreInThePostsLanguageWithPlainSpaces()
+    Dim inst As Integer = MakeInst()
+    Web.Sql("UPDATE institutions SET LangsOrgAllowed='en,fr' WHERE ID=@p0", inst)
+    Dim folder As Integer = MakeFolder(inst, responseText:="en::Thanks [name]||fr::Merci [name] pour [msg]")
+    Dim body As String = Web.Text(New Web().Post("/webpost.aspx", "valvovex_OrgID", CStr(inst), "valvovex_FolderID", CStr(folder), "valvovex_Language", "fr", "valvovex_email", "ann@example.com", "Name", "Ann", "msg", "Hi"))
+    Assert.Contains("Merci Ann pour Hi", body)
+    Assert.Equal("Merci Ann pour Hi", CStr(Web.Sql("SELECT Body FROM notices WHERE Recipient='ann@example.com' AND FileID=(SELECT ID FROM files WHERE FolderID=@p0)", folder)))
   End Sub
 
   <Fact>
@@ -71,6 +89,7 @@ Public Class WebPostTests
     Dim other As Integer = MakeFolder(MakeInst())
     Assert.Contains("Invalid Folder ID: " & other, Web.Text(New Web().Post("/webpost.aspx", "silock:folderid", CStr(other), "a", "1")))
     Assert.Contains("Invalid or blank Inst ID", Web.Text(New Web().Post("/webpost.aspx?abc", "silock:instid", "0", "a", "1")))
+    Assert.Contains("Invalid Inst ID: '99999'", Web.Text(New Web().Post("/webpost.aspx", "valvovex_OrgID", "99999", "valvovex_FolderID", "1", "a", "1")))
   End Sub
 
   <Fact>

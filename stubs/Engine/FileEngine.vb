@@ -83,6 +83,7 @@ Namespace ValvoVex.DMZ.ClassLib
         Parent.ErrorDescription = ex.Message
         Return 30
       End Try
+      If String.IsNullOrEmpty(originalFilename) Then originalFilename = newFileID & ".xml" ' a buffer given no name downloads under its ID
       Return upload.FileEndUploadGood(newFileID, CStr(folderID), bytes.Length, "", originalFilename, "", "", False, 0, "", "", "", "", False, False)
     End Function
 
