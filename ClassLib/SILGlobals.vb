@@ -29,6 +29,8 @@ Namespace ValvoVex.DMZ.ClassLib
     Public Password As String = ""
     Public FromSignon As String = ""
     Public FromCertToUser As String = ""
+    ''' <summary>With FromCertToUser: "organisation/login name/certificate hash" of the user certtouser.aspx found.</summary>
+    Public CertToUser As String = ""
     Public CsrfTokenIncoming As String = ""
     Public NoWiz As String = ""
     Public MinWizVersion As String = ""
@@ -128,11 +130,19 @@ Namespace ValvoVex.DMZ.ClassLib
         objSession.SetValue("MyArgs_" & name, ArgumentValue(name))
       Next
       If includePassword Then objSession.SetValue("MyArgs_Password", Password)
+      If FromCertToUser <> "" AndAlso SILUtility.MakeCertWrapperFromRequest(MyRequest).IsPresent Then
+        objSession.SetValue("MyArgs_FromCertToUser", FromCertToUser)
+        objSession.SetValue("MyArgs_CertToUser", OrgID & "/" & LoginName & "/" & SILUtility.MakeCertWrapperFromRequest(MyRequest).GetX509Certificate2().GetCertHashString())
+      End If
       objSession.SetValue("MyArgs_Saved", "1")
     End Sub
 
     Public Sub LoadArgumentsFromSessionIfNeeded()
       If objSession.GetValue("MyArgs_Saved") <> "1" Then Return
+      FromCertToUser = objSession.GetValue("MyArgs_FromCertToUser")
+      CertToUser = objSession.GetValue("MyArgs_CertToUser")
+      objSession.RemoveValue("MyArgs_FromCertToUser")
+      objSession.RemoveValue("MyArgs_CertToUser")
       For Each name As String In ArgNames
         If ArgumentValue(name) = "" Then ArgumentValue(name) = objSession.GetValue("MyArgs_" & name)
         objSession.RemoveValue("MyArgs_" & name)
@@ -158,7 +168,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim found As String = ""
       If objWrap Is Nothing Then InitVariables(True)
       If orgHint <> "" Then
-        If IsNumeric(orgHint) Then
+        If IsID(orgHint) Then
           found = CStr(objWrap.Scalar("SELECT ID FROM institutions WHERE ID=@p0", CInt(orgHint)))
         Else
           found = CStr(objWrap.Scalar("SELECT ID FROM institutions WHERE Name=@p0", orgHint))
@@ -169,13 +179,18 @@ Namespace ValvoVex.DMZ.ClassLib
         If objSession IsNot Nothing Then candidates.Add(objSession.GetValue("MyInstID"))
         If MyRequest IsNot Nothing AndAlso MyRequest.Cookies("siLockLongTermInstID") IsNot Nothing Then candidates.Add(MyRequest.Cookies("siLockLongTermInstID").Value)
         For Each candidate As String In candidates
-          If found = "" AndAlso IsNumeric(candidate) Then found = CStr(objWrap.Scalar("SELECT ID FROM institutions WHERE ID=@p0", CInt(candidate)))
+          If found = "" AndAlso IsID(candidate) Then found = CStr(objWrap.Scalar("SELECT ID FROM institutions WHERE ID=@p0", CInt(candidate)))
         Next
         If found = "" AndAlso MyRequest IsNot Nothing Then found = CStr(objWrap.Scalar("SELECT ID FROM institutions WHERE Hostname<>'' AND Hostname=@p0", MyRequest.Url.Host))
       End If
       If found = "" Then found = CStr(objWrap.Scalar("SELECT ID FROM institutions WHERE DefaultInst=1"))
       OrgID = If(found, "0")
       Return OrgID
+    End Function
+
+    ''' <summary>A number that fits an ID; any other text is no ID.</summary>
+    Private Shared Function IsID(text As String) As Boolean
+      Return IsNumeric(text) AndAlso Math.Abs(CDbl(text)) <= Integer.MaxValue
     End Function
 
     ''' <summary>The language asked for by the request or its cookie; "" means the default.</summary>

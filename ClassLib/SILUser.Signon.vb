@@ -243,14 +243,18 @@ Namespace ValvoVex.DMZ.ClassLib
       Return False
     End Function
 
-    ''' <summary>The request's client certificate has its hash registered to this user in certinfo.</summary>
+    ''' <summary>
+    ''' The request's client certificate has its hash registered to this user in certinfo, or is the
+    ''' one certtouser.aspx found this user by (FromCertToUser).
+    ''' </summary>
     Private Function ClientCertMatchesUser() As Boolean
       If siGlobs.MyRequest Is Nothing Then Return False
       Dim cert As SILClientCert = SILUtility.MakeCertWrapperFromRequest(siGlobs.MyRequest)
       If Not cert.IsPresent Then Return False
       If cert.IsGateWayCertificatePresent AndAlso Not IsIPTrusted(0, siGlobs.MyRequest.UserHostAddress) Then Return False
-      Return siGlobs.objWrap.Scalar("SELECT ID FROM certinfo WHERE Username=@p0 AND CertType='1' AND DataType='1' AND CertData=@p1",
-                                    Username, cert.GetX509Certificate2().GetCertHashString()) IsNot Nothing
+      Dim hash As String = cert.GetX509Certificate2().GetCertHashString()
+      If siGlobs.FromCertToUser <> "" AndAlso String.Equals(siGlobs.CertToUser, InstID & "/" & LoginName & "/" & hash, StringComparison.OrdinalIgnoreCase) Then Return True
+      Return siGlobs.objWrap.Scalar("SELECT ID FROM certinfo WHERE Username=@p0 AND CertType='1' AND DataType='1' AND CertData=@p1", Username, hash) IsNot Nothing
     End Function
 
     ''' <summary>Resumes as a signed-on user by user name (no password): False when there is no such active user.</summary>

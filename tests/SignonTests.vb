@@ -22,6 +22,8 @@ Public Class SignonTests
     Dim body As String = Web.Text(New Web().Get("/human.aspx"))
     Assert.Contains("<form id=""signon""", body)
     Assert.Contains("name=""Password""", body)
+    ' An organisation ID too large for an ID is no ID: the default organisation's form shows.
+    Assert.Contains("<input type=""hidden"" name=""OrgID"" value=""1"">", Web.Text(New Web().Get("/human.aspx?OrgID=99999999999")))
   End Sub
 
   <Fact>
@@ -49,10 +51,13 @@ Public Class SignonTests
     web.Get("/human.aspx")
     Dim oldId As String = web.Cookies.GetCookies(New Uri(Web.BaseUrl))("ASP.NET_SessionId").Value
     SignOn(web, name, "right")
-    Assert.Contains("<span id=""loginname"">" & name & "</span>", Web.Text(web.Get("/human.aspx")))
-    Assert.NotEqual(oldId, web.Cookies.GetCookies(New Uri(Web.BaseUrl))("ASP.NET_SessionId").Value)
+    ' Before the browser's next request, the old ID carries neither the user nor a row.
     Dim fixated As New Web()
     fixated.Cookies.Add(New Uri(Web.BaseUrl), New System.Net.Cookie("ASP.NET_SessionId", oldId))
+    Assert.Contains("<form id=""signon""", Web.Text(fixated.Get("/human.aspx")))
+    Assert.Equal(0L, CLng(Web.Sql("SELECT COUNT(*) FROM usersessions WHERE SessionID=@p0", oldId)))
+    Assert.Contains("<span id=""loginname"">" & name & "</span>", Web.Text(web.Get("/human.aspx")))
+    Assert.NotEqual(oldId, web.Cookies.GetCookies(New Uri(Web.BaseUrl))("ASP.NET_SessionId").Value)
     Assert.Contains("<form id=""signon""", Web.Text(fixated.Get("/human.aspx")))
   End Sub
 
@@ -100,13 +105,19 @@ Public Class SignonTests
     End Using
   End Function
 
-  <Fact>
-  Public Sub ARegisteredClientCertificateSignsOnThroughCertToUserAndHumancc()
-    Dim name As String = MakeUser("not used")
+  ''' <summary>A client certificate with CN=name from the start's client CA, as dir/c.pem and dir/c.key; answers dir.</summary>
+  Private Shared Function MakeClientCert(name As String) As String
     Dim dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), name)).FullName
     Dim ca As String = IO.Path.Combine(Web.Root, ".run", "tls", "client-ca")
     Run("openssl", $"req -newkey rsa:2048 -nodes -subj /CN={name} -keyout {dir}/c.key -out {dir}/c.csr")
     Run("openssl", $"x509 -req -in {dir}/c.csr -CA {ca}.pem -CAkey {ca}.key -set_serial {DateTime.Now.Ticks} -days 1 -out {dir}/c.pem")
+    Return dir
+  End Function
+
+  <Fact>
+  Public Sub ARegisteredClientCertificateSignsOnThroughCertToUserAndHumancc()
+    Dim name As String = MakeUser("not used")
+    Dim dir As String = MakeClientCert(name)
     Dim hash As String = New X509Certificate2($"{dir}/c.pem").GetCertHashString()
     Web.Sql("UPDATE institutions SET AllowUsernameFromClientCert=1 WHERE ID=1")
     Web.Sql("INSERT INTO certinfo (ID, Username, InstID, CertType, DataType, CertData) VALUES (@p0, @p1, 1, '1', '1', @p2)", name, "1-" & name, hash)
@@ -117,6 +128,22 @@ Public Class SignonTests
     ' A sign-on on humancc.aspx needs no password with the certificate, and fails without it.
     Assert.Contains("<span id=""loginname"">" & name & "</span>", Run("curl", $"{curl} -d Transaction=signon&LoginName={name} {https}/humancc.aspx"))
     Assert.Contains("Invalid username or password.", Run("curl", $"-sk -d Transaction=signon&LoginName={name} {https}/humancc.aspx"))
+  End Sub
+
+  <Fact>
+  Public Sub AUserFoundByARegisteredCertificateCNSignsOnOnlyAsThatUserWithThatCertificate()
+    Dim name As String = MakeUser("not used")
+    Dim other As String = MakeUser("not used")
+    Dim dir As String = MakeClientCert("cn" & name)
+    Web.Sql("UPDATE institutions SET AllowUsernameFromClientCert=1 WHERE ID=1")
+    Web.Sql("INSERT INTO certinfo (ID, Username, InstID, CertType, DataType, CertData) VALUES (@p0, @p1, 1, '1', '2', @p2)", name, "1-" & name, "cn" & name)
+    Dim https As String = "https://127.0.0.1:" & (New Uri(Web.BaseUrl).Port + 2000)
+    Dim curl As String = $"-sk --cert {dir}/c.pem --key {dir}/c.key -c {dir}/jar -b {dir}/jar"
+    Assert.Contains("<span id=""loginname"">" & name & "</span>", Run("curl", $"{curl} -L {https}/certtouser.aspx"))
+    ' What certtouser.aspx found holds for the one sign-on after it, for that user alone.
+    Run("curl", $"{curl} {https}/certtouser.aspx")
+    Assert.Contains("Invalid username or password.", Run("curl", $"{curl} -d Transaction=signon&LoginName={other} {https}/humancc.aspx"))
+    Assert.Contains("Invalid username or password.", Run("curl", $"{curl} -d Transaction=signon&LoginName={name} {https}/humancc.aspx"))
   End Sub
 
 End Class
