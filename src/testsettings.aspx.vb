@@ -454,7 +454,7 @@ Public Class SILTestSettings
 
     Private Function SimpleRADIUS_TestConnect() As String
         Dim retVal As String
-        ' The client is built before the Try. Only AuthenticateUser failures become a "Test
+        ' The client only keeps what it is given; AuthenticateUser's failures become a "Test
         ' Failed" message, and that message carries only ex.Message with no client diagnostics.
         Dim rClient As ValvoVex.Net.Radius.RadiusClient = New ValvoVex.Net.Radius.RadiusClient(server, CInt(radiusPort), radiusSecret)
 

@@ -293,23 +293,19 @@ Namespace ValvoVex.Net.Ldap
   ''' <summary>What both clients share: the server path, the connection and the messages.</summary>
   Public MustInherit Class LdapClientBase
 
-    Protected ReadOnly Host As String
-    Protected ReadOnly Port As Integer
-    Protected ReadOnly Secure As Boolean
-    Protected ReadOnly BaseDN As String
+    Private ReadOnly m_server As String
+    Protected Host As String
+    Protected Port As Integer
+    Protected Secure As Boolean
+    Protected BaseDN As String
     Private ReadOnly m_errors As New Text.StringBuilder()
     Private ReadOnly m_diag As New Text.StringBuilder()
 
     Public Property ErrorMessage As String = ""
 
+    ''' <summary>Keeps the server path; Bind reads it.</summary>
     Protected Sub New(server As String)
-      If server Is Nothing Then server = ""
-      If Not server.Contains("://") Then server = "ldap://" & server
-      Dim url As New Uri(server)
-      Secure = url.Scheme.ToLower() = "ldaps"
-      Host = url.Host
-      Port = If(url.IsDefaultPort OrElse url.Port <= 0, If(Secure, 636, 389), url.Port)
-      BaseDN = Uri.UnescapeDataString(url.AbsolutePath.TrimStart("/"c))
+      m_server = If(server, "")
     End Sub
 
     Public ReadOnly Property ErrorMessages As String
@@ -339,6 +335,16 @@ Namespace ValvoVex.Net.Ldap
 
     ''' <summary>Connects and binds; False when the server refuses the credentials, an exception when it can't be reached.</summary>
     Protected Function Bind(conn As LdapConnection, dn As String, password As String) As Boolean
+      Try
+        Dim url As New Uri(If(m_server.Contains("://"), m_server, "ldap://" & m_server))
+        Secure = url.Scheme.ToLower() = "ldaps"
+        Host = url.Host
+        Port = If(url.IsDefaultPort OrElse url.Port <= 0, If(Secure, 636, 389), url.Port)
+        BaseDN = Uri.UnescapeDataString(url.AbsolutePath.TrimStart("/"c))
+      Catch ex As UriFormatException
+        Fail("Bad server path '" & m_server & "': " & ex.Message)
+        Throw
+      End Try
       ' A name with an empty password would be an unauthenticated (anonymous) bind.
       If dn <> "" AndAlso String.IsNullOrEmpty(password) Then
         Fail("No password given for '" & dn & "'")

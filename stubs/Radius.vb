@@ -15,7 +15,6 @@ Namespace ValvoVex.Net.Radius
 
     ''' <summary>Port 0 means RADIUS's own, 1812.</summary>
     Public Sub New(server As String, port As Integer, secret As String)
-      If String.IsNullOrEmpty(server) Then Throw New ArgumentException("No RADIUS server given")
       m_server = server
       m_port = If(port = 0, 1812, port)
       m_secret = Text.Encoding.UTF8.GetBytes(If(secret, ""))
@@ -26,6 +25,7 @@ Namespace ValvoVex.Net.Radius
 
     ''' <summary>True on Access-Accept, False on Access-Reject; throws when no valid answer comes.</summary>
     Public Function AuthenticateUser(user As String, password As String, ByRef authenticated As Boolean) As Boolean
+      If String.IsNullOrEmpty(m_server) Then Throw New ArgumentException("No RADIUS server given")
       Dim id As Byte = CByte(New Random().Next(256))
       Dim authenticator(15) As Byte
       Using rng As RandomNumberGenerator = RandomNumberGenerator.Create()

@@ -127,6 +127,16 @@ Public Class TestSettingsTests
   End Sub
 
   <Fact>
+  Public Sub AnEmptyRadiusServerOrAMalformedLdapPathIsReportedAsTestFailed()
+    Dim body As String = Run("Transaction", "testextauth", "Arg01", "simpleradius_connect", "Arg02", "", "Arg04", "pw", "LoginName", "alice")
+    Assert.Contains("RADIUS Connection Test Results", body)
+    Assert.Contains("Test Failed: No RADIUS server given", body)
+    body = Run("Transaction", "testextauth", "Arg01", "advldap_search", "Arg02", "ldap://bad host:x/dc=dmz,dc=test", "Arg03", "cn=admin,dc=dmz,dc=test", "Arg04", "pw", "Arg08", "uid")
+    Assert.Contains("LDAP Search Test Results", body)
+    Assert.Contains("Test Failed: Bad server path 'ldap://bad host:x/dc=dmz,dc=test'", body)
+  End Sub
+
+  <Fact>
   Public Sub SyslogMessageArrivesWithTheChosenFacility()
     Using listener As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
       listener.Client.ReceiveTimeout = 10000
