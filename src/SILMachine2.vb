@@ -6,7 +6,8 @@ Imports ValvoVex.DMZ.Core
 Imports ValvoVex.DMZ.Core.Cryptography
 
 ''' <summary>
-''' machine2.aspx: the upload interface of the machine transactions, for the signed-on session.
+''' machine2.aspx: the upload interface of the machine transactions, for the signed-on session,
+''' behind machine.aspx's licence check (3400 without a licence).
 ''' Transaction "fileupload": the posted file (multipart) goes into folder Arg01, Arg02 is its
 ''' comment; the reply is machine.aspx's siLockResponse with the new file ID as payload.
 ''' </summary>
@@ -17,14 +18,19 @@ Public Class SILMachine2
 
   Public Sub Machine2Main(ByRef parmRequest As HttpRequest, ByRef parmResponse As HttpResponse, ByRef parmSession As HttpSessionState, ByRef parmApplication As HttpApplicationState)
     Dim Payload As String = ""
+    Dim ErrText As String = Nothing
     siGlobs = New SILGlobals()
     siGlobs.InitGlobals(parmRequest, parmResponse, parmSession, parmApplication)
     siGlobs.InitVariables(True)
     siGlobs.objDebug.Log(50, "---------------------- machine2.aspx starting ------------------------")
-    siGlobs.GetIncomingVariables(False)
+    siGlobs.GetIncomingMachineVariables()
     Try
       If Not SILFilesPage.SignOnFromSession(siGlobs) Then
         SetError(2050, siGlobs.objI11N.GetMsg(42001))
+      ElseIf Not siGlobs.objUtility.FeatureIsValid(If(ListUtility.InList(siGlobs.LicAgentBrand, "ValvoVex DMZ FTP", "ValvoVex DMZ SSH FTP", "ValvoVex DMZ SSH", "ValvoVex Central", "ValvoVex Automation", "MIDMZCheck", "ValvoVex EZ", "ValvoVex Wizard Win", "ValvoVex Wizard Java", "ValvoVex Xfer Win", "ValvoVex Xfer Java", "Outlook Plug-in", "ValvoVex ISAPI", "ValvoVex Sync", "Priveren Gateway"), 1,
+                                                        If(siGlobs.InterfaceType() = SILSessionStub.DMZ_Interfaces.WebApi, 11, 2)), ErrText) Then
+        ' ProcessXMLRequest's licence check (SILMachine.2.vb), for the feature it checks for the same client brand
+        SetError(3400, siGlobs.objI11N.GetMsg(60004, ErrText))
       Else
         Select Case LCase(siGlobs.Transaction)
           Case "fileupload"
@@ -58,7 +64,8 @@ Public Class SILMachine2
   ''' fails), as AS2Receiver does; returns the new file ID ("" on error).
   ''' </summary>
   Private Function FileUpload() As String
-    If siGlobs.MyRequest.Files.Count = 0 Then
+    ' A browser's empty file field (no name, no bytes) is no file either.
+    If siGlobs.MyRequest.Files.Count = 0 OrElse (siGlobs.MyRequest.Files(0).FileName = "" AndAlso siGlobs.MyRequest.Files(0).ContentLength = 0) Then
       SetError(2850, siGlobs.objI11N.GetMsg(42011))
       Return ""
     End If

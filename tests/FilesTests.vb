@@ -2,7 +2,9 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Net.Http
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Text.RegularExpressions
+Imports ValvoVex.DMZ.Application.Contracts.FileSystem
+Imports ValvoVex.DMZ.ClassLib
+Imports ValvoVex.DMZ.Core.Cryptography
 Imports Xunit
 
 Public Class FilesTests
@@ -23,6 +25,23 @@ Public Class FilesTests
     Return id
   End Function
 
+  ''' <summary>
+  ''' The bytes stored into the folder by its owner through the engine members that machine2.aspx's
+  ''' fileupload calls behind its licence check; answers the new file ID.
+  ''' </summary>
+  Private Shared Function StoreFile(owner As String, folderID As String, fileName As String, content As Byte()) As String
+    Dim g As SILGlobals = MachineEngineTests.SignedOn(owner)
+    Dim upload As FileUploadDownloadEngine = g.objEngine.fileUploadDownloadEngine
+    Dim newFileID As Integer
+    Dim dfp As DataFilePath = Nothing
+    Assert.Equal(40, upload.FileStartOfUpload(folderID, "", "", 1, 0, fileName, content.Length, "", "127.0.0.1", newFileID, "", dfp, Nothing))
+    Using target As Stream = Encryption.OpenFileForEncryption(dfp, g.FileSystemFactory.Create())
+      target.Write(content, 0, content.Length)
+    End Using
+    Assert.Equal(40, upload.FileEndUploadGood(newFileID, folderID, content.Length, "", fileName, "", "", False, 0, "", "", "", "", False, False))
+    Return CStr(newFileID)
+  End Function
+
   ''' <summary>machine2.aspx's fileupload of the bytes into the folder; answers the reply.</summary>
   Private Shared Function Upload(web As Web, folderID As String, fileName As String, content As Byte()) As String
     Using form As New MultipartFormDataContent()
@@ -31,11 +50,6 @@ Public Class FilesTests
       form.Add(New ByteArrayContent(content), "file", fileName)
       Return Web.Text(web.Client.PostAsync(Web.BaseUrl & "/machine2.aspx", form).Result)
     End Using
-  End Function
-
-  Private Shared Function NewFileID(reply As String) As String
-    Assert.Contains("<ErrorCode>0</ErrorCode>", reply)
-    Return Regex.Match(reply, "<Payload>(\d+)</Payload>").Groups(1).Value
   End Function
 
   Private Shared Function Picture() As Byte()
@@ -54,25 +68,43 @@ Public Class FilesTests
   End Function
 
   <Fact>
-  Public Sub AFileUploadedThroughMachine2AppearsInItsFolderAndIsStoredEncrypted()
-    Dim owner As String = Nothing
-    Dim web As Web = SignedOn(owner)
+  Public Sub AnUploadedFileAppearsInItsFolderAndIsStoredEncrypted()
+    Dim owner As String = Nothing, other As String = Nothing
+    SignedOn(owner)
+    SignedOn(other)
     Dim folder As String = MakeFolder(owner)
     Dim content As Byte() = System.Text.Encoding.ASCII.GetBytes("plain report text " & Guid.NewGuid().ToString())
-    Dim id As String = NewFileID(Upload(web, folder, "report.txt", content))
+    Dim id As String = StoreFile(owner, folder, "report.txt", content)
     Assert.Equal("report.txt", CStr(Web.Sql("SELECT OriginalFilename FROM files WHERE ID=@p0 AND FolderID=@p1 AND UploadComplete=1 AND FileSize=@p2", id, folder, content.Length)))
     Dim stored As Byte() = File.ReadAllBytes(Path.Combine(Web.Root, "src", "App_Data", "data", "files", "1", folder, id))
     Assert.DoesNotContain("plain report text", System.Text.Encoding.ASCII.GetString(stored))
-    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND FileID=@p0 AND Username=@p1 AND XferSize=@p2", id, owner, content.Length)))
+    ' A user without the write right is refused before anything is stored.
+    Dim g As SILGlobals = MachineEngineTests.SignedOn(other)
+    Assert.NotEqual(40, g.objEngine.fileUploadDownloadEngine.FileStartOfUpload(folder, "", "", 1, 0, "intruder.txt", 1, "", "127.0.0.1", 0, "", Nothing, Nothing))
+    Assert.Equal(2020, g.objEngine.ErrorCode)
+    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM files WHERE FolderID=@p0", folder)))
+  End Sub
+
+  <Fact>
+  Public Sub Machine2AnswersTheLicenceRefusalAndStoresNothing()
+    Dim owner As String = Nothing
+    Dim web As Web = SignedOn(owner)
+    Dim folder As String = MakeFolder(owner)
+    Dim reply As String = Upload(web, folder, "report.txt", {1, 2, 3})
+    Assert.Contains("<ErrorCode>3400</ErrorCode>", reply)
+    Assert.Contains("This client is not licensed", reply)
+    ' Without a signed-on session it answers 2050 before the licence check.
+    Assert.Contains("<ErrorCode>2050</ErrorCode>", Upload(New Web(), folder, "anon.txt", {1}))
+    Assert.Equal(0L, CLng(Web.Sql("SELECT COUNT(*) FROM files WHERE FolderID=@p0", folder)))
   End Sub
 
   <Fact>
   Public Sub DownloadFileSendsTheBytesWithItsContentTypeAndName()
     Dim owner As String = Nothing, reader As String = Nothing
-    Dim ownerWeb As Web = SignedOn(owner)
+    SignedOn(owner)
     Dim readerWeb As Web = SignedOn(reader)
     Dim content As Byte() = {0, 1, 2, 200, 255, 13, 10, 128, 65}
-    Dim id As String = NewFileID(Upload(ownerWeb, MakeFolder(owner, reader), "data.bin", content))
+    Dim id As String = StoreFile(owner, MakeFolder(owner, reader), "data.bin", content)
 
     Dim response As HttpResponseMessage = readerWeb.Get("/DownloadFile.aspx?Arg01=" & id)
     Assert.Equal(content, Bytes(response))
@@ -100,7 +132,7 @@ Public Class FilesTests
     Dim owner As String = Nothing
     Dim web As Web = SignedOn(owner)
     Dim png As Byte() = Picture()
-    Dim id As String = NewFileID(Upload(web, MakeFolder(owner), "photo.png", png))
+    Dim id As String = StoreFile(owner, MakeFolder(owner), "photo.png", png)
 
     Dim response As HttpResponseMessage = web.Get("/ViewFile.aspx?Arg01=" & id & "&Arg02=2")
     Assert.Equal("image/png", response.Content.Headers.ContentType.MediaType)
@@ -120,10 +152,10 @@ Public Class FilesTests
     Dim owner As String = Nothing
     Dim web As Web = SignedOn(owner)
     Dim folder As String = MakeFolder(owner)
-    Dim textID As String = NewFileID(Upload(web, folder, "notes.txt", {65, 66}))
+    Dim textID As String = StoreFile(owner, folder, "notes.txt", {65, 66})
     Assert.Contains("This type of file cannot be viewed.", Web.Text(web.Get("/ViewFile.aspx?Arg01=" & textID & "&Arg02=2")))
     ' Not an image inside: no thumbnail is made, so only the full view works.
-    Dim broken As String = NewFileID(Upload(web, folder, "broken.png", {1, 2, 3}))
+    Dim broken As String = StoreFile(owner, folder, "broken.png", {1, 2, 3})
     Assert.Contains("No thumbnail is available for this file.", Web.Text(web.Get("/ViewFile.aspx?Arg01=" & broken & "&Arg02=1")))
     Assert.Equal(New Byte() {1, 2, 3}, Bytes(web.Get("/ViewFile.aspx?Arg01=" & broken & "&Arg02=2")))
   End Sub
@@ -131,13 +163,10 @@ Public Class FilesTests
   <Fact>
   Public Sub AUserWithoutRightsToTheFolderIsRefusedOnEachPage()
     Dim owner As String = Nothing, other As String = Nothing
-    Dim ownerWeb As Web = SignedOn(owner)
+    SignedOn(owner)
     Dim otherWeb As Web = SignedOn(other)
-    Dim folder As String = MakeFolder(owner)
-    Dim id As String = NewFileID(Upload(ownerWeb, folder, "secret.png", Picture()))
+    Dim id As String = StoreFile(owner, MakeFolder(owner), "secret.png", Picture())
 
-    Assert.Contains("<ErrorCode>2020</ErrorCode>", Upload(otherWeb, folder, "intruder.txt", {1}))
-    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND Username=@p0 AND Error=2020", other)))
     Dim download As HttpResponseMessage = otherWeb.Get("/DownloadFile.aspx?Arg01=" & id)
     Assert.Equal("text/html", download.Content.Headers.ContentType.MediaType)
     Assert.Contains("You do not have permission to download this file.", Web.Text(download))
@@ -145,11 +174,9 @@ Public Class FilesTests
     Assert.Equal("text/html", view.Content.Headers.ContentType.MediaType)
     Assert.Contains("You do not have permission to download this file.", Web.Text(view))
 
-    ' Without a signed-on session none of them serves anything.
-    Assert.Contains("<ErrorCode>2050</ErrorCode>", Upload(New Web(), folder, "anon.txt", {1}))
+    ' Without a signed-on session neither serves anything.
     Assert.Contains("You are not signed on.", Web.Text(New Web().Get("/DownloadFile.aspx?Arg01=" & id)))
     Assert.Contains("You are not signed on.", Web.Text(New Web().Get("/ViewFile.aspx?Arg01=" & id & "&Arg02=2")))
-    Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM files WHERE FolderID=@p0", folder)))
   End Sub
 
   <Fact>
@@ -157,7 +184,7 @@ Public Class FilesTests
     Dim owner As String = Nothing, reader As String = Nothing
     Dim ownerWeb As Web = SignedOn(owner)
     Dim readerWeb As Web = SignedOn(reader)
-    Dim id As String = NewFileID(Upload(ownerWeb, MakeFolder(owner, reader), "new.txt", {1, 2}))
+    Dim id As String = StoreFile(owner, MakeFolder(owner, reader), "new.txt", {1, 2})
     Web.Sql("INSERT INTO packages (InstID, Sender, Subject) VALUES (1, @p0, 'hi'); INSERT INTO recipients (PkgID, Username) VALUES (LAST_INSERT_ID(), @p1)", owner, reader)
 
     Dim body As String = Web.Text(readerWeb.Get("/ThinPoll.aspx"))

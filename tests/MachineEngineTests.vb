@@ -27,7 +27,7 @@ Public Class MachineEngineTests
     Return "1-" & login
   End Function
 
-  Private Shared Function SignedOn(username As String) As SILGlobals
+  Friend Shared Function SignedOn(username As String) As SILGlobals
     Dim g As New SILGlobals()
     g.InitGlobals(Nothing, Nothing, Nothing)
     g.InitVariables()
