@@ -7,6 +7,22 @@ Imports ValvoVex.DMZ.Core
 
 Partial Public Class SILMachine
 
+  ''' <summary>The licence feature the client's transactions need (machine.aspx and machine2.aspx).</summary>
+  Friend Shared Function LicensedFeature(siGlobs As SILGlobals) As Integer
+    Dim featureToCheck As Integer
+    ' The agent brand test comes before the interface test. A listed brand therefore checks
+    ' feature 1 even when it arrives through the Web API. Any unlisted brand that is not on the
+    ' Web API checks feature 2.
+    If ListUtility.InList(siGlobs.LicAgentBrand, "ValvoVex DMZ FTP", "ValvoVex DMZ SSH FTP", "ValvoVex DMZ SSH", "ValvoVex Central", "ValvoVex Automation", "MIDMZCheck", "ValvoVex EZ", "ValvoVex Wizard Win", "ValvoVex Wizard Java", "ValvoVex Xfer Win", "ValvoVex Xfer Java", "Outlook Plug-in", "ValvoVex ISAPI", "ValvoVex Sync", "Priveren Gateway") Then
+      featureToCheck = 1
+    ElseIf siGlobs.InterfaceType() = SILSessionStub.DMZ_Interfaces.WebApi Then
+      featureToCheck = 11
+    Else
+      featureToCheck = 2
+    End If
+    Return featureToCheck
+  End Function
+
   ''' <summary>
   ''' Runs the transaction named in siGlobs.Transaction and returns the XML reply. Each case fills
   ''' Text with a payload fragment, or fills objDoc and sets result for downloads. Case code reports
@@ -31,16 +47,7 @@ Partial Public Class SILMachine
     ' objDoc starts as a one-tag document so it is never Nothing. Only the download cases replace
     ' it.
     Dim objDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(SILUtility.MakeTag("Nothing"))
-    ' The agent brand test comes before the interface test. A listed brand therefore checks
-    ' feature 1 even when it arrives through the Web API. Any unlisted brand that is not on the
-    ' Web API checks feature 2.
-    If ListUtility.InList(siGlobs.LicAgentBrand, "ValvoVex DMZ FTP", "ValvoVex DMZ SSH FTP", "ValvoVex DMZ SSH", "ValvoVex Central", "ValvoVex Automation", "MIDMZCheck", "ValvoVex EZ", "ValvoVex Wizard Win", "ValvoVex Wizard Java", "ValvoVex Xfer Win", "ValvoVex Xfer Java", "Outlook Plug-in", "ValvoVex ISAPI", "ValvoVex Sync", "Priveren Gateway") Then
-      featureToCheck = 1
-    ElseIf siGlobs.InterfaceType() = SILSessionStub.DMZ_Interfaces.WebApi Then
-      featureToCheck = 11
-    Else
-      featureToCheck = 2
-    End If
+    featureToCheck = LicensedFeature(siGlobs)
     Dim ckey As String
     Dim sUsername As String
     Dim gname As String

@@ -27,9 +27,8 @@ Public Class SILMachine2
     Try
       If Not SILFilesPage.SignOnFromSession(siGlobs) Then
         SetError(2050, siGlobs.objI11N.GetMsg(42001))
-      ElseIf Not siGlobs.objUtility.FeatureIsValid(If(ListUtility.InList(siGlobs.LicAgentBrand, "ValvoVex DMZ FTP", "ValvoVex DMZ SSH FTP", "ValvoVex DMZ SSH", "ValvoVex Central", "ValvoVex Automation", "MIDMZCheck", "ValvoVex EZ", "ValvoVex Wizard Win", "ValvoVex Wizard Java", "ValvoVex Xfer Win", "ValvoVex Xfer Java", "Outlook Plug-in", "ValvoVex ISAPI", "ValvoVex Sync", "Priveren Gateway"), 1,
-                                                        If(siGlobs.InterfaceType() = SILSessionStub.DMZ_Interfaces.WebApi, 11, 2)), ErrText) Then
-        ' ProcessXMLRequest's licence check (SILMachine.2.vb), for the feature it checks for the same client brand
+      ElseIf Not siGlobs.objUtility.FeatureIsValid(SILMachine.LicensedFeature(siGlobs), ErrText) Then
+        ' ProcessXMLRequest's licence check (SILMachine.2.vb)
         SetError(3400, siGlobs.objI11N.GetMsg(60004, ErrText))
       Else
         Select Case LCase(siGlobs.Transaction)
