@@ -38,27 +38,51 @@ Public Class AS2Tests
     Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM folders WHERE Name=@p0", name)))
   End Sub
 
+  Private Shared Function MessageID(response As HttpResponseMessage) As String
+    Return response.RequestMessage.Headers.GetValues("Message-ID").Single()
+  End Function
+
   <Fact>
-  Public Sub ASynchronousMDNIsAnsweredOnceItIsHandedIn()
+  Public Sub ASynchronousPostGetsItsReceiptInTheReply()
     Dim name As String = Partner()
-    Dim waiting As Task(Of HttpResponseMessage) = AS2Post(name, "EDI", {"Disposition-Notification-To", "mdn@partner"})
-    Dim fileID As Object = Nothing
-    For i As Integer = 1 To 50
-      fileID = FileOf(name)
-      If fileID IsNot Nothing AndAlso CInt(Web.Sql("SELECT UploadComplete FROM files WHERE ID=@p0", fileID)) = 1 Then Exit For
-      Threading.Thread.Sleep(200)
-    Next
-    Dim mdn As String = "----=_b7" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "Received" & vbCrLf & "----=_b7--"
-    Dim handIn As String = "<Receipt><MDN>" & mdn.Replace(vbCrLf, vbLf) & "</MDN><ReceiptHeaders></ReceiptHeaders></Receipt>"
-    Assert.Contains("<ErrorCode>0</ErrorCode>", Web.Text(New Web().Client.PostAsync(Web.BaseUrl & "/AS2Receiver.aspx?MDNResponse&FileID=" & CStr(fileID), New StringContent(handIn)).Result))
-    Dim response As HttpResponseMessage = waiting.Result
+    Dim watch As Stopwatch = Stopwatch.StartNew()
+    Dim response As HttpResponseMessage = AS2Post(name, "EDI", {"Disposition-Notification-To", "mdn@partner",
+      "Disposition-Notification-Options", "signed-receipt-protocol=optional, pkcs7-signature; signed-receipt-micalg=optional, sha256, sha1"}).Result
+    Assert.InRange(watch.Elapsed.TotalSeconds, 0, 20)
     Assert.Equal(HttpStatusCode.OK, response.StatusCode)
-    Assert.Equal(mdn, Web.Text(response))
+    Dim mdn As String = Web.Text(response)
+    Assert.Contains("Original-Message-ID: " & MessageID(response) & vbCrLf, mdn)
+    Assert.Contains("Received-Content-MIC: " & Convert.ToBase64String(System.Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes("EDI"))) & ", sha256" & vbCrLf, mdn)
+    Assert.Contains("Disposition: automatic-action/MDN-sent-automatically; processed", mdn)
     Assert.Equal(name, response.Headers.GetValues("AS2-To").Single())
-    Assert.Equal("multipart/report; report-type=disposition-notification; boundary=""=_b7""", response.Content.Headers.GetValues("Content-Type").Single())
+    Assert.StartsWith("multipart/report; report-type=disposition-notification; boundary=", response.Content.Headers.GetValues("Content-Type").Single())
+    ' The message stays in the sender's folder.
+    Dim fileID As Object = FileOf(name)
+    Assert.Equal(0, CInt(Web.Sql("SELECT Deleted FROM files WHERE ID=@p0", fileID)))
     Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND FileID=@p0 AND Error=0", CStr(fileID))))
-    ' Handed in again, it is no longer pending.
-    Assert.Contains("FileID " & CStr(fileID) & " not pending", Web.Text(New Web().Client.PostAsync(Web.BaseUrl & "/AS2Receiver.aspx?MDNResponse&FileID=" & CStr(fileID), New StringContent(handIn)).Result))
+  End Sub
+
+  <Fact>
+  Public Sub AnAsynchronousReceiptIsPostedToTheReceiptDeliveryOption()
+    Dim free As New Sockets.TcpListener(IPAddress.Loopback, 0)
+    free.Start()
+    Dim url As String = "http://127.0.0.1:" & CType(free.LocalEndpoint, IPEndPoint).Port & "/mdn/"
+    free.Stop()
+    Using listener As New HttpListener()
+      listener.Prefixes.Add(url)
+      listener.Start()
+      Dim receipt As Task(Of HttpListenerContext) = listener.GetContextAsync()
+      Dim name As String = Partner()
+      Dim response As HttpResponseMessage = AS2Post(name, "EDI", {"Disposition-Notification-To", "mdn@partner", "Receipt-Delivery-Option", url}).Result
+      Assert.Equal("200 OK", Web.Text(response))
+      Assert.True(receipt.Wait(20000))
+      Dim mdn As String = New IO.StreamReader(receipt.Result.Request.InputStream).ReadToEnd()
+      receipt.Result.Response.Close()
+      Assert.Equal(name, receipt.Result.Request.Headers("AS2-To"))
+      Assert.StartsWith("multipart/report; report-type=disposition-notification; boundary=", receipt.Result.Request.ContentType)
+      Assert.Contains("Original-Message-ID: " & MessageID(response) & vbCrLf, mdn)
+      Assert.DoesNotContain("Received-Content-MIC", mdn)
+    End Using
   End Sub
 
   <Fact>

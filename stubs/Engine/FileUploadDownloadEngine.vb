@@ -60,7 +60,8 @@ Namespace ValvoVex.DMZ.ClassLib
 
     ''' <summary>
     ''' Completes an upload whose content is stored: the file gets its size and name, a thumbnail
-    ''' when it is an image, and is new to every other user who may read the folder. 40 = done.
+    ''' when it is an image, and is new to every other user who may read the folder; an AS2 message
+    ''' gets the receipt it asks for. 40 = done.
     ''' </summary>
     Public Function FileEndUploadGood(fileID As Integer, folderID As String, fileSize As Long, hash As String, fileName As String, header As String, s7 As String, b8 As Boolean, n9 As Integer, s10 As String, s11 As String, s12 As String, s13 As String, b14 As Boolean, b15 As Boolean) As Integer
       Parent.ClearError()
@@ -81,6 +82,7 @@ Namespace ValvoVex.DMZ.ClassLib
           siGlobs.objWrap.Execute("INSERT IGNORE INTO newfiletokens (FileID, Username) VALUES (@p0, @p1)", fileID, reader)
         End If
       Next
+      If folder.FolderType = 28 Then SendAS2Receipt(file)
       Return 40
     End Function
 
