@@ -130,9 +130,10 @@ Namespace ValvoVex.DMZ.ClassLib
         objSession.SetValue("MyArgs_" & name, ArgumentValue(name))
       Next
       If includePassword Then objSession.SetValue("MyArgs_Password", Password)
-      If FromCertToUser <> "" AndAlso SILUtility.MakeCertWrapperFromRequest(MyRequest).IsPresent Then
+      Dim cert As SILClientCert = If(FromCertToUser = "", Nothing, SILUtility.MakeCertWrapperFromRequest(MyRequest))
+      If cert IsNot Nothing AndAlso cert.IsPresent Then
         objSession.SetValue("MyArgs_FromCertToUser", FromCertToUser)
-        objSession.SetValue("MyArgs_CertToUser", OrgID & "/" & LoginName & "/" & SILUtility.MakeCertWrapperFromRequest(MyRequest).GetX509Certificate2().GetCertHashString())
+        objSession.SetValue("MyArgs_CertToUser", OrgID & "/" & LoginName & "/" & cert.GetX509Certificate2().GetCertHashString())
       End If
       objSession.SetValue("MyArgs_Saved", "1")
     End Sub

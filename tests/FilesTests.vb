@@ -10,7 +10,7 @@ Imports Xunit
 Public Class FilesTests
 
   ''' <summary>A new user, signed on in the returned session; username gets its user name.</summary>
-  Private Shared Function SignedOn(ByRef username As String) As Web
+  Friend Shared Function SignedOn(ByRef username As String) As Web
     Dim name As String = SignonTests.MakeUser("pw")
     username = "1-" & name
     Dim web As New Web()

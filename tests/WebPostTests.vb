@@ -43,10 +43,9 @@ Public Class WebPostTests
     Assert.Equal("Thanks Ann & Bo, your number is " & CStr(fileID) & ".", CStr(Web.Sql("SELECT Body FROM notices WHERE FileID=@p0 AND Recipient='ann@example.com'", fileID)))
     Assert.Equal(1L, CLng(Web.Sql("SELECT COUNT(*) FROM log WHERE Action='File.Upload' AND FileID=@p0 AND Error=0", CStr(fileID))))
     ' A reader of the folder downloads the saved post under a name made from its ID.
-    Dim reader As String = SignonTests.MakeUser("pw")
-    Web.Sql("INSERT INTO folderperms (FolderID, Username, Permission) VALUES (@p0, CONCAT('1-', @p1), 1 << 20)", folder, reader)
-    Dim readerWeb As New Web()
-    readerWeb.Post("/human.aspx", "Transaction", "signon", "LoginName", reader, "Password", "pw")
+    Dim reader As String = Nothing
+    Dim readerWeb As Web = FilesTests.SignedOn(reader)
+    Web.Sql("INSERT INTO folderperms (FolderID, Username, Permission) VALUES (@p0, @p1, 1 << 20)", folder, reader)
     Dim download As HttpResponseMessage = readerWeb.Get("/DownloadFile.aspx?Arg01=" & CStr(fileID))
     Assert.Equal("<name>Ann &amp; Bo</name><msg>Hi</msg><email>ann@example.com</email>", Web.Text(download))
     Assert.Contains(CStr(fileID) & ".xml", download.Content.Headers.ContentDisposition.ToString())

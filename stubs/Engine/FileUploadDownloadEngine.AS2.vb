@@ -4,24 +4,18 @@
 ' and its headers and, on a thread of its own, hands it in to the web tier
 ' (AS2Receiver.aspx?MDNResponse&FileID=<ID>, at the organisation's BaseURL, else at the address the
 ' message came to), or posts it to the message's Receipt-Delivery-Option URL.
-Imports System.IO
 Imports System.Net
 Imports System.Security
 Imports System.Security.Cryptography
 Imports ValvoVex.DMZ.Application.Contracts.FileSystem
-Imports ValvoVex.DMZ.Core.Cryptography
 
 Namespace ValvoVex.DMZ.ClassLib
 
   Partial Public Class FileUploadDownloadEngine
 
     Private Sub SendAS2Receipt(file As SILFile)
-      Dim stored As New MemoryStream()
-      Using content As Stream = Encryption.OpenFileForDecryption(New DataFilePath(file.InstID, file.FolderID, CStr(file.ID)), siGlobs.FileSystemFactory.Create())
-        content.CopyTo(stored)
-      End Using
       ' The web tier stores the request's headers, an empty line and the body.
-      Dim bytes As Byte() = stored.ToArray()
+      Dim bytes As Byte() = StoredBytes(New DataFilePath(file.InstID, file.FolderID, CStr(file.ID)))
       Dim message As String = FileEngine.ByteChars.GetString(bytes)
       Dim bodyAt As Integer = message.IndexOf(vbCrLf & vbCrLf) + 4
       Dim headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)

@@ -91,11 +91,7 @@ Namespace ValvoVex.DMZ.ClassLib
       Dim fs As IFileSystem = siGlobs.FileSystemFactory.Create()
       Dim dfp As New DataFilePath(file.InstID, file.FolderID, CStr(file.ID))
       Try
-        Using source As New MemoryStream()
-          Using stored As Stream = Encryption.OpenFileForDecryption(dfp, fs)
-            stored.CopyTo(source)
-          End Using
-          source.Position = 0
+        Using source As New MemoryStream(StoredBytes(dfp))
           Using picture As Image = Image.FromStream(source)
             Dim scale As Double = Math.Min(1.0, ThumbnailSize / Math.Max(picture.Width, picture.Height))
             Using thumb As New Bitmap(Math.Max(1, CInt(picture.Width * scale)), Math.Max(1, CInt(picture.Height * scale)))
@@ -139,14 +135,20 @@ Namespace ValvoVex.DMZ.ClassLib
     Friend Function ReadStoredFile(fileID As String) As Byte()
       Dim dfp As DataFilePath = Nothing
       If Not CheckOKToDownload(fileID, Nothing, "", dfp) Then Return Nothing
+      Dim content As Byte() = StoredBytes(dfp)
+      Dim file As SILFile = SILFile.FromID(siGlobs, fileID)
+      Dim folder As SILFolder = SILFolder.FromID(siGlobs, CStr(file.FolderID))
+      Parent.LogAuditLong(AuditLogActions.File.Download, CStr(file.InstID), siGlobs.objUser.Username, CStr(folder.ID), folder.Path, CStr(file.ID), file.OriginalFilename, "", "",
+                          siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", file.FileSize, "", "", "", "")
+      Return content
+    End Function
+
+    ''' <summary>The plain content of a file of the store.</summary>
+    Private Function StoredBytes(dfp As DataFilePath) As Byte()
       Using content As New MemoryStream()
         Using stored As Stream = Encryption.OpenFileForDecryption(dfp, siGlobs.FileSystemFactory.Create())
           stored.CopyTo(content)
         End Using
-        Dim file As SILFile = SILFile.FromID(siGlobs, fileID)
-        Dim folder As SILFolder = SILFolder.FromID(siGlobs, CStr(file.FolderID))
-        Parent.LogAuditLong(AuditLogActions.File.Download, CStr(file.InstID), siGlobs.objUser.Username, CStr(folder.ID), folder.Path, CStr(file.ID), file.OriginalFilename, "", "",
-                            siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", file.FileSize, "", "", "", "")
         Return content.ToArray()
       End Using
     End Function
