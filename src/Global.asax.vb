@@ -15,7 +15,8 @@ Public Class GlobalAsax
     Dim siteGlobals As New SILGlobals()
     Dim lastError As Exception
     Dim errorPage As String
-    siteGlobals.InitGlobals(Request, Response, Session, Application)
+    ' Context.Session is Nothing where the request has no session state (Session would throw).
+    siteGlobals.InitGlobals(Request, Response, Context.Session, Application)
     siteGlobals.InitVariables(True)
     siteGlobals.objUtility.XSLPath = ValvoVex.DMZ.Core.SystemSettings.XSLPathRoot
     siteGlobals.objDebug.Log(50, "---------------------- Global.asax Application_Error ------------------------")

@@ -1,7 +1,7 @@
 Imports Microsoft.Owin
 Imports ValvoVex.DMZ.Core.Session
 
-<Assembly: OwinStartupAttribute(GetType(InjectedRegistrations))>
+<Assembly: OwinStartupAttribute("InjectedRegistrations", GetType(InjectedRegistrations))>
 Partial Class InjectedRegistrations
     Private Shared Sub UserInfoOwinConfiguration(app As Owin.IAppBuilder)
     End Sub

@@ -29,6 +29,7 @@ Implements System.Web.IHttpHandler.IsReusable
     Public Overridable Sub ProcessRequest(context As HttpContext) _
       Implements IHttpHandler.ProcessRequest
         m_globals = New SILGlobals
+        m_urlorgid = String.Empty
         m_httpsession = New SILHttpSessionWrapper(m_globals, context.Session)
         m_globals.InitGlobals(context.Request, context.Response, m_httpsession, context.Application)
         'Handle compatibility
@@ -40,7 +41,7 @@ Implements System.Web.IHttpHandler.IsReusable
         '			  appPath is /web
         ' Then we want relativeRequestPath:		  $4Lg/code/web/smilbrowser/smils/emsmilfolder.smil
         '
-        Dim relativeRequestPath As String = fullRequestPath.Remove(0, appPath.Length)
+        Dim relativeRequestPath As String = fullRequestPath.Remove(0, appPath.Length).TrimStart("/"c)
         m_globals.objDebug.Log(SILDebug.DebugLevel.Detail,
                                String.Format("OrgUrlHttpHandler: Calculated relative request path '{0}' from full request path '{1}'",
                                   relativeRequestPath, fullRequestPath))

@@ -451,6 +451,9 @@ Public Class SILAS2Receiver
                     FuncError = 30
                     ErrorCode = siGlobs.objEngine.ErrorCode
                     ErrorString = siGlobs.objEngine.ErrorDescription
+                    ' No MDN is waited for: let go of its entry or temp file.
+                    If boolNeedMDN AndAlso bUseFSForMDNs Then File.Delete([MyClass] & ".tmp")
+                    If boolNeedMDN AndAlso Not bUseFSForMDNs Then MDNRemove(MyPath)
                 End If
             Else
                 FuncError = 20

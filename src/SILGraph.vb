@@ -177,8 +177,8 @@ Public Class SILGraph
                     _OutputBytes = GenericGIF()
             End Select
 
-            ' Write out the GIF image data
-            Me._MemStream.Write(Me._OutputBytes, 0, Me._OutputBytes.Length)
+            ' Write out the GIF image data (none where the user may not see the graph)
+            If Me._OutputBytes IsNot Nothing Then Me._MemStream.Write(Me._OutputBytes, 0, Me._OutputBytes.Length)
 
             ' Suggested filename of the attachment
             Me._HeaderContentDisposition = "inline; filename=""graph.gif"""
@@ -266,6 +266,7 @@ Public Class SILGraph
                     xRight = xFloor + 1
                 End If
                 g.DrawLine(myPen, xFloor, xY + HalfData, xRight, xY + HalfData)
+                myPen.Dispose()
             End If
 
             If Not Data2 Is Nothing Then
@@ -276,6 +277,7 @@ Public Class SILGraph
                     xRight = xFloor + 1
                 End If
                 g.DrawLine(myPen, xFloor, xY + HalfData + DataLineWidth + Spacing, xRight, xY + HalfData + DataLineWidth + Spacing)
+                myPen.Dispose()
             End If
 
             If Not Data3 Is Nothing Then
@@ -286,6 +288,7 @@ Public Class SILGraph
                     xRight = xFloor + 1
                 End If
                 g.DrawLine(myPen, xFloor, xY + HalfData + (DataLineWidth + Spacing) * 2, xRight, xY + HalfData + (DataLineWidth + Spacing) * 2)
+                myPen.Dispose()
             End If
 
             If Not Data4 Is Nothing Then
@@ -296,15 +299,18 @@ Public Class SILGraph
                     xRight = xFloor + 1
                 End If
                 g.DrawLine(myPen, xFloor, xY + HalfData + (DataLineWidth + Spacing) * 3, xRight, xY + HalfData + (DataLineWidth + Spacing) * 3)
+                myPen.Dispose()
             End If
 
             Dim MyText As String = Labels(i)
             g.DrawString(MyText, fnt, AxisLabelBrush, xFloor, xYFloor)
         Next
 
-        g = Nothing
+        g.Dispose()
+        fnt.Dispose()
 
         GI.Save(MemStream, System.Drawing.Imaging.ImageFormat.Gif)
+        GI.Dispose()
         Return MemStream.ToArray()
     End Function
 
@@ -488,9 +494,12 @@ Public Class SILGraph
             DrawLineData(g, Data1, NSamples, Data1Color, DataLineWidth, Rule, TextWidth, TextFloor, VLabelHeight, MaxLabel, MinLabel, UnitMultiplier)
         End If
 
-        g = Nothing
+        g.Dispose()
+        dlbl.Dispose()
+        fnt.Dispose()
 
         GI.Save(MemStream, System.Drawing.Imaging.ImageFormat.Gif)
+        GI.Dispose()
         Return MemStream.ToArray()
     End Function
 
@@ -581,6 +590,7 @@ Public Class SILGraph
             y2 = xFloor - ((MyData(i + 1) - MinData) * xHeight / yData)
             MyG.DrawLine(MyPen, x1, y1, x2, y2)
         Next
+        MyPen.Dispose()
     End Sub
 #End Region
 

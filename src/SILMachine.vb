@@ -224,6 +224,9 @@ Partial Public Class SILMachine
             ErrorCode = 2416
             ErrorDescription = siGlobs.objI11N.GetMsg(60038)
             siGlobs.objEngine.LogAuditLong(AuditLogActions.Security.FileSecFailSSHClientCert, siGlobs.objUser.InstID.ToString(), siGlobs.objUser.Username, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, siGlobs.objUser.IPAddress, ErrorCode, KeyHash, String.Empty, String.Empty, String.Empty, ErrorDescription, "", "", "", 0, "", "", "", "")
+          Else
+            ' No key was verified, so the password is required.
+            PWRequired = "1"
           End If
         Else
           ' Only a row with CertType=1 and DataType=4 matching this user and hash accepts the

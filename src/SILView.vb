@@ -324,6 +324,7 @@ Public Class SILViewAddrBook
       sPageHTML = ex.ErrorDescription
     Catch ex As Exception
       'Internal error
+      m_globs.objDebug.LogException("SILViewAddrBook.GetHTML", ex)
     End Try
     ' Any other exception type reaches this point with sPageHTML still empty, so an empty page
     ' is returned.

@@ -161,7 +161,7 @@ Public Class SILWebPost
 
       End If
 
-      siGlobs.objUser.ActAsAnonymousInInst(CInt(TempInstID))
+      siGlobs.objUser.ActAsAnonymousInInst(CInt(Val(TempInstID)))
       ' isAllowedIP also sets AddFolders, so it must run before any folder lookup that may
       ' auto-create folders.
       If isAllowedIP(PostIP) Then
@@ -529,6 +529,7 @@ Public Class SILWebPost
       objRSp.CleanUp()
       siGlobs.objDebug.Log(60, "isAllowedIP: Found no rules applying to host " & MyHost & " (" & MyIP & "), default is ALLOW")
     Else 'no INST specific permits
+      objRSp.CleanUp()
       siGlobs.objDebug.Log(60, "isAllowedIP: Found no rules for InstID " & TempInstID & ", default is ALLOW")
     End If
   End Function

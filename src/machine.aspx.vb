@@ -311,6 +311,7 @@ Partial Public Class SILMachine
                   Else
                     objXMLDoc = MakeXMLReplySkeleton(siGlobs.objUser.ErrorCode, siGlobs.objI11N.GetMsg(20200))
                   End If
+                  blnHandled = True
                 ElseIf siGlobs.objUser.ErrorCode = 2977 Then
                   'ErrorCode, ErrorDescription are set in objUser.SignonWithCredentials(..)
                   objXMLDoc = MakeXMLReplySkeleton(siGlobs.objUser.ErrorCode, siGlobs.objUser.ErrorDescription)

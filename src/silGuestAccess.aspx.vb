@@ -316,9 +316,8 @@ Public Class SILGuestAccess
 				If ((TrySignon AndAlso m_validationcode = String.Empty) OrElse (siGlobs.Transaction.ToLower() = "signoff")) Then
 					' If we have Signon information, redirect to Human.aspx.
 					Dim redirectURL As String = siGlobs.MyRequest.ServerVariables.Get("PATH_INFO")
-					' String.Replace is case-sensitive, so only the lowercase page name in
-					' PATH_INFO is swapped for human.aspx.
-					redirectURL = redirectURL.Replace("guestaccess.aspx", "human.aspx")
+					' The page name in PATH_INFO is swapped for human.aspx in any letter case.
+					redirectURL = Replace(redirectURL, "guestaccess.aspx", "human.aspx", Compare:=CompareMethod.Text)
 					redirectURL &= "?OrgID=" & siGlobs.OrgID
 					redirectURL &= "&Language=" & siGlobs.objI11N.GetLang()
 					If siGlobs.LoginName <> String.Empty Then

@@ -84,8 +84,9 @@ Public Class GuestTests
     Dim form As String = Web.Text(web.Get(response.Headers.Location.ToString()))
     Assert.Contains("<input type=""hidden"" name=""Arg02"" value=""" & code & """>", form)
     Assert.Contains("Subject " & code, Web.Text(web.Post("/guestaccess.aspx", "Transaction", "msgpassword", "FromSignon", "1", "Arg02", code, "Arg06", code, "Arg01", "pw1")))
-    ' Without an access code the page sends the visitor to the sign-on page.
+    ' Without an access code the page sends the visitor to the sign-on page, however the page's name is spelt.
     Assert.Equal("/human.aspx?OrgID=1&Language=", New Web().Get("/guestaccess.aspx").Headers.Location.ToString())
+    Assert.Equal("/human.aspx?OrgID=1&Language=", New Web().Get("/GuestAccess.aspx").Headers.Location.ToString())
   End Sub
 
   <Fact>

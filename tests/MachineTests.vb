@@ -156,33 +156,37 @@ Public Class MachineTests
 
 #Region "In this process, behind the licence check"
 
-  ''' <summary>A request to machine.aspx handled in this process, from the given address.</summary>
-  Private Class Request
+  ''' <summary>A request to machine.aspx (or the path, under the application's path) handled in this process, from the given address.</summary>
+  Friend Class Request
     Inherits HttpWorkerRequest
 
     Private ReadOnly m_query As String
     Private ReadOnly m_remote As String
+    Private ReadOnly m_path As String
+    Private ReadOnly m_appPath As String
     Public ReadOnly Output As New StringWriter()
 
-    Public Sub New(query As String, remote As String)
+    Public Sub New(query As String, remote As String, Optional path As String = "/machine.aspx", Optional appPath As String = "/")
       m_query = query
       m_remote = remote
+      m_path = path
+      m_appPath = appPath
     End Sub
 
     Public Overrides Function GetUriPath() As String
-      Return "/machine.aspx"
+      Return m_path
     End Function
     Public Overrides Function GetFilePath() As String
-      Return "/machine.aspx"
+      Return m_path
     End Function
     Public Overrides Function GetAppPath() As String
-      Return "/"
+      Return m_appPath
     End Function
     Public Overrides Function GetQueryString() As String
       Return m_query
     End Function
     Public Overrides Function GetRawUrl() As String
-      Return "/machine.aspx?" & m_query
+      Return m_path & "?" & m_query
     End Function
     Public Overrides Function GetHttpVerbName() As String
       Return "GET"
@@ -273,6 +277,7 @@ Public Class MachineTests
     ' Where a key is not required, an unknown key falls back to the password.
     Dim plain As String = MakeUser()
     Assert.EndsWith("<PWRequired>1</PWRequired>", m.HandleSSHKeyCheck(plain, "ee:ff", "1"))
+    Assert.EndsWith("<PWRequired>1</PWRequired>", m.HandleSSHKeyCheck(plain, "missing", "1"))
   End Sub
 
   <Fact>

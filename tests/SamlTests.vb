@@ -53,7 +53,8 @@ Public Class SamlTests
   ''' <summary>
   ''' A new organisation with our service provider (signing with SPPfx), identity providers named
   ''' IdP1.. (the first is IdPEntity with its single sign-on service on the binding, single logout by
-  ''' HTTP-Redirect) and the user "saml-&lt;org&gt;" whom they assert; answers the organisation's ID.
+  ''' SOAP, which we do not speak, then by HTTP-Redirect) and the user "saml-&lt;org&gt;" whom they
+  ''' assert; answers the organisation's ID.
   ''' </summary>
   Private Shared Function MakeOrg(ssoBinding As Integer, Optional idps As Integer = 1) As Integer
     Dim org As Integer = Insert("INSERT INTO institutions (Name) VALUES ('SAML test')")
@@ -62,7 +63,7 @@ Public Class SamlTests
     For i As Integer = 1 To idps
       Dim idp As Integer = Insert("INSERT INTO samlentities (InstID, EntityType, EntityID, Name) VALUES (@p0, 1, @p1, @p2)", org, If(i = 1, IdPEntity, IdPEntity & i), "IdP" & i)
       Web.Sql("INSERT INTO samlcerts (EntityRowID, CertUse, CertData) VALUES (@p0, 1, @p1)", idp, Convert.ToBase64String(IdPCert.Export(X509ContentType.Cert)))
-      Web.Sql("INSERT INTO samlendpoints (EntityRowID, Service, Binding, URL) VALUES (@p0, 1, @p1, @p2), (@p0, 2, 2, @p3)", idp, ssoBinding, SSOUrl & i, SLOUrl)
+      Web.Sql("INSERT INTO samlendpoints (EntityRowID, Service, Binding, URL) VALUES (@p0, 1, @p1, @p2), (@p0, 2, 4, @p3), (@p0, 2, 2, @p3)", idp, ssoBinding, SSOUrl & i, SLOUrl)
     Next
     Web.Sql("INSERT INTO users (Username, LoginName, InstID, RealName) VALUES (CONCAT(@p0, '-saml'), CONCAT('saml-', @p0), @p0, 'SAML user')", org)
     Return org
@@ -118,11 +119,12 @@ Public Class SamlTests
     Return doc.DocumentElement
   End Function
 
-  ''' <summary>The message of an HTTP-Redirect URL, after its query signature was checked with our certificate.</summary>
+  ''' <summary>The message of an HTTP-Redirect URL, after its query signature was checked with our certificate and the algorithm it names.</summary>
   Private Shared Function Redirected(location As Uri, field As String) As XmlElement
     Dim raw As String = location.Query.TrimStart("?"c)
     Dim signedPart As String = raw.Substring(0, raw.IndexOf("&Signature="))
     Dim query = HttpUtility.ParseQueryString(raw)
+    Assert.Equal("http://www.w3.org/2001/04/xmldsig-more#rsa-sha256", query("SigAlg"))
     Assert.True(CType(SPCert.PublicKey.Key, RSA).VerifyData(Encoding.UTF8.GetBytes(signedPart), Convert.FromBase64String(query("Signature")), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1))
     Using inflater As New StreamReader(New DeflateStream(New MemoryStream(Convert.FromBase64String(query(field))), CompressionMode.Decompress))
       Dim doc As New XmlDocument()
@@ -156,9 +158,13 @@ Public Class SamlTests
     Assert.True(signed.CheckSignature(SPCert, True))
     Assert.Contains("lang=fr", Field(form, "RelayState"))
 
-    Dim redirect As HttpResponseMessage = New Web().Get("/samlsignon.aspx?OrgID=" & MakeOrg(2))
+    Dim org As Integer = MakeOrg(2)
+    Dim redirect As HttpResponseMessage = New Web().Get("/samlsignon.aspx?OrgID=" & org)
     Assert.StartsWith(SSOUrl & "1?SAMLRequest=", redirect.Headers.Location.ToString())
     Assert.Equal("AuthnRequest", Redirected(redirect.Headers.Location, "SAMLRequest").LocalName)
+    ' With its sign-on service disabled, the user gets the sign-on page.
+    Web.Sql("UPDATE samlendpoints SET Enabled=0 WHERE URL=@p0 AND EntityRowID IN (SELECT ID FROM samlentities WHERE InstID=@p1)", SSOUrl & "1", org)
+    Assert.StartsWith("/human.aspx?", New Web().Get("/samlsignon.aspx?OrgID=" & org).Headers.Location.OriginalString)
   End Sub
 
   <Fact>
@@ -231,6 +237,35 @@ Public Class SamlTests
     Dim response As XmlElement = Redirected(answer.Headers.Location, "SAMLResponse")
     Assert.Equal("Unable to decrypt encrypted SAML logout request Name ID: No encryption certificate found in Service Provider configuration",
                  response.GetElementsByTagName("StatusMessage", SAMLP)(0).InnerText)
+    ' An issuer we do not know is named on the page, as text.
+    Dim unknown As XmlDocument = Message("LogoutRequest", Web.BaseUrl & "/" & org & "/saml-slo-post.ashx", "x", "", "<saml:NameID>n</saml:NameID>")
+    unknown.DocumentElement("Issuer", SAML).InnerText = "<b>x</b>"
+    Assert.EndsWith("entity ID &#39;&lt;b&gt;x&lt;/b&gt;&#39;", Web.Text(New Web().Post("/" & org & "/saml-slo-post.ashx", "SAMLRequest", B64(unknown))))
+  End Sub
+
+  ''' <summary>A reusable handler on the SAML handlers' base, showing the organisation ID it read from the path.</summary>
+  Private Class OrgHandler
+    Inherits ValvoVex.DMZ.WebApp.OrgUrlHttpHandler
+    Public Overrides ReadOnly Property IsReusable As Boolean
+      Get
+        Return True
+      End Get
+    End Property
+    Public ReadOnly Property OrgID As String
+      Get
+        Return UrlOrgID
+      End Get
+    End Property
+  End Class
+
+  <Fact>
+  Public Sub TheHandlersReadTheOrganisationUnderTheApplicationsPathForEachRequest()
+    Environment.SetEnvironmentVariable("DMZ_WebRoot", Path.Combine(Web.Root, "src"))
+    Dim handler As New OrgHandler()
+    handler.ProcessRequest(New HttpContext(New MachineTests.Request("", "127.0.0.1", "/web/12/saml-slo-post.ashx", "/web")))
+    Assert.Equal("12", handler.OrgID)
+    handler.ProcessRequest(New HttpContext(New MachineTests.Request("", "127.0.0.1", "/web/saml-slo-post.ashx", "/web")))
+    Assert.Equal("", handler.OrgID)
   End Sub
 
   <Fact>

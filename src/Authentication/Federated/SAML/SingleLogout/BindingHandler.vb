@@ -165,10 +165,11 @@ Namespace Authentication.Federated.SAML.SingleLogout
       ' Note that at this point we produce a SAML response if the requested IDP is known.  If it was unknown, then we
       ' really should display the error message to the end user instead of producing the SAML response.
       If IdPInfo IsNot Nothing Then
-        ' Find returns the first enabled endpoint in configuration order, or Nothing if none is
-        ' enabled.
+        ' Find returns the first enabled endpoint with a binding we can answer on, in configuration
+        ' order, or Nothing if there is none.
         Dim SingleLogoutEndpoint As EndpointInformation = IdPInfo.SingleLogoutEndpoints.Find(
-          Function(ByVal endpoint As EndpointInformation) endpoint.Enabled
+          Function(ByVal endpoint As EndpointInformation) endpoint.Enabled AndAlso
+            (endpoint.Binding = SSOBinding.bindingPOST OrElse endpoint.Binding = SSOBinding.bindingRedirect)
         )
         If SingleLogoutEndpoint IsNot Nothing Then
           Dim response As New Protocols.LogoutResponse()
@@ -215,7 +216,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
           Globals.MyResponse.Write("Could not locate SAML Identity Provider Single Logout service endpoint to respond to")
         End If
       Else
-        Globals.MyResponse.Write($"Could not determine SAML Identity Provider to respond to: {m_statusdesc}")
+        Globals.MyResponse.Write($"Could not determine SAML Identity Provider to respond to: {Web.HttpUtility.HtmlEncode(m_statusdesc)}")
       End If
     End Sub
 
@@ -293,8 +294,8 @@ Namespace Authentication.Federated.SAML.SingleLogout
     ''' </summary>
     ''' <param name="Description">Description of why the request is not being fulfilled</param>
     Protected Sub SetSAMLResponseError(Description As String)
-      ' This text feeds both the SAML StatusMessage sent back to the IdP and the plain-text error
-      ' page. Each call overwrites the previous one, so the last failing check wins.
+      ' This text feeds both the SAML StatusMessage sent back to the IdP and the error page, where
+      ' it is HTML-encoded. Each call overwrites the previous one, so the last failing check wins.
       m_statusdesc = Description
       Globals.objSession.SetValue("MyStatus", Globals.objUtility.MakeStatusHTML("Warning", Globals.objI11N.GetMsg(62002), "", ""))
       ' Makes the redirect target display the MyStatus session value set just above.

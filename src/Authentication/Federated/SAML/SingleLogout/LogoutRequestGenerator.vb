@@ -56,9 +56,10 @@ Public Class LogoutRequestGenerator
 		If m_sp IsNot Nothing Then
 			If m_idp IsNot Nothing Then
 
-				' Try to find an enabled single-logout endpoint
+				' Try to find an enabled single-logout endpoint whose binding we can handle
 				Dim myendpoint As EndpointInformation = m_idp.SingleLogoutEndpoints.Find( _
-				  Function(endpoint As EndpointInformation) endpoint.Enabled)
+				  Function(endpoint As EndpointInformation) endpoint.Enabled AndAlso _
+				    (endpoint.Binding = BindingTypes.HTTPPost OrElse endpoint.Binding = BindingTypes.HTTPRedirect))
 
 				If myendpoint IsNot Nothing Then
 					' Build and sign the logout request

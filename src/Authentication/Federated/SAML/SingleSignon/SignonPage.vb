@@ -155,9 +155,14 @@ Public Class SignonPage
 					Response.Cookies("SAMLIdPID").Value = requestIdPID		' create/update cookie for idp ID for next time
 					Response.Cookies("SAMLIdPID").Expires = objGlobals.objUtility.MakeCookieExpireDate(objGlobals.LongTermCookieDuration)
 				End If
-				' The first enabled single sign-on endpoint, in list order, is the one used.
+				' The first enabled single sign-on endpoint, in list order, is the one used. With none,
+				' the user falls back to the regular sign-on page.
 				Dim ssoEndpoint As EndpointInformation = idpinfo.SingleSignonEndpoints.Find(
 					Function(ByVal endpoint As EndpointInformation) endpoint.Enabled)
+				If ssoEndpoint Is Nothing Then
+					objGlobals.CleanupVariables()
+					RedirectToHuman()
+				End If
 
 				Dim authRequest As New ComponentSpace.SAML2.Protocols.AuthnRequest()
 				authRequest.Issuer = New ComponentSpace.SAML2.Assertions.Issuer(spInfo.EntityID)
