@@ -28,7 +28,7 @@ Public Class SILMachine2
       If Not SILFilesPage.SignOnFromSession(siGlobs) Then
         SetError(2050, siGlobs.objI11N.GetMsg(42001))
       ElseIf Not siGlobs.objUtility.FeatureIsValid(SILMachine.LicensedFeature(siGlobs), ErrText) Then
-        ' ProcessXMLRequest's licence check (SILMachine.2.vb)
+        ' ProcessXMLRequest's licence check (SILMachine.Transactions.vb)
         SetError(3400, siGlobs.objI11N.GetMsg(60004, ErrText))
       Else
         Select Case LCase(siGlobs.Transaction)
