@@ -1,15 +1,5 @@
 Imports System.Security.Cryptography.X509Certificates
 
-Namespace ValvoVex.DMZ.ClassLib.Authentication.Federated.Common
-
-  ''' <summary>A SAML endpoint's binding, as the sign-on page names it (same values as BindingTypes).</summary>
-  Public Enum ProtocolBinding
-    HTTPPOST = 1
-    HTTPRedirect = 2
-  End Enum
-
-End Namespace
-
 Namespace ValvoVex.DMZ.ClassLib.Authentication.Federated
 
   ''' <summary>A SAML endpoint's binding (samlendpoints.Binding).</summary>
@@ -18,21 +8,10 @@ Namespace ValvoVex.DMZ.ClassLib.Authentication.Federated
     HTTPRedirect = 2
   End Enum
 
-  ''' <summary>A SAML endpoint's binding, as the logout handler names it (same values as BindingTypes).</summary>
-  Public Enum SSOBinding
-    bindingPOST = 1
-    bindingRedirect = 2
-  End Enum
-
   ''' <summary>The kind of an outstanding request kept for the InResponseTo check (samlmessagerefs.RefType).</summary>
   Public Enum SAMLMessageReferenceTypes
     LOGIN_REQUEST = 1
     LOGOUT_REQUEST = 2
-  End Enum
-
-  ''' <summary>The same kinds, as the logout handler names them.</summary>
-  Public Enum SAMLMsgRefType
-    LogoutRequest = 2
   End Enum
 
   ''' <summary>Debug log levels of the SAML logout handler.</summary>

@@ -169,7 +169,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
         ' order, or Nothing if there is none.
         Dim SingleLogoutEndpoint As EndpointInformation = IdPInfo.SingleLogoutEndpoints.Find(
           Function(ByVal endpoint As EndpointInformation) endpoint.Enabled AndAlso
-            (endpoint.Binding = SSOBinding.bindingPOST OrElse endpoint.Binding = SSOBinding.bindingRedirect)
+            (endpoint.Binding = BindingTypes.HTTPPost OrElse endpoint.Binding = BindingTypes.HTTPRedirect)
         )
         If SingleLogoutEndpoint IsNot Nothing Then
           Dim response As New Protocols.LogoutResponse()
@@ -194,7 +194,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
           ' use algorithms that match the key.
           SILUtility.SetXmlDigestSignatureAlgorithmsFromCert(signingcert, sigalgname, digesalgname)
           Select Case SingleLogoutEndpoint.Binding
-            Case SSOBinding.bindingPOST
+            Case BindingTypes.HTTPPost
               If signingcert IsNot Nothing Then
                 ' HTTP-POST carries an enveloped XML signature. HTTP-Redirect instead signs the
                 ' query string, so the key is passed to SendResponse rather than signing the XML.
@@ -203,7 +203,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
               Globals.objDebug.Log(LogLevels.LogMostlyAdminInfoDebugging,
                                    $"BindingHandler.ProcessLogoutRequest: Sending logout response with ID '{response.ID}' to IdP endpoint '{SingleLogoutEndpoint.EndPoint.ToString}' using HTTP-POST")
               HTTPPostBinding.SendResponse(Globals.MyResponse, SingleLogoutEndpoint.EndPoint.ToString, responseXML, m_relaystate)
-            Case SSOBinding.bindingRedirect
+            Case BindingTypes.HTTPRedirect
               Globals.objDebug.Log(LogLevels.LogMostlyAdminInfoDebugging,
                                    $"BindingHandler.ProcessLogoutRequest: Sending logout response with ID '{response.ID}' to IdP endpoint '{SingleLogoutEndpoint.EndPoint.ToString}' using HTTP-Redirect")
               HTTPRedirectBinding.SendResponse(Globals.MyResponse, SingleLogoutEndpoint.EndPoint.ToString, responseXML, m_relaystate, sigalg, digesalgname)
@@ -237,9 +237,9 @@ Namespace Authentication.Federated.SAML.SingleLogout
         ' The reference is deleted before the issuer and signature checks. A second response with
         ' the same InResponseTo is therefore rejected whatever the first one's outcome was.
         If Not String.IsNullOrEmpty(ResponseID) AndAlso
-        Globals.objEngine.SAMLMessageReferenceExists(ResponseID, SAMLMsgRefType.LogoutRequest, True) Then
+        Globals.objEngine.SAMLMessageReferenceExists(ResponseID, SAMLMessageReferenceTypes.LOGOUT_REQUEST, True) Then
           ' Verify that we are expecting this response and delete the expected response reference ID so that it can't be replayed
-          Globals.objEngine.SAMLDeleteMessageReference(ResponseID, SAMLMsgRefType.LogoutRequest)
+          Globals.objEngine.SAMLDeleteMessageReference(ResponseID, SAMLMessageReferenceTypes.LOGOUT_REQUEST)
           If DetermineIdP(response.Issuer) AndAlso
           ValidateSignature(responseXml, False) Then
             ' Signature is valid

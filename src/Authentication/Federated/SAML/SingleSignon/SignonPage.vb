@@ -198,7 +198,7 @@ Public Class SignonPage
 				' library is given the key and algorithm, and the SAML redirect binding signs the
 				' query string instead.
 				Select Case ssoEndpoint.Binding
-					Case ProtocolBinding.HTTPPOST
+					Case BindingTypes.HTTPPost
 						If algoCert IsNot Nothing Then
 							' The issuer, when specifed in the AuthnRequest message, must match the certificate subject
 							SAMLMessageSignature.Generate(authRequestXmlElmt, algoPrivKey, algoCert, Nothing,
@@ -210,7 +210,7 @@ Public Class SignonPage
 						' and it comes back with the IdP's response.
 						SSOBrowser.ServiceProvider.SendAuthnRequestByHTTPPost(New HttpResponseWrapper(Response),
 						  ssoEndpoint.EndPoint.ToString(), authRequestXmlElmt, m_relaystatequeryhash.ToString())
-					Case ProtocolBinding.HTTPRedirect
+					Case BindingTypes.HTTPRedirect
 						objGlobals.objDebug.Log(SILDebug.DebugLevel.Detail,
 						 String.Format("Sending SAML authentication request with ID '{0}' to IdP endpoint '{1}' using HTTP-Redirect", authRequest.ID, ssoEndpoint.EndPoint.ToString()))
 						SSOBrowser.ServiceProvider.SendAuthnRequestByHTTPRedirect(New HttpResponseWrapper(Response),
