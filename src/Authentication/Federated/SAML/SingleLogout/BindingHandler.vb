@@ -188,17 +188,17 @@ Namespace Authentication.Federated.SAML.SingleLogout
             signingcert = signingmethod.Cert
             sigalg = signingcert.PrivateKey
           End If
+          Dim digestalgname As String = String.Empty
           Dim sigalgname As String = String.Empty
-          Dim digesalgname As String = String.Empty
-          ' Fills sigalgname and digesalgname by reference from the certificate, so both bindings
+          ' Fills digestalgname and sigalgname by reference from the certificate, so both bindings
           ' use algorithms that match the key.
-          SILUtility.SetXmlDigestSignatureAlgorithmsFromCert(signingcert, sigalgname, digesalgname)
+          SILUtility.SetXmlDigestSignatureAlgorithmsFromCert(signingcert, digestalgname, sigalgname)
           Select Case SingleLogoutEndpoint.Binding
             Case BindingTypes.HTTPPost
               If signingcert IsNot Nothing Then
                 ' HTTP-POST carries an enveloped XML signature. HTTP-Redirect instead signs the
                 ' query string, so the key is passed to SendResponse rather than signing the XML.
-                Protocols.SAMLMessageSignature.Generate(responseXML, sigalg, signingcert, Nothing, sigalgname, digesalgname)
+                Protocols.SAMLMessageSignature.Generate(responseXML, sigalg, signingcert, Nothing, digestalgname, sigalgname)
               End If
               Globals.objDebug.Log(LogLevels.LogMostlyAdminInfoDebugging,
                                    $"BindingHandler.ProcessLogoutRequest: Sending logout response with ID '{response.ID}' to IdP endpoint '{SingleLogoutEndpoint.EndPoint.ToString}' using HTTP-POST")
@@ -206,7 +206,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
             Case BindingTypes.HTTPRedirect
               Globals.objDebug.Log(LogLevels.LogMostlyAdminInfoDebugging,
                                    $"BindingHandler.ProcessLogoutRequest: Sending logout response with ID '{response.ID}' to IdP endpoint '{SingleLogoutEndpoint.EndPoint.ToString}' using HTTP-Redirect")
-              HTTPRedirectBinding.SendResponse(Globals.MyResponse, SingleLogoutEndpoint.EndPoint.ToString, responseXML, m_relaystate, sigalg, digesalgname)
+              HTTPRedirectBinding.SendResponse(Globals.MyResponse, SingleLogoutEndpoint.EndPoint.ToString, responseXML, m_relaystate, sigalg, sigalgname)
             Case Else
               Globals.objDebug.Log(LogLevels.ErrorsAndExceptions, $"BindingHandler.ProcessLogoutRequest: Unsupported SAML logout service binding '{SingleLogoutEndpoint.Binding}'")
               Globals.MyResponse.Write($"Unsupported SAML logout service binding '{SingleLogoutEndpoint.Binding}'")

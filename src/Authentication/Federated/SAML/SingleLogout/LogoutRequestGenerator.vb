@@ -79,13 +79,13 @@ Public Class LogoutRequestGenerator
 					m_globals.objEngine.SAMLSaveMessageReference(myrequest.ID, SAMLMessageReferenceTypes.LOGOUT_REQUEST, DateTime.MinValue)
 
 					' Use digest and signature algorithms based on the cert we'll be using
-					Dim SigAlg As String = String.Empty
 					Dim DigestAlg As String = String.Empty
-					SILUtility.SetXmlDigestSignatureAlgorithmsFromCert(mycert, SigAlg, DigestAlg)
+					Dim SigAlg As String = String.Empty
+					SILUtility.SetXmlDigestSignatureAlgorithmsFromCert(mycert, DigestAlg, SigAlg)
 
 					Select Case myendpoint.Binding
 						Case BindingTypes.HTTPPost
-							If mykey IsNot Nothing Then SAMLMessageSignature.Generate(requestxml, mykey, mycert, Nothing, SigAlg, DigestAlg)
+							If mykey IsNot Nothing Then SAMLMessageSignature.Generate(requestxml, mykey, mycert, Nothing, DigestAlg, SigAlg)
 							m_globals.objDebug.Log(60, String.Format( _
 							  "LogoutRequestGenerator.SendLogoutRequestAsync: Sending logout request with ID '{0}' to IdP endpoint '{1}' using HTTP-POST", _
 							  myrequest.ID, myendpoint.EndPoint.ToString))
@@ -96,7 +96,7 @@ Public Class LogoutRequestGenerator
 							m_globals.objDebug.Log(60, String.Format( _
 							  "LogoutRequestGenerator.SendLogoutRequestAsync: Sending logout request with ID '{0}' to IdP endpoint '{1}' using HTTP-Redirect", _
 							  myrequest.ID, myendpoint.EndPoint.ToString))
-							HTTPRedirectBinding.SendRequest(m_globals.MyResponse, myendpoint.EndPoint.ToString, requestxml, BuildRelayState(), mykey, DigestAlg)
+							HTTPRedirectBinding.SendRequest(m_globals.MyResponse, myendpoint.EndPoint.ToString, requestxml, BuildRelayState(), mykey, SigAlg)
 							Return True
 
 						Case Else
