@@ -20,7 +20,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
       Try
         isRequest = HTTPPostBinding.ReceiveMessage(context.Request, messageXml, relayState)
       Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is XmlException
-        Globals.objDebug.Log(30, "HTTPPostBindingHandler: unreadable SAML message: " & ex.Message)
+        Globals.objDebug.Log(ClassLib.DebugLevels.dlComments, "HTTPPostBindingHandler: unreadable SAML message: " & ex.Message)
       End Try
       setRelayState(relayState)
       ProcessLogoutMessage(messageXml, isRequest)
@@ -46,7 +46,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
       Try
         isRequest = HTTPRedirectBinding.ReceiveMessage(context.Request, messageXml, relayState)
       Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is XmlException OrElse TypeOf ex Is IO.InvalidDataException
-        Globals.objDebug.Log(30, "HTTPRedirectBindingHandler: unreadable SAML message: " & ex.Message)
+        Globals.objDebug.Log(ClassLib.DebugLevels.dlComments, "HTTPRedirectBindingHandler: unreadable SAML message: " & ex.Message)
       End Try
       setRelayState(relayState)
       ProcessLogoutMessage(messageXml, isRequest)

@@ -86,34 +86,34 @@ Public Class LogoutRequestGenerator
 					Select Case myendpoint.Binding
 						Case BindingTypes.HTTPPost
 							If mykey IsNot Nothing Then SAMLMessageSignature.Generate(requestxml, mykey, mycert, Nothing, DigestAlg, SigAlg)
-							m_globals.objDebug.Log(60, String.Format( _
+							m_globals.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, String.Format( _
 							  "LogoutRequestGenerator.SendLogoutRequestAsync: Sending logout request with ID '{0}' to IdP endpoint '{1}' using HTTP-POST", _
 							  myrequest.ID, myendpoint.EndPoint.ToString))
 							HTTPPostBinding.SendRequest(m_globals.MyResponse, myendpoint.EndPoint.ToString, requestxml, BuildRelayState())
 							Return True
 
 						Case BindingTypes.HTTPRedirect
-							m_globals.objDebug.Log(60, String.Format( _
+							m_globals.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, String.Format( _
 							  "LogoutRequestGenerator.SendLogoutRequestAsync: Sending logout request with ID '{0}' to IdP endpoint '{1}' using HTTP-Redirect", _
 							  myrequest.ID, myendpoint.EndPoint.ToString))
 							HTTPRedirectBinding.SendRequest(m_globals.MyResponse, myendpoint.EndPoint.ToString, requestxml, BuildRelayState(), mykey, SigAlg)
 							Return True
 
 						Case Else
-							m_globals.objDebug.Log(30, String.Format( _
+							m_globals.objDebug.Log(DebugLevels.dlComments, String.Format( _
 							  "LogoutRequestGenerator.SendLogoutRequestAsync: Unsupported single logout service endpoint binding type '{0}'", _
 							  myendpoint.Binding))
 					End Select
 
 				Else
-					m_globals.objDebug.Log(30, "LogoutRequestGenerator.SendLogoutRequestAsync: Unable to determine Identity Provider single logout service endpoint")
+					m_globals.objDebug.Log(DebugLevels.dlComments, "LogoutRequestGenerator.SendLogoutRequestAsync: Unable to determine Identity Provider single logout service endpoint")
 				End If
 
 			Else
-				m_globals.objDebug.Log(30, "LogoutRequestGenerator.SendLogoutRequestAsync: Unable to load Identity Provider info")
+				m_globals.objDebug.Log(DebugLevels.dlComments, "LogoutRequestGenerator.SendLogoutRequestAsync: Unable to load Identity Provider info")
 			End If
 		Else
-			m_globals.objDebug.Log(30, "LogoutRequestGenerator.SendLogoutRequestAsync: Unable to load Service Provider info")
+			m_globals.objDebug.Log(DebugLevels.dlComments, "LogoutRequestGenerator.SendLogoutRequestAsync: Unable to load Service Provider info")
 		End If
 		Return False
 	End Function

@@ -78,8 +78,8 @@ Public MustInherit Class BindingHandler
 		' Initialize common values
 		Globals.InitVariables(True)
 
-		Globals.objDebug.Log(50, "---------- SAML SSO Binding Handler starting ----------")
-		Globals.objDebug.Log(50, String.Format("Binding type: {0}", BindingType))
+		Globals.objDebug.Log(DebugLevels.dlEveryCall, "---------- SAML SSO Binding Handler starting ----------")
+		Globals.objDebug.Log(DebugLevels.dlEveryCall, String.Format("Binding type: {0}", BindingType))
 
 		' Save our host's info
 		Globals.GetIncomingAgentInfo()
@@ -150,7 +150,7 @@ Public MustInherit Class BindingHandler
 
 						If String.IsNullOrEmpty(responseto) OrElse Globals.objEngine.SAMLMessageReferenceExists(responseto, SAMLMessageReferenceTypes.LOGIN_REQUEST, True) Then
 							If String.IsNullOrEmpty(responseto) Then
-								Globals.objDebug.Log(60, "BindingHandler.AuthenticateSAMLResponse: SAML response has no InResponseTo attribute; likely an IdP-initiated signon attempt")
+								Globals.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "BindingHandler.AuthenticateSAMLResponse: SAML response has no InResponseTo attribute; likely an IdP-initiated signon attempt")
 							Else
 								' This is a valid response; we don't need to hold on to the identifier any more
 								Globals.objEngine.SAMLDeleteMessageReference(responseto, SAMLMessageReferenceTypes.LOGIN_REQUEST)
@@ -171,19 +171,19 @@ Public MustInherit Class BindingHandler
 											SignatureVerified = True
 										Else
 											samlresponse = Nothing
-											Globals.objDebug.Log(30, "BindingHandler.AuthenticateSAMLResponse: Unable to verify SAML response signature")
+											Globals.objDebug.Log(DebugLevels.dlComments, "BindingHandler.AuthenticateSAMLResponse: Unable to verify SAML response signature")
 											SetSAMLResponseError("Unable to verify SAML response signature")
 										End If
 
 									Else
 										samlresponse = Nothing
-										Globals.objDebug.Log(30, "BindingHandler.AuthenticateSAMLResponse: SAML response is signed, but no valid signing certificate found in Identity Provider configuration")
+										Globals.objDebug.Log(DebugLevels.dlComments, "BindingHandler.AuthenticateSAMLResponse: SAML response is signed, but no valid signing certificate found in Identity Provider configuration")
 										SetSAMLResponseError("Unable to verify SAML response signature: No valid signing certificate found in Identity Provider configuration")
 									End If
 
 								Else
 									samlresponse = Nothing
-									Globals.objDebug.Log(30, "BindingHandler.AuthenticateSAMLResponse: Unable to determine Identity Provider configuration")
+									Globals.objDebug.Log(DebugLevels.dlComments, "BindingHandler.AuthenticateSAMLResponse: Unable to determine Identity Provider configuration")
 									SetSAMLResponseError("Unable to verify SAML response signature: Unable to determine Identity Provider configuration")
 								End If
 							End If
@@ -196,7 +196,7 @@ Public MustInherit Class BindingHandler
 										myassertion = samlresponse.Assertions(0)
 
 									Else
-										Globals.objDebug.Log(30, "BindingHandler.AuthenticateSAMLResponse: Response contained no assertions")
+										Globals.objDebug.Log(DebugLevels.dlComments, "BindingHandler.AuthenticateSAMLResponse: Response contained no assertions")
 										SetSAMLResponseError("SAML response contained no assertions")
 									End If
 
@@ -207,7 +207,7 @@ Public MustInherit Class BindingHandler
 										statusdesc.Append("; Message:" & samlresponse.Status.StatusMessage.Message)
 									End If
 
-									Globals.objDebug.Log(30, String.Format("BindingHandler.AuthenticateSAMLResponse: Authentication not successful: {0}", statusdesc.ToString))
+									Globals.objDebug.Log(DebugLevels.dlComments, String.Format("BindingHandler.AuthenticateSAMLResponse: Authentication not successful: {0}", statusdesc.ToString))
 
 									If samlresponse.Status.StatusDetail IsNot Nothing Then
 										statusdesc = New StringBuilder
@@ -217,29 +217,29 @@ Public MustInherit Class BindingHandler
 											statusdesc.Append(Environment.NewLine & samldetails.Item(detailpos).OuterXml)
 										Next
 
-										Globals.objDebug.LogLarge(60, String.Format("BindingHandler.AuthenticateSAMLResponse: Response contained details:{0}", statusdesc.ToString))
+										Globals.objDebug.LogLarge(DebugLevels.DebugL06VerboseVariableDump, String.Format("BindingHandler.AuthenticateSAMLResponse: Response contained details:{0}", statusdesc.ToString))
 									End If
 
 									SetSAMLResponseError("Authentication with Identity Provider failed: " & samlresponse.Status.StatusCode.Code)
 								End If
 							End If
 						Else
-							Globals.objDebug.Log(30, String.Format("BindingHandler.AuthenticateSAMLResponse: Response InResponseTo ID ({0}) did not match any outstanding authentication requests", responseto))
+							Globals.objDebug.Log(DebugLevels.dlComments, String.Format("BindingHandler.AuthenticateSAMLResponse: Response InResponseTo ID ({0}) did not match any outstanding authentication requests", responseto))
 							SetSAMLResponseError("SAML response did not correspond to an outstanding authentication request")
 						End If
 
 					Else
-						Globals.objDebug.Log(30, String.Format("BindingHandler.AuthenticateSAMLResponse: Response destination ({0}) does not match this handler ({1})", samlresponse.Destination, myendpoint))
+						Globals.objDebug.Log(DebugLevels.dlComments, String.Format("BindingHandler.AuthenticateSAMLResponse: Response destination ({0}) does not match this handler ({1})", samlresponse.Destination, myendpoint))
 						SetSAMLResponseError("SAML response destination mismatch")
 					End If
 
 				Else
-					Globals.objDebug.Log(30, "BindingHandler.AuthenticateSAMLResponse: Invalid response XML")
+					Globals.objDebug.Log(DebugLevels.dlComments, "BindingHandler.AuthenticateSAMLResponse: Invalid response XML")
 					SetSAMLResponseError("Invalid SAML response")
 				End If
 
 			Else
-				Globals.objDebug.Log(30, "BindingHandler.AuthenticateSAMLResponse: Unable to parse SAML response")
+				Globals.objDebug.Log(DebugLevels.dlComments, "BindingHandler.AuthenticateSAMLResponse: Unable to parse SAML response")
 				SetSAMLResponseError("Unable to parse SAML response")
 			End If
 
@@ -256,7 +256,7 @@ Public MustInherit Class BindingHandler
 
 		If Globals.objUser.SignonWithAuthenticator(authenticator, True, Globals.OrgID, "", 0, -1, True, False, False) Then		' Set "IsRedirector" argument to True so we can continue conversation with browser
 			If Not HttpSession.ReIssueNewSessionID() Then
-				Globals.objDebug.Log(20, "BindingHandler.AuthenticateSAMLResponse: failed to re-issue new session ID upon successful signon. Using old session ID instead.")
+				Globals.objDebug.Log(DebugLevels.dlWarning, "BindingHandler.AuthenticateSAMLResponse: failed to re-issue new session ID upon successful signon. Using old session ID instead.")
 			End If
 			Globals.objSession.SetValue("MyUsername", Globals.objUser.Username)
 
@@ -286,7 +286,7 @@ Public MustInherit Class BindingHandler
 		' Create a URL and add any query string needed
 		Dim humanurl As New UriBuilder(Globals.objUtility.GetURLHuman(Globals.objUser.InstBaseURL))
 		If m_relaystatequeryhash.Count > 0 Then humanurl.Query = m_relaystatequeryhash.ToString
-		Globals.objDebug.Log(60, String.Format("BindingHandler.RedirectToHuman: Redirecting to url '{0}'", humanurl.Uri.ToString))
+		Globals.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, String.Format("BindingHandler.RedirectToHuman: Redirecting to url '{0}'", humanurl.Uri.ToString))
 		Globals.MyResponse.Redirect(humanurl.Uri.ToString)
 	End Sub
 

@@ -20,7 +20,7 @@ Namespace Authentication.Federated.SAML.SingleSignon
       Try
         HTTPPostBinding.ReceiveMessage(context.Request, responseXml, relayState)
       Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is XmlException
-        Globals.objDebug.Log(30, "HTTPPostBindingHandler: unreadable SAML message: " & ex.Message)
+        Globals.objDebug.Log(ClassLib.DebugLevels.dlComments, "HTTPPostBindingHandler: unreadable SAML message: " & ex.Message)
       End Try
       setRelayState(relayState)
       AuthenticateSAMLResponse(responseXml)
@@ -46,7 +46,7 @@ Namespace Authentication.Federated.SAML.SingleSignon
       Try
         HTTPRedirectBinding.ReceiveMessage(context.Request, responseXml, relayState)
       Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is XmlException OrElse TypeOf ex Is IO.InvalidDataException
-        Globals.objDebug.Log(30, "HTTPRedirectBindingHandler: unreadable SAML message: " & ex.Message)
+        Globals.objDebug.Log(ClassLib.DebugLevels.dlComments, "HTTPRedirectBindingHandler: unreadable SAML message: " & ex.Message)
       End Try
       setRelayState(relayState)
       If SAMLResponse.IsValid(responseXml) AndAlso HTTPRedirectBinding.IsSigned(context.Request) Then
