@@ -67,7 +67,7 @@ Public Class LogoutRequestGenerator
 					Dim requestxml As XmlElement = myrequest.ToXml
 
 					' Load our signing cert and key
-					Dim signingcert As CertificateInformation = CType(m_sp, EntityInformation).getFirstSigningCertificate(True)
+					Dim signingcert As CertificateInformation = m_sp.getFirstSigningCertificate(True)
 					Dim mycert As X509Certificate2 = Nothing
 					Dim mykey As AsymmetricAlgorithm = Nothing
 					If signingcert IsNot Nothing Then
@@ -129,13 +129,13 @@ Public Class LogoutRequestGenerator
 		Dim logoutrequest As New LogoutRequest
 
 		' We are the issuer (the first Service Provider that will be authenticated with)
-		logoutrequest.Issuer = New Issuer(CType(m_sp, EntityInformation).EntityID)
+		logoutrequest.Issuer = New Issuer(m_sp.EntityID)
 
 		' We set the request's destination to the Identity Provider's single logout service
 		logoutrequest.Destination = destination.EndPoint.ToString()
 
 		' Do I have any encryption certificates? If so, encrypt the name ID element
-		Dim encCert As CertificateInformation = CType(m_idp, EntityInformation).getFirstEncryptionCertificate(True)
+		Dim encCert As CertificateInformation = m_idp.getFirstEncryptionCertificate(True)
 
 		If encCert IsNot Nothing Then
 			logoutrequest.EncryptedID = New EncryptedID(New NameID(m_nameidxml), encCert.Cert.PublicKey.Key, New EncryptionMethod("http://www.w3.org/2001/04/xmlenc#aes256-cbc"), Nothing)

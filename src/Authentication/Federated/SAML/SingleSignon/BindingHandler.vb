@@ -164,7 +164,7 @@ Public MustInherit Class BindingHandler
 							' If the response contains a signature, check it. POST bindings will be dealt with here; Redirect bindings are dealt with in the HttpSession.UserSignOnSAML method
 							If SAMLMessageSignature.IsSigned(responsexml) Then
 								If m_idp IsNot Nothing Then
-									Dim signingcerts As List(Of CertificateInformation) = CType(m_idp, EntityInformation).getSigningCertificates(True)
+									Dim signingcerts As List(Of CertificateInformation) = m_idp.getSigningCertificates(True)
 									If signingcerts.Count > 0 Then
 										If signingcerts.Exists( _
 										 Function(certinfo As CertificateInformation) SAMLMessageSignature.Verify(responsexml, certinfo.Cert)) Then
