@@ -181,7 +181,7 @@ Public Class SignonPage
 
 				' Save out the state before sending it to the IdP.
 				' Assume we always send an AuthnRequest message, which produces a Response message in return.
-				objGlobals.objEngine.SAMLSaveMessageReference(authRequest.ID, 1, DateTime.MinValue)
+				objGlobals.objEngine.SAMLSaveMessageReference(authRequest.ID, SAMLMessageReferenceTypes.LOGIN_REQUEST, DateTime.MinValue)
 
 				'
 				' Use the certificate to specify the digital signature algorithms.
