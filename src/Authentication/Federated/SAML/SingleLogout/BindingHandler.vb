@@ -179,14 +179,14 @@ Namespace Authentication.Federated.SAML.SingleLogout
           response.InResponseTo = request.ID
           Dim responseXML As Xml.XmlElement = response.ToXml
           ' Now, determine what to sign our response with
-          Dim signingmethod As CertificateInformation = SPInfo.getFirstSigningCertificate(True)
+          Dim signingcertinfo As CertificateInformation = SPInfo.getFirstSigningCertificate(True)
           Dim signingcert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
-          Dim sigalg As Security.Cryptography.AsymmetricAlgorithm = Nothing
+          Dim signingkey As Security.Cryptography.AsymmetricAlgorithm = Nothing
           ' With no SP signing certificate, both values stay Nothing. POST then sends an unsigned
           ' response and Redirect gets a Nothing key.
-          If signingmethod IsNot Nothing Then
-            signingcert = signingmethod.Cert
-            sigalg = signingcert.PrivateKey
+          If signingcertinfo IsNot Nothing Then
+            signingcert = signingcertinfo.Cert
+            signingkey = signingcert.PrivateKey
           End If
           Dim digestalgname As String = String.Empty
           Dim sigalgname As String = String.Empty
@@ -198,7 +198,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
               If signingcert IsNot Nothing Then
                 ' HTTP-POST carries an enveloped XML signature. HTTP-Redirect instead signs the
                 ' query string, so the key is passed to SendResponse rather than signing the XML.
-                Protocols.SAMLMessageSignature.Generate(responseXML, sigalg, signingcert, Nothing, digestalgname, sigalgname)
+                Protocols.SAMLMessageSignature.Generate(responseXML, signingkey, signingcert, Nothing, digestalgname, sigalgname)
               End If
               Globals.objDebug.Log(LogLevels.LogMostlyAdminInfoDebugging,
                                    $"BindingHandler.ProcessLogoutRequest: Sending logout response with ID '{response.ID}' to IdP endpoint '{SingleLogoutEndpoint.EndPoint.ToString}' using HTTP-POST")
@@ -206,7 +206,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
             Case BindingTypes.HTTPRedirect
               Globals.objDebug.Log(LogLevels.LogMostlyAdminInfoDebugging,
                                    $"BindingHandler.ProcessLogoutRequest: Sending logout response with ID '{response.ID}' to IdP endpoint '{SingleLogoutEndpoint.EndPoint.ToString}' using HTTP-Redirect")
-              HTTPRedirectBinding.SendResponse(Globals.MyResponse, SingleLogoutEndpoint.EndPoint.ToString, responseXML, m_relaystate, sigalg, sigalgname)
+              HTTPRedirectBinding.SendResponse(Globals.MyResponse, SingleLogoutEndpoint.EndPoint.ToString, responseXML, m_relaystate, signingkey, sigalgname)
             Case Else
               Globals.objDebug.Log(LogLevels.ErrorsAndExceptions, $"BindingHandler.ProcessLogoutRequest: Unsupported SAML logout service binding '{SingleLogoutEndpoint.Binding}'")
               Globals.MyResponse.Write($"Unsupported SAML logout service binding '{SingleLogoutEndpoint.Binding}'")
@@ -233,13 +233,13 @@ Namespace Authentication.Federated.SAML.SingleLogout
       Dim DestinationMatches As Boolean = ValidateDestination(response.Destination)
 
       If DestinationMatches Then
-        Dim ResponseID As String = response.InResponseTo
+        Dim RequestID As String = response.InResponseTo
         ' The reference is deleted before the issuer and signature checks. A second response with
         ' the same InResponseTo is therefore rejected whatever the first one's outcome was.
-        If Not String.IsNullOrEmpty(ResponseID) AndAlso
-        Globals.objEngine.SAMLMessageReferenceExists(ResponseID, SAMLMessageReferenceTypes.LOGOUT_REQUEST, True) Then
+        If Not String.IsNullOrEmpty(RequestID) AndAlso
+        Globals.objEngine.SAMLMessageReferenceExists(RequestID, SAMLMessageReferenceTypes.LOGOUT_REQUEST, True) Then
           ' Verify that we are expecting this response and delete the expected response reference ID so that it can't be replayed
-          Globals.objEngine.SAMLDeleteMessageReference(ResponseID, SAMLMessageReferenceTypes.LOGOUT_REQUEST)
+          Globals.objEngine.SAMLDeleteMessageReference(RequestID, SAMLMessageReferenceTypes.LOGOUT_REQUEST)
           If DetermineIdP(response.Issuer) AndAlso
           ValidateSignature(responseXml, False) Then
             ' Signature is valid
@@ -268,7 +268,7 @@ Namespace Authentication.Federated.SAML.SingleLogout
             End If
           End If
         Else
-          Globals.objDebug.Log(LogLevels.ErrorsAndExceptions, $"BindingHandler.ProcessLogoutResponse: Response InResponseTo ID ({ResponseID}) did not match any outstanding logout requests")
+          Globals.objDebug.Log(LogLevels.ErrorsAndExceptions, $"BindingHandler.ProcessLogoutResponse: Response InResponseTo ID ({RequestID}) did not match any outstanding logout requests")
           SetSAMLResponseError("SAML logout response did not correspond to an outstanding logout request")
         End If
       End If
