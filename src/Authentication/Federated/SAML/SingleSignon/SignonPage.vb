@@ -1,6 +1,5 @@
 Imports ValvoVex.DMZ.ClassLib
 Imports ValvoVex.DMZ.ClassLib.Authentication.Federated
-Imports ValvoVex.DMZ.ClassLib.Authentication.Federated.Common
 Imports ValvoVex.DMZ.Core
 Imports ComponentSpace.SAML2
 Imports ComponentSpace.SAML2.Profiles.SSOBrowser
