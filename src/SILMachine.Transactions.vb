@@ -439,7 +439,7 @@ Partial Public Class SILMachine
         Case "foldergethome"
           ' The caller's Permission must be 30 or more. Below that the request fails with 2020
           ' before any lookup.
-          If CType(siGlobs.objUser, UserDto).Permission >= 30 Then
+          If siGlobs.objUser.Permission >= 30 Then
             Dim targUsername As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg01)
             If targUsername <> "" Then
               sFolderID = siGlobs.objEngine.userEngine.UserGetHomeFolderID(targUsername)
@@ -759,7 +759,7 @@ Partial Public Class SILMachine
 
         Case "instchangesettings"
           ' The institution is always the caller's own InstID, whatever the arguments say.
-          Text = siGlobs.objEngine.orgEngine.InstChangeSettings(CType(siGlobs.objUser, SILUser).InstID, siGlobs.Arg01, siGlobs.Arg02, siGlobs.Arg03, siGlobs.Arg04, siGlobs.Arg05, siGlobs.Arg06)
+          Text = siGlobs.objEngine.orgEngine.InstChangeSettings(siGlobs.objUser.InstID, siGlobs.Arg01, siGlobs.Arg02, siGlobs.Arg03, siGlobs.Arg04, siGlobs.Arg05, siGlobs.Arg06)
 
         Case "instlist"
           Text = siGlobs.objEngine.orgEngine.InstListQuick("", "", "", "")
@@ -792,7 +792,7 @@ Partial Public Class SILMachine
           End If
 
         Case "mailboxlistall"
-          Text = siGlobs.objEngine.MailboxListXMLForUser(CType(siGlobs.objUser, UserDto).Username, False, SILUtility.StrToBool(siGlobs.Arg01))
+          Text = siGlobs.objEngine.MailboxListXMLForUser(siGlobs.objUser.Username, False, SILUtility.StrToBool(siGlobs.Arg01))
 
         Case "mailboxrename"
           sFolderID = siGlobs.objEngine.folderEngine.FolderPathToID(siGlobs.Arg01, Nothing, False, False)
@@ -854,7 +854,7 @@ Partial Public Class SILMachine
           ' With no mailbox given, the owner defaults to the caller and only the caller's own
           ' messages may be deleted.
           If myMailbox = "" Then
-            If myMailboxOwner = "" Then myMailboxOwner = CType(siGlobs.objUser, UserDto).Username
+            If myMailboxOwner = "" Then myMailboxOwner = siGlobs.objUser.Username
 
             If siGlobs.objUser.IsCurrentUser(myMailboxOwner) Then
               bOKtoDeleteMsg = True
@@ -869,7 +869,7 @@ Partial Public Class SILMachine
                 If siGlobs.objUser.IsCurrentUser(objFolder.Owner) OrElse
                    (objFolder.SystemType = 1 AndAlso
                     objFolder.Name = "Drafts" AndAlso
-                    siGlobs.objUser.MayXUser(objFolder.Owner, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10)) Then
+                    siGlobs.objUser.MayXUser(objFolder.Owner, siGlobs.objUser.InstID, "sendas", 10)) Then
                   myMailbox = objFolder.ID
                   bOKtoDeleteMsg = True
                 End If
@@ -905,7 +905,7 @@ Partial Public Class SILMachine
           ' The folder must exist, be a mailbox and be viewable through viewmsgs on its owner.
           ' Every failure gives the same error 60041.
           If Not objFolder Is Nothing AndAlso objFolder.IsMailbox AndAlso
-             siGlobs.objUser.MayXUser(objFolder.Owner, CType(siGlobs.objUser, SILUser).InstID, "viewmsgs", 10) Then
+             siGlobs.objUser.MayXUser(objFolder.Owner, siGlobs.objUser.InstID, "viewmsgs", 10) Then
             Text = siGlobs.objEngine.msgEngine.MsgList(objFolder.ID, "", "", objFolder.Owner, True, True)
           Else
             Me.ErrorCode = 2850
@@ -947,7 +947,7 @@ Partial Public Class SILMachine
                 ' on the owner.
                 If objFolder.SystemType = 0 OrElse
                    (objFolder.Name <> "Drafts" AndAlso objFolder.Name <> "Templates") Then
-                  If siGlobs.objUser.MayXUser(objFolder.Owner, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10) Then
+                  If siGlobs.objUser.MayXUser(objFolder.Owner, siGlobs.objUser.InstID, "sendas", 10) Then
                     myMailbox = objFolder.ID
                     myMailboxOwner = objFolder.Owner
 
@@ -1021,25 +1021,25 @@ Partial Public Class SILMachine
           ' needs sendas.
           sender = FixUndefinedArg(siGlobs.Opt08)
           If sender = "" Then
-            sender = CType(siGlobs.objUser, UserDto).Username
+            sender = siGlobs.objUser.Username
             auth = True
           Else
             If siGlobs.objUtility.isValidEmail(sender, False) Then
               'Find user with this email address in user's institution
               'that they are allowed to post as
-              oRecips = siGlobs.objEngine.userEngine.UserGetListOfUsersWithEmailAddress(sender, CType(siGlobs.objUser, SILUser).InstID, True, True)
+              oRecips = siGlobs.objEngine.userEngine.UserGetListOfUsersWithEmailAddress(sender, siGlobs.objUser.InstID, True, True)
               Dim foundUser As String = ""
               ' Only users the caller may send as are considered. If a second such user shares the
               ' address, the choice is ambiguous and the sender falls back to the caller. For
               ' example, two matching shared users means the message is sent as the caller.
               For Each pair As KeyValuePair(Of String, String) In oRecips
-                If siGlobs.objUser.MayXUser(pair.Key, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10) Then
+                If siGlobs.objUser.MayXUser(pair.Key, siGlobs.objUser.InstID, "sendas", 10) Then
                   If foundUser = "" Then
                     siGlobs.objDebug.Log(50, "SILMachine: MsgPost: Matching incoming email address " & sender & " to valid shared user " & pair.Key)
                     foundUser = pair.Key
                   Else
                     siGlobs.objDebug.Log(20, "SILMachine: MsgPost: Another valid shared user " & pair.Key & " matched, after already matching " & foundUser & ". Send as user is invalid.")
-                    foundUser = CType(siGlobs.objUser, UserDto).Username
+                    foundUser = siGlobs.objUser.Username
                     Exit For
                   End If
                 End If
@@ -1048,7 +1048,7 @@ Partial Public Class SILMachine
               ' email branch auth is therefore always True.
               If foundUser = "" Then
                 siGlobs.objDebug.Log(20, "SILMachine: MsgPost: Did't match any valid shared users to incoming email address " & sender)
-                foundUser = CType(siGlobs.objUser, UserDto).Username
+                foundUser = siGlobs.objUser.Username
               End If
 
               sender = foundUser
@@ -1060,7 +1060,7 @@ Partial Public Class SILMachine
               End If
               ' For a login name, auth depends only on the sendas right. Without it the post fails
               ' with error 2020 and message 30489.
-              If siGlobs.objUser.MayXUser(sender, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10) Then
+              If siGlobs.objUser.MayXUser(sender, siGlobs.objUser.InstID, "sendas", 10) Then
                 auth = True
               End If
             End If
@@ -1284,7 +1284,7 @@ Partial Public Class SILMachine
             If mailboxOwner = "" Then
               bOKtoDeleteMsg = siGlobs.objEngine.msgEngine.MsgCurrentUserCanAccessMessage(siGlobs.Arg01, False, mailboxOwner, False)
             Else
-              bOKtoDeleteMsg = siGlobs.objUser.MayXUser(mailboxOwner, CType(siGlobs.objUser, SILUser).InstID, "viewmsgs", 10)
+              bOKtoDeleteMsg = siGlobs.objUser.MayXUser(mailboxOwner, siGlobs.objUser.InstID, "viewmsgs", 10)
             End If
           Else
             objFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(mailboxId, False, mailboxOwner)
@@ -1293,7 +1293,7 @@ Partial Public Class SILMachine
                 ' When a mailbox is named, it must be a mailbox and viewmsgs is checked on its
                 ' real owner. mailboxId and mailboxOwner are then replaced by the folder's ID and
                 ' owner.
-                If siGlobs.objUser.MayXUser(objFolder.Owner, CType(siGlobs.objUser, SILUser).InstID, "viewmsgs", 10) Then
+                If siGlobs.objUser.MayXUser(objFolder.Owner, siGlobs.objUser.InstID, "viewmsgs", 10) Then
                   mailboxId = objFolder.ID
                   mailboxOwner = objFolder.Owner
                   bOKtoDeleteMsg = True
@@ -1368,7 +1368,7 @@ Partial Public Class SILMachine
 
           ' An empty mailbox means the caller's own address book. Another user's requires sendas
           ' on that user.
-          If myMailbox = "" OrElse siGlobs.objUser.MayXUser(myMailbox, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10) Then
+          If myMailbox = "" OrElse siGlobs.objUser.MayXUser(myMailbox, siGlobs.objUser.InstID, "sendas", 10) Then
             Dim userListDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(siGlobs.objEngine.userEngine.MsgUserListXML(myMailbox, True, ""))
             If siGlobs.Arg01 <> String.Empty Then
               Dim allNames() As String
@@ -1425,7 +1425,7 @@ Partial Public Class SILMachine
          & siGlobs.objEngine.reportEngine.ReportRunCustom(siGlobs.Arg01, siGlobs.Arg02, siGlobs.Arg03, siGlobs.Arg04, siGlobs.Arg05, siGlobs.Arg06, siGlobs.Arg07) & "]]>"
 
         Case "signon", "samlsignon"
-          Text = siGlobs.objUser.LogSignon(CType(siGlobs.objUser, UserDto).Username, "", False)
+          Text = siGlobs.objUser.LogSignon(siGlobs.objUser.Username, "", False)
 
           ' LogSignon returns "True" or "False", converted here to Boolean. Any other text would
           ' make the conversion throw.
@@ -1441,14 +1441,14 @@ Partial Public Class SILMachine
 
         Case "signoff"
           ' Sign-off is audited except when Arg01 is "noaudit" or the user is a guest. Or
-          ' evaluates both sides, so the SILUser cast always runs.
-          If Not (siGlobs.Arg01 = "noaudit" Or CType(siGlobs.objUser, SILUser).IsGuest()) Then
-            Text = siGlobs.objUser.LogSignoff(CType(siGlobs.objUser, UserDto).Username, siGlobs.objUser.IPAddress)
+          ' evaluates both sides, so IsGuest always runs.
+          If Not (siGlobs.Arg01 = "noaudit" Or siGlobs.objUser.IsGuest()) Then
+            Text = siGlobs.objUser.LogSignoff(siGlobs.objUser.Username, siGlobs.objUser.IPAddress)
           End If
 
           ' The institution is read before ActAsAnonymousInInst and RemoveSession change the user,
           ' so the anonymous identity stays in the same institution.
-          Dim utokenInst As String = CType(siGlobs.objUser, SILUser).InstID
+          Dim utokenInst As String = siGlobs.objUser.InstID
           siGlobs.objUser.ActAsAnonymousInInst(utokenInst)
           siGlobs.objUser.RemoveSession()
 
@@ -1554,7 +1554,7 @@ Partial Public Class SILMachine
                                                            "")
 
         Case "useraddaddrbookentry"
-          If CType(siGlobs.objUser, UserDto).Permission >= 30 Then
+          If siGlobs.objUser.Permission >= 30 Then
             Dim uname As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg01)
             If uname <> "" Then
               Dim aname As String = siGlobs.Arg02
@@ -1590,7 +1590,7 @@ Partial Public Class SILMachine
                                                   siGlobs.Arg02, _
                                                   siGlobs.Arg03, _
                                                   siGlobs.Arg09, _
-                                                  CType(siGlobs.objUser, SILUser).InstID, _
+                                                  siGlobs.objUser.InstID, _
                                                   siGlobs.Arg05, _
                                                   siGlobs.Arg01, _
                                                   "1", _
@@ -1613,7 +1613,7 @@ Partial Public Class SILMachine
                                                   False) Then
 
             'always add shared user to tempallusers.
-            If siGlobs.objEngine.userEngine.UserAddAddrBookEntry(CType(siGlobs.objUser, UserDto).Username, "user:" & sHandle, "0") AndAlso
+            If siGlobs.objEngine.userEngine.UserAddAddrBookEntry(siGlobs.objUser.Username, "user:" & sHandle, "0") AndAlso
                siGlobs.objEngine.userEngine.UserTempAddToMyGroups(sHandle, "") Then
               ' The welcome message goes out only when bit 4 of InstTempUserOpts is set.
               If SILUtility.BitIsSet(siGlobs.objUser.InstTempUserOpts, 4) Then
@@ -1649,7 +1649,7 @@ Partial Public Class SILMachine
           ' Both Arg01 and Arg02 must be non-empty. Otherwise the request fails with message 60031
           ' before any permission check.
           If siGlobs.Arg01 <> "" AndAlso siGlobs.Arg02 <> "" Then
-            If alcTarg = "" OrElse siGlobs.objUser.MayXUser(alcTarg, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10) Then
+            If alcTarg = "" OrElse siGlobs.objUser.MayXUser(alcTarg, siGlobs.objUser.InstID, "sendas", 10) Then
               Dim rerr As String = "<Results>"
               Text = rerr & siGlobs.objEngine.msgEngine.MsgUserLookup(siGlobs.Arg01, siGlobs.Arg02, alcTarg, 0, Nothing) & "</Results>"
             Else
@@ -1671,7 +1671,7 @@ Partial Public Class SILMachine
 
           Dim myUser As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg01)
           If myUser <> "" AndAlso
-             siGlobs.objUser.MayXUser(myUser, CType(siGlobs.objUser, SILUser).InstID, "sendas", 10) Then 'privilege of sendas has same permission as address book management
+             siGlobs.objUser.MayXUser(myUser, siGlobs.objUser.InstID, "sendas", 10) Then 'privilege of sendas has same permission as address book management
 
             Text = siGlobs.objEngine.userEngine.UserListUserAddressBookXML(myUser, siGlobs.Arg02, "Name", "asc", "all")
 
@@ -1754,7 +1754,7 @@ Partial Public Class SILMachine
           sUsername, vbNullChar, _
           SILUtility.XHTMLUnClean(siGlobs.Arg03), _
           SILUtility.XHTMLUnClean(siGlobs.Arg04), _
-          siGlobs.Arg05, -2, CStr(True), False, "", _
+          siGlobs.Arg05, -2, "True", False, "", _
           "", 0, "")
           Else
             Me.ErrorCode = 2850
@@ -1832,7 +1832,7 @@ Partial Public Class SILMachine
           ' _arg01 - User whose Addressbook will be updated
           ' _arg02 - the address book entry
           ' _arg03 - entry type
-          If CType(siGlobs.objUser, UserDto).Permission >= 30 Then
+          If siGlobs.objUser.Permission >= 30 Then
             Dim uname As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg01)
             If uname <> "" Then
               Dim aname As String = siGlobs.Arg02
@@ -1887,7 +1887,7 @@ Partial Public Class SILMachine
 
 
         Case "usergroupaddaddrbookentry"
-          If CType(siGlobs.objUser, UserDto).Permission >= 30 Then
+          If siGlobs.objUser.Permission >= 30 Then
             Dim groupId As String = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
             If CLng(groupId) > 0 Then
               'An entry of the form user:<LoginName> is changed to user:<UserName>
@@ -1962,7 +1962,7 @@ Partial Public Class SILMachine
           End If
 
         Case "usergroupdeleteaddrbookentry"
-          If CType(siGlobs.objUser, UserDto).Permission >= 30 Then
+          If siGlobs.objUser.Permission >= 30 Then
             Dim groupId As String = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
             If CLng(groupId) > 0 Then
               Dim aname As String = siGlobs.Arg02
@@ -2056,7 +2056,7 @@ Partial Public Class SILMachine
         Case "userlist"
           ' The list length is fixed at 1000 on the user object, the same upper bound
           ' userlistadvanced accepts.
-          CType(siGlobs.objUser, UserDto).UserListLength = 1000
+          siGlobs.objUser.UserListLength = 1000
 
           Text = siGlobs.objEngine.userEngine.UserListXml("all", _
                                                           "", _
@@ -2070,7 +2070,7 @@ Partial Public Class SILMachine
           ' Arg02 must be between 5 and 1000. For example, "50" sets the length to 50, while
           ' "2000" fails with message 30265 quoting 5 and 1000.
           If siGlobs.objUtility.isValidValueInRange(siGlobs.Arg02, 5, 1000) Then
-            CType(siGlobs.objUser, UserDto).UserListLength = Integer.Parse(siGlobs.Arg02)
+            siGlobs.objUser.UserListLength = Integer.Parse(siGlobs.Arg02)
 
             Text = siGlobs.objEngine.userEngine.UserListXml(siGlobs.Arg01, _
                                                             siGlobs.Arg03, _
