@@ -65,7 +65,7 @@ Partial Public Class SILMachine
       Me.ErrorDescription = String.Format("{0} is not supported.", "ValvoVex Sync")
 
     Else
-      siGlobs.objDebug.Log(60, "ProcessXMLRequest - " & siGlobs.Transaction)
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ProcessXMLRequest - " & siGlobs.Transaction)
       ' Transaction names are matched case-insensitively. Every Case label below must be written
       ' in lower case or it can never match.
       ckey = LCase(siGlobs.Transaction)
@@ -111,7 +111,7 @@ Partial Public Class SILMachine
             End If
           End If
 
-          siGlobs.objDebug.Log(40, "END BUNDLEDOWNLOAD CASE")
+          siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "END BUNDLEDOWNLOAD CASE")
 
         Case "fileaddcomment"
           Text = siGlobs.objEngine.fileEngine.FileAddComment(siGlobs.Arg01, siGlobs.Arg02, True)
@@ -1035,10 +1035,10 @@ Partial Public Class SILMachine
               For Each pair As KeyValuePair(Of String, String) In oRecips
                 If siGlobs.objUser.MayXUser(pair.Key, siGlobs.objUser.InstID, "sendas", 10) Then
                   If foundUser = "" Then
-                    siGlobs.objDebug.Log(50, "SILMachine: MsgPost: Matching incoming email address " & sender & " to valid shared user " & pair.Key)
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "SILMachine: MsgPost: Matching incoming email address " & sender & " to valid shared user " & pair.Key)
                     foundUser = pair.Key
                   Else
-                    siGlobs.objDebug.Log(20, "SILMachine: MsgPost: Another valid shared user " & pair.Key & " matched, after already matching " & foundUser & ". Send as user is invalid.")
+                    siGlobs.objDebug.Log(DebugLevels.dlWarning, "SILMachine: MsgPost: Another valid shared user " & pair.Key & " matched, after already matching " & foundUser & ". Send as user is invalid.")
                     foundUser = siGlobs.objUser.Username
                     Exit For
                   End If
@@ -1047,7 +1047,7 @@ Partial Public Class SILMachine
               ' An address that matches no permitted user also falls back to the caller. In the
               ' email branch auth is therefore always True.
               If foundUser = "" Then
-                siGlobs.objDebug.Log(20, "SILMachine: MsgPost: Did't match any valid shared users to incoming email address " & sender)
+                siGlobs.objDebug.Log(DebugLevels.dlWarning, "SILMachine: MsgPost: Did't match any valid shared users to incoming email address " & sender)
                 foundUser = siGlobs.objUser.Username
               End If
 
@@ -2154,9 +2154,9 @@ Partial Public Class SILMachine
     'Build Response
     If Not result Then
       Dim outstr As System.Text.StringBuilder
-      siGlobs.objDebug.Log(60, "ProcessXMLRequest: Starting response build")
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ProcessXMLRequest: Starting response build")
 
-      siGlobs.objDebug.Log(60, "ProcessXMLRequest: Initializing stringbuilder to size " & Len(Text) + 500)
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ProcessXMLRequest: Initializing stringbuilder to size " & Len(Text) + 500)
       ' The starting capacity is the payload length plus 500 for the envelope. For example, a
       ' 10,000-character payload gives 10,500, so the wrapper tags usually fit without the builder
       ' growing.
@@ -2174,7 +2174,7 @@ Partial Public Class SILMachine
 
       Text = Nothing 'Release this large RAM object ASAP and not have to wait for GC Destructor is activated.
 
-      siGlobs.objDebug.Log(60, "ProcessXMLRequest: Total response length: " & Len(outstr.ToString()))
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ProcessXMLRequest: Total response length: " & Len(outstr.ToString()))
 
       ProcessXMLRequest = outstr.ToString()
     Else
