@@ -1562,8 +1562,7 @@ Partial Public Class SILMachine
               ' login name and kept as sent if unknown. The prefix is rewritten in lower case, so
               ' "User:abc" becomes "user:" followed by the resolved name.
               If aname.ToLower().StartsWith("user:") Then
-                Dim pathremainder As String = aname.Substring(5)
-                Dim sentUser As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(pathremainder)
+                Dim sentUser As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(aname.Substring(5))
                 If sentUser = "" Then
                   sentUser = aname.Substring(5) 'just pass original along and everything will work as designed
                 End If
@@ -1650,8 +1649,7 @@ Partial Public Class SILMachine
           ' before any permission check.
           If siGlobs.Arg01 <> "" AndAlso siGlobs.Arg02 <> "" Then
             If alcTarg = "" OrElse siGlobs.objUser.MayXUser(alcTarg, siGlobs.objUser.InstID, "sendas", 10) Then
-              Dim rerr As String = "<Results>"
-              Text = rerr & siGlobs.objEngine.msgEngine.MsgUserLookup(siGlobs.Arg01, siGlobs.Arg02, alcTarg, 0, Nothing) & "</Results>"
+              Text = "<Results>" & siGlobs.objEngine.msgEngine.MsgUserLookup(siGlobs.Arg01, siGlobs.Arg02, alcTarg, 0, Nothing) & "</Results>"
             Else
               Me.ErrorCode = 2850
               Me.ErrorDescription = siGlobs.objI11N.GetMsg(60026)
@@ -1839,8 +1837,7 @@ Partial Public Class SILMachine
               ' Unlike the add case, an unknown login name here becomes an empty string instead of
               ' being kept as sent.
               If siGlobs.Arg03 = "user" Then
-                Dim sentUser As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(aname)
-                aname = sentUser
+                aname = siGlobs.objEngine.userEngine.UserLoginNameToUsername(aname)
               End If
               Text = siGlobs.objEngine.userEngine.UserDeleteAddrBookEntry(uname, aname, siGlobs.Arg03)
             Else
@@ -1894,8 +1891,7 @@ Partial Public Class SILMachine
               Dim aname As String = siGlobs.Arg02
               ' This uses the same "user:" rewrite as useraddaddrbookentry. Keep the two in step.
               If aname.ToLower().StartsWith("user:") Then
-                Dim pathremainder As String = aname.Substring(5)
-                Dim sentUser As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(pathremainder)
+                Dim sentUser As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(aname.Substring(5))
                 If sentUser = "" Then
                   sentUser = aname.Substring(5) 'just pass original along and everything will work as designed
                 End If
@@ -1921,8 +1917,7 @@ Partial Public Class SILMachine
 
           gname = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
           If CLng(gname) > 0 Then
-            Dim fromandto As String = siGlobs.Arg03
-            Select Case fromandto
+            Select Case siGlobs.Arg03
               Case "1"
                 ' An unresolved login name reaches these calls as an empty string. Only the group
                 ' is checked for existence.
