@@ -32,13 +32,13 @@ Partial Public Class SILMachine
   Public Function ProcessXMLRequest() As String
     Dim dacc As Integer
     Dim ListCount As Integer
-    Dim iTemp2 As Integer 'ONLY for folderlistrecursive - "holds amount AVAILABLE in parsed xml list"
+    Dim iPathCount As Integer 'ONLY for folderlistrecursive - "holds amount AVAILABLE in parsed xml list"
     Dim Text As String = ""
     Dim result As Boolean
     Dim flg_Parsed As Boolean
     Dim sFolderID As String = Nothing
     Dim TXList As String = Nothing
-    Dim sPathName As String = Nothing
+    Dim sPathHash As String = Nothing
     Dim objFolder As SILFolder = Nothing
     result = False
     Dim objG As SILGuestPackageInfo
@@ -50,8 +50,8 @@ Partial Public Class SILMachine
     featureToCheck = LicensedFeature(siGlobs)
     Dim ckey As String
     Dim sUsername As String
-    Dim gname As String
-    Dim bOKtoDeleteMsg As Boolean
+    Dim sGroupID As String
+    Dim bMsgActionAllowed As Boolean
 
     ' CheckFeature
     If Not siGlobs.objUtility.FeatureIsValid(featureToCheck, ErrText) Then
@@ -119,9 +119,9 @@ Partial Public Class SILMachine
         Case "filecopy"
           ' Arg02 holds a folder ID and a path hash together. The TryParse guard means a
           ' non-numeric ID yields error 2850 rather than an exception from Integer.Parse.
-          SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg02, sFolderID, sPathName)
+          SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg02, sFolderID, sPathHash)
           If Integer.TryParse(sFolderID, Nothing) Then
-            Text = siGlobs.objEngine.fileEngine.FileCopy(siGlobs.Arg01, Integer.Parse(sFolderID), sPathName, siGlobs.Arg03, siGlobs.Arg04, True, False, "")
+            Text = siGlobs.objEngine.fileEngine.FileCopy(siGlobs.Arg01, Integer.Parse(sFolderID), sPathHash, siGlobs.Arg03, siGlobs.Arg04, True, False, "")
           Else
             Me.ErrorCode = 2850
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(60008, sFolderID)
@@ -130,11 +130,11 @@ Partial Public Class SILMachine
 
         Case "filedelete"
           sFolderID = siGlobs.Arg02
-          SILUtility.SplitFolderIDAndPathHash(sFolderID, sFolderID, sPathName)
+          SILUtility.SplitFolderIDAndPathHash(sFolderID, sFolderID, sPathHash)
           ' An empty folder ID after the split selects the FileDelete overload that takes no
           ' folder or path hash.
           If sFolderID <> String.Empty Then
-            Text = siGlobs.objEngine.fileEngine.FileDelete(siGlobs.Arg01, sFolderID, sPathName, True, False)
+            Text = siGlobs.objEngine.fileEngine.FileDelete(siGlobs.Arg01, sFolderID, sPathHash, True, False)
           Else
             Text = siGlobs.objEngine.fileEngine.FileDelete(siGlobs.Arg01, True, False)
           End If
@@ -174,9 +174,9 @@ Partial Public Class SILMachine
           Text = siGlobs.objEngine.fileUploadDownloadEngine.FileLocalPath(siGlobs.Arg01, siGlobs.Arg02, siGlobs.Arg03, Nothing)
 
         Case "filemove"
-          SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg02, sFolderID, sPathName)
+          SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg02, sFolderID, sPathHash)
           If Integer.TryParse(sFolderID, Nothing) Then
-            Text = siGlobs.objEngine.fileEngine.FileMove(siGlobs.Arg01, Integer.Parse(sFolderID), sPathName, siGlobs.Arg03, siGlobs.Arg04)
+            Text = siGlobs.objEngine.fileEngine.FileMove(siGlobs.Arg01, Integer.Parse(sFolderID), sPathHash, siGlobs.Arg03, siGlobs.Arg04)
           Else
             Me.ErrorCode = 2850
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(60008, sFolderID)
@@ -198,9 +198,9 @@ Partial Public Class SILMachine
           End If
 
         Case "filerename"
-          SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg02, sFolderID, sPathName)
+          SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg02, sFolderID, sPathHash)
 
-          Text = siGlobs.objEngine.fileEngine.FileRename(siGlobs.Arg01, sFolderID, sPathName, siGlobs.Arg03, -1, Nothing)
+          Text = siGlobs.objEngine.fileEngine.FileRename(siGlobs.Arg01, sFolderID, sPathHash, siGlobs.Arg03, -1, Nothing)
 
         ' Uploads are always refused through this dispatcher with error 100 and an empty payload.
         Case "fileupload"
@@ -328,10 +328,10 @@ Partial Public Class SILMachine
           If ListUtility.InList(siGlobs.Arg03, "4", "19") Then
             ' Arg07 carries the parent folder's ID and path hash together, split here for
             ' SILFolder.FromID.
-            SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg07, sFolderID, sPathName)
+            SILUtility.SplitFolderIDAndPathHash(siGlobs.Arg07, sFolderID, sPathHash)
 
             Text = siGlobs.objEngine.folderEngine.FolderAdd(siGlobs.Arg01, siGlobs.Arg02, siGlobs.Arg03, siGlobs.Arg04, targOwnerUsername, _
-                                                            siGlobs.Arg06, True, SILFolder.FromID(siGlobs, sFolderID, sPathName, -1), True, False, False, siGlobs.Arg08, False)
+                                                            siGlobs.Arg06, True, SILFolder.FromID(siGlobs, sFolderID, sPathHash, -1), True, False, False, siGlobs.Arg08, False)
           Else
             ' Not a distribution folder
             ErrorCode = 2020
@@ -342,13 +342,13 @@ Partial Public Class SILMachine
         Case "folderaddvirtualbypath"
           ' The folder the virtual link points to is looked up before Arg03 is normalised. A
           ' missing target gives error 2850 naming Arg02.
-          Dim agForFolder As SILFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(siGlobs.Arg02, False, "")
+          Dim targetFolder As SILFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(siGlobs.Arg02, False, "")
 
           If Not ListUtility.InList(siGlobs.Arg03, "2", "1", "0") Then
             siGlobs.Arg03 = "2"
           End If
-          If Not agForFolder Is Nothing Then
-            Text = siGlobs.objEngine.folderEngine.FolderAddVirtualByPath(siGlobs.Arg01, agForFolder.ID, CInt(siGlobs.Arg03))
+          If Not targetFolder Is Nothing Then
+            Text = siGlobs.objEngine.folderEngine.FolderAddVirtualByPath(siGlobs.Arg01, targetFolder.ID, CInt(siGlobs.Arg03))
           Else
             Me.ErrorCode = 2850
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(60008, siGlobs.Arg02)
@@ -518,19 +518,19 @@ Partial Public Class SILMachine
 
         Case "folderlistrecursive"
 
-          ' temp2 and iTemp2 are filled only through ParseXMLList. FolderListRecursive receives
+          ' sPaths and iPathCount are filled only through ParseXMLList. FolderListRecursive receives
           ' them only after a successful parse.
-          Dim temp2() As String = Nothing 'ONLY for folderlistrecursive - "holds parsed xml list"
+          Dim sPaths() As String = Nothing 'ONLY for folderlistrecursive - "holds parsed xml list"
 
           flg_Parsed = False
 
           ' An empty Arg01 skips the work and sets no error, as in bundledownload.
           If (siGlobs.Arg01 <> "") Then
-            If (Me.ParseXMLList(siGlobs.Arg01, temp2, iTemp2)) Then
+            If (Me.ParseXMLList(siGlobs.Arg01, sPaths, iPathCount)) Then
               flg_Parsed = True
             Else
               TXList = SILUtility.XHTMLUnClean(siGlobs.Arg01)
-              If (Me.ParseXMLList(TXList, temp2, iTemp2)) Then
+              If (Me.ParseXMLList(TXList, sPaths, iPathCount)) Then
                 flg_Parsed = True
               Else
                 Me.ErrorCode = 200
@@ -540,7 +540,7 @@ Partial Public Class SILMachine
           End If
 
           If (flg_Parsed) Then 'actually do work if encoded data (either way) was sent into function
-            Text = siGlobs.objEngine.folderEngine.FolderListRecursive(temp2, iTemp2, siGlobs.Arg02, siGlobs.Arg03)
+            Text = siGlobs.objEngine.folderEngine.FolderListRecursive(sPaths, iPathCount, siGlobs.Arg02, siGlobs.Arg03)
           End If
 
         Case "folderlistshort"
@@ -663,14 +663,14 @@ Partial Public Class SILMachine
         Case "folderpathtoid"
           ' Arg02 "0": a relative path, "1": a full path.
 
-          Dim bAIsFullPath As Boolean = False
+          Dim bIsFullPath As Boolean = False
           ' Only "1" means a full path. Every other value, including empty, is treated as
           ' relative.
           If siGlobs.Arg02 = "1" Then
-            bAIsFullPath = True
+            bIsFullPath = True
           End If
 
-          Text = siGlobs.objEngine.folderEngine.FolderPathToID(siGlobs.Arg01, Nothing, False, bAIsFullPath)
+          Text = siGlobs.objEngine.folderEngine.FolderPathToID(siGlobs.Arg01, Nothing, False, bIsFullPath)
 
         Case "folderpathtodetails", "folderviewsettings"
           objFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(siGlobs.Arg01, False, "")
@@ -815,11 +815,11 @@ Partial Public Class SILMachine
           If siGlobs.Arg01 <> "" Then
             ' An unknown login name is not an error. The value sent is used as is for the password
             ' generator.
-            Dim sLoginname As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg01)
-            If sLoginname = "" Then
-              sLoginname = siGlobs.Arg01
+            Dim targUsername As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg01)
+            If targUsername = "" Then
+              targUsername = siGlobs.Arg01
             End If
-            Text = siGlobs.objUtility.MakeRandomPassword(sLoginname, siGlobs.objUser.InstPassLength, siGlobs.objUser.InstPassStrength)
+            Text = siGlobs.objUtility.MakeRandomPassword(targUsername, siGlobs.objUser.InstPassLength, siGlobs.objUser.InstPassStrength)
           Else
             ' The error is set on the engine, so it reaches the reply through the engine fallback
             ' after the Select.
@@ -833,9 +833,9 @@ Partial Public Class SILMachine
           '   Arg02: mailbox
           '   Arg03: mailbox owner
 
-          bOKtoDeleteMsg = False
+          bMsgActionAllowed = False
 
-          ' bOKtoDeleteMsg holds the permission result for this case. It stays False unless one of
+          ' bMsgActionAllowed holds the permission result for this case. It stays False unless one of
           ' the branches below grants access.
           Dim myMailbox As String = FixUndefinedArg(siGlobs.Arg02)
           Dim myMailboxOwner As String = FixUndefinedArg(siGlobs.Arg03)
@@ -857,7 +857,7 @@ Partial Public Class SILMachine
             If myMailboxOwner = "" Then myMailboxOwner = siGlobs.objUser.Username
 
             If siGlobs.objUser.IsCurrentUser(myMailboxOwner) Then
-              bOKtoDeleteMsg = True
+              bMsgActionAllowed = True
             End If
           Else
             objFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(myMailbox, False, myMailboxOwner)
@@ -871,13 +871,13 @@ Partial Public Class SILMachine
                     objFolder.Name = "Drafts" AndAlso
                     siGlobs.objUser.MayXUser(objFolder.Owner, siGlobs.objUser.InstID, "sendas", 10)) Then
                   myMailbox = objFolder.ID
-                  bOKtoDeleteMsg = True
+                  bMsgActionAllowed = True
                 End If
               End If
             End If
           End If
 
-          If bOKtoDeleteMsg Then
+          If bMsgActionAllowed Then
             Text = siGlobs.objEngine.msgEngine.MsgDelete(siGlobs.Arg01, myMailbox, myMailboxOwner, True)
           Else
             Me.ErrorCode = 2850
@@ -889,19 +889,19 @@ Partial Public Class SILMachine
           Text = siGlobs.objEngine.userEngine.UserGetMsgSettingsXML()
 
         Case "msglist"
-          Dim myMailbox As String = FixUndefinedArg(siGlobs.Arg02)
-          If myMailbox <> "" Then
+          Dim myMailboxOwner As String = FixUndefinedArg(siGlobs.Arg02)
+          If myMailboxOwner <> "" Then
             ' The owner name is resolved the same way here: a known login name becomes its
             ' username, and anything else is used as sent.
-            Dim uthis As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(myMailbox)
+            Dim uthis As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(myMailboxOwner)
             If uthis <> "" Then
-              myMailbox = uthis
+              myMailboxOwner = uthis
             Else
               'Just assume that what was sent is the username
             End If
           End If
 
-          objFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(siGlobs.Arg01, False, myMailbox)
+          objFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(siGlobs.Arg01, False, myMailboxOwner)
           ' The folder must exist, be a mailbox and be viewable through viewmsgs on its owner.
           ' Every failure gives the same error 60041.
           If Not objFolder Is Nothing AndAlso objFolder.IsMailbox AndAlso
@@ -921,7 +921,7 @@ Partial Public Class SILMachine
           '   Arg02: Mailbox ID target
           '   Arg03: Folder ID target
           '   Arg04: Mailbox owner
-          bOKtoDeleteMsg = False
+          bMsgActionAllowed = False
 
           Dim myMailbox As String = FixUndefinedArg(siGlobs.Arg02)
           Dim myFolder As String = FixUndefinedArg(siGlobs.Arg03)
@@ -953,7 +953,7 @@ Partial Public Class SILMachine
 
                     ' An empty target folder is allowed and is passed on as empty.
                     If myFolder = "" Then
-                      bOKtoDeleteMsg = True
+                      bMsgActionAllowed = True
                     Else
                       ' The target is resolved under the source mailbox's owner and obeys the same
                       ' Drafts and Templates rule.
@@ -963,7 +963,7 @@ Partial Public Class SILMachine
                           If goFolder.SystemType = 0 OrElse
                              (goFolder.Name <> "Drafts" AndAlso goFolder.Name <> "Templates") Then
                             myFolder = goFolder.ID
-                            bOKtoDeleteMsg = True
+                            bMsgActionAllowed = True
                           End If
                         End If
                       End If
@@ -974,7 +974,7 @@ Partial Public Class SILMachine
             End If
           End If
 
-          If bOKtoDeleteMsg Then
+          If bMsgActionAllowed Then
             Text = siGlobs.objEngine.msgEngine.MsgMove(siGlobs.Arg01, myMailbox, myFolder, myMailboxOwner, True)
           Else
             Me.ErrorCode = 2850
@@ -1010,11 +1010,11 @@ Partial Public Class SILMachine
           Dim recipList As SILMsgRecipientList
           Dim notRecipList As SILMsgRecipientList
 
-          Dim sHaveCommaSeparatedCFs As List(Of String)
+          Dim customFieldFolderIDs As List(Of String)
           Dim auth As Boolean = False
 
           Dim sendNotification As Boolean
-          Dim oRecips As SILDictionary(Of String, String)
+          Dim oUsersWithEmail As SILDictionary(Of String, String)
 
           ' Opt08 picks the send-as identity. Empty means the caller. An email address selects a
           ' shared user in the caller's institution. Anything else is taken as a login name and
@@ -1027,12 +1027,12 @@ Partial Public Class SILMachine
             If siGlobs.objUtility.isValidEmail(sender, False) Then
               'Find user with this email address in user's institution
               'that they are allowed to post as
-              oRecips = siGlobs.objEngine.userEngine.UserGetListOfUsersWithEmailAddress(sender, siGlobs.objUser.InstID, True, True)
+              oUsersWithEmail = siGlobs.objEngine.userEngine.UserGetListOfUsersWithEmailAddress(sender, siGlobs.objUser.InstID, True, True)
               Dim foundUser As String = ""
               ' Only users the caller may send as are considered. If a second such user shares the
               ' address, the choice is ambiguous and the sender falls back to the caller. For
               ' example, two matching shared users means the message is sent as the caller.
-              For Each pair As KeyValuePair(Of String, String) In oRecips
+              For Each pair As KeyValuePair(Of String, String) In oUsersWithEmail
                 If siGlobs.objUser.MayXUser(pair.Key, siGlobs.objUser.InstID, "sendas", 10) Then
                   If foundUser = "" Then
                     siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "SILMachine: MsgPost: Matching incoming email address " & sender & " to valid shared user " & pair.Key)
@@ -1071,13 +1071,13 @@ Partial Public Class SILMachine
             siGlobs.objUser.SetSendAsUserInfoIfNec(sender)
 
             'Encode folder name into ID.
-            sHaveCommaSeparatedCFs = Nothing
+            customFieldFolderIDs = Nothing
             ' Arg09 is a comma-separated list of folder paths, replaced element by element with
             ' folder IDs. When Arg09 is empty the list stays Nothing.
             If siGlobs.Arg09 <> "" Then
-              sHaveCommaSeparatedCFs = New List(Of String)(Split(siGlobs.Arg09, ","))
-              For j As Integer = 0 To sHaveCommaSeparatedCFs.Count - 1
-                sHaveCommaSeparatedCFs(j) = siGlobs.objEngine.folderEngine.FolderPathToID(sHaveCommaSeparatedCFs(j), Nothing, False, False)
+              customFieldFolderIDs = New List(Of String)(Split(siGlobs.Arg09, ","))
+              For j As Integer = 0 To customFieldFolderIDs.Count - 1
+                customFieldFolderIDs(j) = siGlobs.objEngine.folderEngine.FolderPathToID(customFieldFolderIDs(j), Nothing, False, False)
               Next
             End If
 
@@ -1155,7 +1155,7 @@ Partial Public Class SILMachine
                        recipList,
                        siGlobs.Arg03,
                        cleanMsg,
-                       siGlobs.objUtility.ListJoin(sHaveCommaSeparatedCFs, ","),
+                       siGlobs.objUtility.ListJoin(customFieldFolderIDs, ","),
                        siGlobs.Arg08,
                        siGlobs.Arg07,
                        siGlobs.Arg11,
@@ -1268,7 +1268,7 @@ Partial Public Class SILMachine
           ' _arg02: name of mailbox to read from (optional)
           ' _arg03: user of mailbox to read from (optional)
 
-          bOKtoDeleteMsg = False
+          bMsgActionAllowed = False
           Dim mailboxId As String = FixUndefinedArg(siGlobs.Arg02) 'id of mailbox to read msg from
           Dim mailboxOwner As String = FixUndefinedArg(siGlobs.Arg03)
           If mailboxOwner <> "" Then
@@ -1282,9 +1282,9 @@ Partial Public Class SILMachine
           ' owner, the caller needs viewmsgs on that owner.
           If mailboxId = "" Then
             If mailboxOwner = "" Then
-              bOKtoDeleteMsg = siGlobs.objEngine.msgEngine.MsgCurrentUserCanAccessMessage(siGlobs.Arg01, False, mailboxOwner, False)
+              bMsgActionAllowed = siGlobs.objEngine.msgEngine.MsgCurrentUserCanAccessMessage(siGlobs.Arg01, False, mailboxOwner, False)
             Else
-              bOKtoDeleteMsg = siGlobs.objUser.MayXUser(mailboxOwner, siGlobs.objUser.InstID, "viewmsgs", 10)
+              bMsgActionAllowed = siGlobs.objUser.MayXUser(mailboxOwner, siGlobs.objUser.InstID, "viewmsgs", 10)
             End If
           Else
             objFolder = siGlobs.objEngine.folderEngine.FolderPathToFolder(mailboxId, False, mailboxOwner)
@@ -1296,13 +1296,13 @@ Partial Public Class SILMachine
                 If siGlobs.objUser.MayXUser(objFolder.Owner, siGlobs.objUser.InstID, "viewmsgs", 10) Then
                   mailboxId = objFolder.ID
                   mailboxOwner = objFolder.Owner
-                  bOKtoDeleteMsg = True
+                  bMsgActionAllowed = True
                 End If
               End If
             End If
           End If
 
-          If bOKtoDeleteMsg Then
+          If bMsgActionAllowed Then
             Text = siGlobs.objEngine.msgEngine.MsgGetMessage(siGlobs.Arg01, True, mailboxId, mailboxOwner, True, False, True, True, False)
           Else
             Me.ErrorCode = 2850
@@ -1356,20 +1356,20 @@ Partial Public Class SILMachine
           ' Returns the recipients that matched no user or more than one user.
           Dim b(2) As String
           Dim listBad As String = String.Empty
-          Dim myMailbox As String = siGlobs.Arg02
-          If myMailbox <> "" Then
-            Dim uthis As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(myMailbox)
+          Dim myMailboxOwner As String = siGlobs.Arg02
+          If myMailboxOwner <> "" Then
+            Dim uthis As String = siGlobs.objEngine.userEngine.UserLoginNameToUsername(myMailboxOwner)
             If uthis <> "" Then
-              myMailbox = uthis
+              myMailboxOwner = uthis
             Else
               'Just assume that what was sent is the username
             End If
           End If
 
-          ' An empty mailbox means the caller's own address book. Another user's requires sendas
+          ' An empty owner means the caller's own address book. Another user's requires sendas
           ' on that user.
-          If myMailbox = "" OrElse siGlobs.objUser.MayXUser(myMailbox, siGlobs.objUser.InstID, "sendas", 10) Then
-            Dim userListDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(siGlobs.objEngine.userEngine.MsgUserListXML(myMailbox, True, ""))
+          If myMailboxOwner = "" OrElse siGlobs.objUser.MayXUser(myMailboxOwner, siGlobs.objUser.InstID, "sendas", 10) Then
+            Dim userListDoc As System.Xml.XmlDocument = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlDocumentFromString(siGlobs.objEngine.userEngine.MsgUserListXML(myMailboxOwner, True, ""))
             If siGlobs.Arg01 <> String.Empty Then
               Dim allNames() As String
               allNames = Split(siGlobs.Arg01, ",")
@@ -1381,7 +1381,7 @@ Partial Public Class SILMachine
                 Dim match As Integer = 0
                 Dim mytag As String
                 b = siGlobs.objUtility.SplitUserlistEntry(onename.Trim)
-                mytag = siGlobs.objEngine.msgEngine.MsgUserLookup(b(2), b(1), myMailbox, match, userListDoc)
+                mytag = siGlobs.objEngine.msgEngine.MsgUserLookup(b(2), b(1), myMailboxOwner, match, userListDoc)
                 If (match = 0) OrElse (match > 1) Then
                   listBad &= "<InvalidRecip><RecipName>" & IIf(LCase(b(1)) = "group", "GROUP:", "") & b(2) & "</RecipName><Matches>" & mytag & "</Matches></InvalidRecip>"
                 End If
@@ -1915,15 +1915,15 @@ Partial Public Class SILMachine
           ' _arg02=$eAuthDictValuesUser_Username
           ' _arg03: 1=make not admin, 2=make admin
 
-          gname = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
-          If CLng(gname) > 0 Then
+          sGroupID = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
+          If CLng(sGroupID) > 0 Then
             Select Case siGlobs.Arg03
               Case "1"
                 ' An unresolved login name reaches these calls as an empty string. Only the group
                 ' is checked for existence.
-                Text = siGlobs.objEngine.userGroupEngine.UserGroupMemberMakeNotAdmin(gname, siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg02))
+                Text = siGlobs.objEngine.userGroupEngine.UserGroupMemberMakeNotAdmin(sGroupID, siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg02))
               Case "2"
-                Text = siGlobs.objEngine.userGroupEngine.UserGroupMemberMakeAdmin(gname, siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg02))
+                Text = siGlobs.objEngine.userGroupEngine.UserGroupMemberMakeAdmin(sGroupID, siGlobs.objEngine.userEngine.UserLoginNameToUsername(siGlobs.Arg02))
               Case Else
                 Me.ErrorCode = 2850
                 Me.ErrorDescription = siGlobs.objI11N.GetMsg(60037)
@@ -1936,9 +1936,9 @@ Partial Public Class SILMachine
           End If
 
         Case "usergroupchangesetting"
-          gname = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
-          If CLng(gname) > 0 Then
-            Text = siGlobs.objEngine.userGroupEngine.UserGroupChangeSetting(gname, siGlobs.Arg02, siGlobs.Arg03, False)
+          sGroupID = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
+          If CLng(sGroupID) > 0 Then
+            Text = siGlobs.objEngine.userGroupEngine.UserGroupChangeSetting(sGroupID, siGlobs.Arg02, siGlobs.Arg03, False)
           Else
             Me.ErrorCode = 2850
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(60020, siGlobs.Arg01)
@@ -1947,9 +1947,9 @@ Partial Public Class SILMachine
 
         Case "usergroupdelete"
           ' _arg01=eAuthDictValuesUserGroup_GroupName
-          gname = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
-          If CLng(gname) > 0 Then
-            Text = siGlobs.objEngine.userGroupEngine.UserGroupDelete(CInt(gname))
+          sGroupID = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
+          If CLng(sGroupID) > 0 Then
+            Text = siGlobs.objEngine.userGroupEngine.UserGroupDelete(CInt(sGroupID))
           Else
             Me.ErrorCode = 2850
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(60020, siGlobs.Arg01)
@@ -1980,11 +1980,11 @@ Partial Public Class SILMachine
 
         Case "usergroupgetdetails"
           ' First we get the group ID of the usergroup sent
-          gname = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
+          sGroupID = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
           ' Check to see if a valid id is returned
-          If CLng(gname) > 0 Then
+          If CLng(sGroupID) > 0 Then
             ' _arg01=$eAuthDictValuesUserGroup_GroupName
-            Text = siGlobs.objEngine.userGroupEngine.UserGroupGetQuickDetails(CInt(gname))
+            Text = siGlobs.objEngine.userGroupEngine.UserGroupGetQuickDetails(CInt(sGroupID))
           Else
             ' Return an error , if resource not found.
             Me.ErrorCode = 2850
@@ -2039,9 +2039,9 @@ Partial Public Class SILMachine
 
         Case "usergroupnametoid"
           ' Get group ID from group name.
-          gname = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
-          If CLng(gname) > 0 Then
-            Text = gname
+          sGroupID = siGlobs.objEngine.userGroupEngine.UserGroupNameToID(siGlobs.Arg01)
+          If CLng(sGroupID) > 0 Then
+            Text = sGroupID
           Else
             Me.ErrorCode = 2850
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(60020, siGlobs.Arg01)
