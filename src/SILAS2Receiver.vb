@@ -256,9 +256,9 @@ Public Class SILAS2Receiver
     Public Function ProcessPost() As Integer
         Dim MyFileID As Integer
         Dim MyFolder As SILFolder
-        Dim MyPath As String = String.Empty
-        Dim MyPrefix As String = String.Empty
-        Dim [MyClass] As String = String.Empty
+        Dim MyFileIDStr As String = String.Empty
+        Dim MyMDNDir As String = String.Empty
+        Dim MyMDNPath As String = String.Empty
         Dim boolNeedMDN As Boolean = False
         Dim MyFolderID As String
         Dim MyReceivedFileName As String
@@ -332,8 +332,8 @@ Public Class SILAS2Receiver
         TempFolderID = siGlobs.objWrap.GetValue("SELECT ID FROM Folders WHERE InstID='" & TempInstID & "' AND FolderType=28 AND Name='" & TempFolderName.Replace("'", "''") & "'", "")
         If (TempFolderID = "") Then
             ' The folder does not exist.  Create it and its parents if necessary
-            Dim succForFolder As String = siGlobs.objEngine.folderEngine.FolderCheckAddRootAS2Folder()
-            If (succForFolder = "0") Then
+            Dim RootAS2FolderID As String = siGlobs.objEngine.folderEngine.FolderCheckAddRootAS2Folder()
+            If (RootAS2FolderID = "0") Then
                 errcode = siGlobs.objEngine.ErrorCode
                 ErrorString = "Unable to create ROOT AS2 folder: " & siGlobs.objEngine.ErrorDescription
                 siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
@@ -342,7 +342,7 @@ Public Class SILAS2Receiver
             End If
 
             Dim Reason As String = "WebPost folder created automatically for a new AS2 Partner"
-            TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, 28, 31, "", Reason, True, succForFolder, True, False, False, 2, False)
+            TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, 28, 31, "", Reason, True, RootAS2FolderID, True, False, False, 2, False)
             If (TempFolderID = 0) Then
                 errcode = siGlobs.objEngine.ErrorCode
                 ErrorString = "Unable to create folder " & TempFolderName & ": " & siGlobs.objEngine.ErrorDescription
@@ -369,27 +369,27 @@ Public Class SILAS2Receiver
         If (siGlobs.objEngine.fileUploadDownloadEngine.FileStartOfUpload(MyFolderID, PostAgent, AgentVersion, 5, 31, MyReceivedFileName, MySizeAllocated, MyHeader, PostIP, MyFileID, MyDescription, MyFileDataFilePath, MyFolder) = 40) Then
             ' continue if returned
             Dim MyCount As Integer = 0
-            Dim boolAsk As Boolean = True
-            MyPath = MyFileID.ToString()
-            Dim BytesToGet As Integer
+            Dim boolGood As Boolean = True
+            MyFileIDStr = MyFileID.ToString()
+            Dim BytesRead As Integer
             Dim MyFileSystem As IFileSystem = GetFileSystem()
-            Dim MyDataFilePath As New DataFilePath(CInt(TempInstID), CInt(MyFolderID), MyPath)
+            Dim MyDataFilePath As New DataFilePath(CInt(TempInstID), CInt(MyFolderID), MyFileIDStr)
             Try
                 Using objImportStream As EncryptedStream = Encryption.OpenFileForEncryption(MyDataFilePath, MyFileSystem)
                     objImportStream.Write(siGlobs.objUtility.StrToBuf(TempString2), 0, TempString2.Length)
                     MySizeReceived = MySizeReceived + TempString2.Length
                     Dim FileBuf(4096) As Byte
                     Do
-                        BytesToGet = siGlobs.MyRequest.InputStream.Read(FileBuf, MyCount, 4096)
-                        If BytesToGet = 0 Then
+                        BytesRead = siGlobs.MyRequest.InputStream.Read(FileBuf, MyCount, 4096)
+                        If BytesRead = 0 Then
                             Exit Do
                         End If
-                        MySizeReceived = MySizeReceived + BytesToGet
-                        objImportStream.Write(FileBuf, 0, BytesToGet)
+                        MySizeReceived = MySizeReceived + BytesRead
+                        objImportStream.Write(FileBuf, 0, BytesRead)
                     Loop
                 End Using
             Catch ex As Exception
-                boolAsk = False
+                boolGood = False
                 siGlobs.objDebug.Log(20, FuncName & "Error writing AS/2 file: " & ex.Message)
                 ErrorCode = 2700
                 ErrorString = ex.Message
@@ -401,50 +401,50 @@ Public Class SILAS2Receiver
                 ErrorCode = 3201
                 ErrorString = "The client disconnected before finishing the upload"
                 siGlobs.objDebug.Log(30, FuncName & ErrorString)
-                siGlobs.objEngine.fileEngine.FileDelete(MyPath, MyFolder, False, True)
+                siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, False, True)
                 TrackingID = 0
                 GoTo ProcessFinished
             End If
 
             ' if the import fails, delete the file
-            If (Not boolAsk) Then
+            If (Not boolGood) Then
                 ' If something screwed up, remove the file
-                siGlobs.objEngine.fileEngine.FileDelete(MyPath, MyFolder, False, True)
+                siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, False, True)
                 TrackingID = 0
             End If
 
 
-            If (boolAsk) Then
+            If (boolGood) Then
                 If (siGlobs.MyRequest.Headers("Disposition-notification-to") <> "" And siGlobs.MyRequest.Headers("Receipt-delivery-option") = "") Then
                     boolNeedMDN = True
                     If bUseFSForMDNs Then
-                        MyPrefix = FileUtility.ConcatDirs(SystemSettings.FilesBaseDir, "AS2MDN")
-                        [MyClass] = FileUtility.ConcatDirs(MyPrefix, MyPath & ".mdn")
-                        If Not Directory.Exists(MyPrefix) Then
+                        MyMDNDir = FileUtility.ConcatDirs(SystemSettings.FilesBaseDir, "AS2MDN")
+                        MyMDNPath = FileUtility.ConcatDirs(MyMDNDir, MyFileIDStr & ".mdn")
+                        If Not Directory.Exists(MyMDNDir) Then
                             siGlobs.objDebug.Log(50, FuncName & "AS2MDN directory doesn't exist. Creating directory...")
                             Try
-                                System.IO.Directory.CreateDirectory(MyPrefix)
-                                siGlobs.objDebug.Log(50, FuncName & "Successfully created directory " & MyPrefix)
+                                System.IO.Directory.CreateDirectory(MyMDNDir)
+                                siGlobs.objDebug.Log(50, FuncName & "Successfully created directory " & MyMDNDir)
                             Catch ex As Exception
                                 FuncError = 30
                                 ErrorCode = 3201
                                 ErrorString = "Failed to create the MDN folder"
-                                siGlobs.objDebug.Log(10, FuncName & "Error creating directory " & MyPrefix & ": " & ex.ToString())
-                                siGlobs.objEngine.fileEngine.FileDelete(MyPath, MyFolder, False, True)
+                                siGlobs.objDebug.Log(10, FuncName & "Error creating directory " & MyMDNDir & ": " & ex.ToString())
+                                siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, False, True)
                                 TrackingID = 0
                                 GoTo ProcessFinished
                             End Try
                         End If
-                        If Not MDNAddFS([MyClass]) Then
+                        If Not MDNAddFS(MyMDNPath) Then
                             FuncError = 30
                             ErrorCode = 3201
                             ErrorString = "Failed to create the MDN file"
-                            siGlobs.objEngine.fileEngine.FileDelete(MyPath, MyFolder, False, True)
+                            siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, False, True)
                             TrackingID = 0
                             GoTo ProcessFinished
                         End If
                     Else
-                        MDNAdd(MyPath, "0")
+                        MDNAdd(MyFileIDStr, "0")
                     End If
                 End If
                 If (siGlobs.objEngine.fileUploadDownloadEngine.FileEndUploadGood(MyFileID, MyFolderID, MySizeReceived, "", MyReceivedFileName, MyHeader, "", False, 0, "", "", "", "", False, False) <> 40) Then
@@ -452,8 +452,8 @@ Public Class SILAS2Receiver
                     ErrorCode = siGlobs.objEngine.ErrorCode
                     ErrorString = siGlobs.objEngine.ErrorDescription
                     ' No MDN is waited for: let go of its entry or temp file.
-                    If boolNeedMDN AndAlso bUseFSForMDNs Then File.Delete([MyClass] & ".tmp")
-                    If boolNeedMDN AndAlso Not bUseFSForMDNs Then MDNRemove(MyPath)
+                    If boolNeedMDN AndAlso bUseFSForMDNs Then File.Delete(MyMDNPath & ".tmp")
+                    If boolNeedMDN AndAlso Not bUseFSForMDNs Then MDNRemove(MyFileIDStr)
                 End If
             Else
                 FuncError = 20
@@ -466,14 +466,14 @@ Public Class SILAS2Receiver
         End If
 
         If (FuncError = 40) Then
-            siGlobs.objDebug.Log(40, FuncName & "Created AS2 FileID=" + MyPath)
+            siGlobs.objDebug.Log(40, FuncName & "Created AS2 FileID=" + MyFileIDStr)
             siGlobs.objDebug.Log(60, FuncName & "MDN:" & siGlobs.MyRequest.Headers("Receipt-delivery-option"))
             siGlobs.objDebug.Log(60, FuncName & "AS2-To:" & siGlobs.MyRequest.Headers("AS2-To"))
             siGlobs.objDebug.Log(60, FuncName & "MIME-Version:" & siGlobs.MyRequest.Headers("MIME-Version"))
             siGlobs.objDebug.Log(60, FuncName & "Disposition-Notification-To:" & siGlobs.MyRequest.Headers("Disposition-Notification-To"))
             siGlobs.objDebug.Log(60, FuncName & "Disposition-Notification-Options:" & siGlobs.MyRequest.Headers("Disposition-Notification-Options"))
             siGlobs.objDebug.Log(60, FuncName & "Content-Type:" & siGlobs.MyRequest.Headers("Content-Type"))
-            siGlobs.objDebug.Log(60, FuncName & "FileID=" + MyPath + "&ID=" & siGlobs.MyRequest.Headers("Message-Id"))
+            siGlobs.objDebug.Log(60, FuncName & "FileID=" + MyFileIDStr + "&ID=" & siGlobs.MyRequest.Headers("Message-Id"))
 
             If (boolNeedMDN) Then
                 Dim ReceiptMsg As String = ""
@@ -485,9 +485,9 @@ Public Class SILAS2Receiver
                 Do
                     System.Threading.Thread.Sleep(1000)
                     If bUseFSForMDNs Then
-                        ReceiptMsg = MDNGetFS(MyPath, [MyClass])
+                        ReceiptMsg = MDNGetFS(MyFileIDStr, MyMDNPath)
                     Else
-                        ReceiptMsg = MDNGet(MyPath)
+                        ReceiptMsg = MDNGet(MyFileIDStr)
                     End If
                     boolIsConnected = siGlobs.MyResponse.IsClientConnected
                     If ReceiptMsg <> "0" OrElse boolIsConnected = False Then
@@ -553,19 +553,19 @@ Public Class SILAS2Receiver
                     ErrorCode = 0
                     ErrorString = ""
                 Else
-                    siGlobs.objDebug.Log(30, FuncName & "MDN Response timeout. Deleting FileID:" & MyPath)
+                    siGlobs.objDebug.Log(30, FuncName & "MDN Response timeout. Deleting FileID:" & MyFileIDStr)
                     FuncError = siGlobs.objUtility.WorseOf(FuncError, 30)
                     ErrorCode = 4500
-                    ErrorString = "MDN for FileID " & MyPath & " not received in time"
+                    ErrorString = "MDN for FileID " & MyFileIDStr & " not received in time"
 
                 End If
                 ' Generate an audit log for the upload
-                siGlobs.objEngine.LogAuditLong(AuditLogActions.File.Upload, TempInstID, "Anonymous", MyFolderID, "AS2/" & TempFolderName, MyPath, MyHeader, "", "", PostIP, ErrorCode, "", "", "", "", ErrorString, "", "", "", 0, "", "", "", "")
+                siGlobs.objEngine.LogAuditLong(AuditLogActions.File.Upload, TempInstID, "Anonymous", MyFolderID, "AS2/" & TempFolderName, MyFileIDStr, MyHeader, "", "", PostIP, ErrorCode, "", "", "", "", ErrorString, "", "", "", 0, "", "", "", "")
                 If ErrorCode <> 0 Then
-                    siGlobs.objEngine.fileEngine.FileDelete(MyPath, MyFolder, True, True)
+                    siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, True, True)
                 End If
                 If Not bUseFSForMDNs Then
-                    MDNRemove(MyPath)
+                    MDNRemove(MyFileIDStr)
                 End If
                 If ErrorCode = 0 Then siGlobs.MyResponse.AddHeader("Content-Length", CStr(MyHTML.Length))
             Else
@@ -616,7 +616,7 @@ ProcessFinished:
                     FuncError = ProcessPost()
                 Else
                     Dim TempResponse As String
-                    Dim OKShort As Boolean
+                    Dim boolGood As Boolean
                     Dim objReadXML As XmlReader
                     Dim ResponseMDN As String
                     Dim ResponseHeaders As String
@@ -640,7 +640,7 @@ ProcessFinished:
                             objReadXML = ValvoVex.DMZ.Core.Xml.GetSafeNonValidatingXmlReader(siGlobs.MyRequest.InputStream)
                             objReadXML.MoveToContent()
 
-                            OKShort = True
+                            boolGood = True
 
                             ResponseMDN = ""
                             ResponseHeaders = ""
@@ -662,13 +662,13 @@ ProcessFinished:
                             If (ResponseMDN <> "") Then
                                 TempResponse = "<Receipt><MDN>" & ResponseMDN & "</MDN><Headers>" & ResponseHeaders & "</Headers></Receipt>"
                                 If bUseFSForMDNs Then
-                                    OKShort = MDNSetFS(MyFileID, MyFilePath, TempResponse)
+                                    boolGood = MDNSetFS(MyFileID, MyFilePath, TempResponse)
 
                                 Else
                                     MDNSet(MyFileID, TempResponse)
 
                                 End If
-                                If OKShort Then
+                                If boolGood Then
                                     MyHTML = "<?xml version=""1.0""?><siLockResponse><ErrorCode>0</ErrorCode><ErrorDescription></ErrorDescription></siLockResponse>"
                                 Else
                                     ErrorString = "Failed to write MDN to file system for FileID " & MyFileID
