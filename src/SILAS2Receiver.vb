@@ -71,24 +71,24 @@ Public Class SILAS2Receiver
         Dim MyStartDate As DateTime = DateTime.Now
         siGlobs.MyApplicationState("FileToMDN").Add(FileID, MDN)
         Dim MySeconds As Double = DateTime.Now.Subtract(MyStartDate).TotalSeconds
-        If MySeconds > 1 Then siGlobs.objDebug.Log(30, "MDNAdd took " & CStr(MySeconds) & " secs")
-        siGlobs.objDebug.Log(50, "For AS2 FileID " & FileID & " added MDN of length " & Len(MDN) & "; tablesize now=" & siGlobs.MyApplicationState("FileToMDN").Keys.Count)
+        If MySeconds > 1 Then siGlobs.objDebug.Log(DebugLevels.dlComments, "MDNAdd took " & CStr(MySeconds) & " secs")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "For AS2 FileID " & FileID & " added MDN of length " & Len(MDN) & "; tablesize now=" & siGlobs.MyApplicationState("FileToMDN").Keys.Count)
     End Sub
     Public Function MDNAddFS(ByVal FilePath As String) As Boolean
         Dim TempFilePath As String = FilePath & ".tmp"
         If File.Exists(FilePath) Then
-            siGlobs.objDebug.Log(50, FuncName & "MDNAddFS: Deleting existing MDN file " & FilePath)
+            siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "MDNAddFS: Deleting existing MDN file " & FilePath)
             If 40 <> siGlobs.objUtility.DeleteFileSecure(FilePath, ErrorCode, ErrorString) Then
-                siGlobs.objDebug.Log(10, FuncName & "MDNAddFS: Error deleting existing MDN file: " & ErrorCode & ": " & ErrorString)
+                siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNAddFS: Error deleting existing MDN file: " & ErrorCode & ": " & ErrorString)
                 Return False
             End If
         End If
         Try
-            siGlobs.objDebug.Log(60, FuncName & "MDNAddFS: Creating MDN temp file " & TempFilePath)
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNAddFS: Creating MDN temp file " & TempFilePath)
             File.Create(TempFilePath).Close()
-            siGlobs.objDebug.Log(60, FuncName & "MDNAddFS: Successfully created MDN temp file")
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNAddFS: Successfully created MDN temp file")
         Catch ex As Exception
-            siGlobs.objDebug.Log(10, FuncName & "MDNAddFS: Error creating MDN temp file: " & ex.ToString())
+            siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNAddFS: Error creating MDN temp file: " & ex.ToString())
             Return False
         End Try
         Return True
@@ -97,7 +97,7 @@ Public Class SILAS2Receiver
         Dim MyStartDate As DateTime = DateTime.Now
         siGlobs.MyApplicationState("FileToMDN")(FileID) = MDN
         Dim MySeconds As Double = DateTime.Now.Subtract(MyStartDate).TotalSeconds
-        If MySeconds > 1 Then siGlobs.objDebug.Log(30, "MDNSet took " & CStr(MySeconds) & " secs")
+        If MySeconds > 1 Then siGlobs.objDebug.Log(DebugLevels.dlComments, "MDNSet took " & CStr(MySeconds) & " secs")
     End Sub
     Public Function MDNSetFS(ByVal FileID As String, ByVal FilePath As String, ByVal MDN As String) As Boolean
         Dim MyFS As FileStream = Nothing
@@ -105,48 +105,48 @@ Public Class SILAS2Receiver
         If FileID <> "" Then
             Dim TempFilePath As String = FilePath & ".tmp"
             Try
-                siGlobs.objDebug.Log(60, FuncName & "MDNSetFS: Opening MDN temp file " & TempFilePath)
+                siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNSetFS: Opening MDN temp file " & TempFilePath)
                 MyFS = File.OpenWrite(TempFilePath)
             Catch ex As Exception
                 boolGood = False
-                siGlobs.objDebug.Log(10, FuncName & "MDNSetFS: Error opening MDN temp file for writing: " & ex.ToString())
+                siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNSetFS: Error opening MDN temp file for writing: " & ex.ToString())
             End Try
 
             If (boolGood AndAlso MyFS IsNot Nothing) Then
                 Try
-                    siGlobs.objDebug.Log(60, FuncName & "MDNSetFS: Writing MDN to temp file " & TempFilePath)
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNSetFS: Writing MDN to temp file " & TempFilePath)
 
                     Dim MyEncryptedAS2 As String = CType(siGlobs.objSNIEncryption, SNIENCRYPTIONLib.ISNIEncryptionAPI).EncryptString(MDN, CGKI.GKIS(MDN_KEY_PART1, MDN_KEY_PART2, MDN_KEY_PART3, MDN_KEY_PART4, MDN_KEY_PART5) & siGlobs.GetOrg0Hash())
                     MyFS.Write(System.Text.Encoding.GetEncoding("iso-8859-1").GetBytes(MyEncryptedAS2), 0, System.Text.Encoding.GetEncoding("iso-8859-1").GetByteCount(MyEncryptedAS2))
                 Catch ex As Exception
                     boolGood = False
-                    siGlobs.objDebug.Log(10, FuncName & "MDNSetFS: Error writing MDN to temp file: " & ex.ToString())
+                    siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNSetFS: Error writing MDN to temp file: " & ex.ToString())
                 End Try
 
                 Try
                     MyFS.Close()
                 Catch ex As Exception
                     boolGood = False
-                    siGlobs.objDebug.Log(10, FuncName & "MDNSetFS: Error closing MDN temp file: " & ex.ToString())
+                    siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNSetFS: Error closing MDN temp file: " & ex.ToString())
                 End Try
 
                 If boolGood Then
                     Try
-                        siGlobs.objDebug.Log(60, FuncName & "MDNSetFS: Renaming temp file to " & FilePath)
+                        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNSetFS: Renaming temp file to " & FilePath)
                         File.Move(TempFilePath, FilePath)
-                        siGlobs.objDebug.Log(50, FuncName & "MDNSetFS: Completed writing MDN to file: " & FilePath)
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "MDNSetFS: Completed writing MDN to file: " & FilePath)
                     Catch ex As Exception
                         boolGood = False
-                        siGlobs.objDebug.Log(10, FuncName & "MDNSetFS: Error renaming MDN file: " & ex.ToString())
+                        siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNSetFS: Error renaming MDN file: " & ex.ToString())
                     End Try
                 End If
 
                 If Not boolGood Then
-                    siGlobs.objDebug.Log(60, FuncName & "MDNSetFS: Deleting orphaned temp file " & TempFilePath)
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNSetFS: Deleting orphaned temp file " & TempFilePath)
                     If 40 = siGlobs.objUtility.DeleteFileSecure(TempFilePath, ErrorCode, ErrorString) Then
-                        siGlobs.objDebug.Log(60, FuncName & "MDNSetFS: Successfully deleted orphaned temp file")
+                        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDNSetFS: Successfully deleted orphaned temp file")
                     Else
-                        siGlobs.objDebug.Log(20, FuncName & "MDNSetFS: Error deleting orphaned temp file: " & ErrorCode & ": " & ErrorString)
+                        siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncName & "MDNSetFS: Error deleting orphaned temp file: " & ErrorCode & ": " & ErrorString)
                         ErrorCode = 0
                         ErrorString = ""
                     End If
@@ -154,7 +154,7 @@ Public Class SILAS2Receiver
             End If
         Else
             boolGood = False
-            siGlobs.objDebug.Log(10, FuncName & "MDNSetFS: FileID is empty")
+            siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNSetFS: FileID is empty")
         End If
         Return boolGood
     End Function
@@ -162,14 +162,14 @@ Public Class SILAS2Receiver
         Dim MyStartDate As DateTime = DateTime.Now
         siGlobs.MyApplicationState("FileToMDN").Remove(FileID)
         Dim MySeconds As Double = DateTime.Now.Subtract(MyStartDate).TotalSeconds
-        If MySeconds > 1 Then siGlobs.objDebug.Log(30, "MDNRemove took " & CStr(MySeconds) & " secs")
+        If MySeconds > 1 Then siGlobs.objDebug.Log(DebugLevels.dlComments, "MDNRemove took " & CStr(MySeconds) & " secs")
     End Sub
     Public Function MDNContains(ByVal FileID As String) As Boolean
         Dim MyStartDate As DateTime = DateTime.Now
         Dim MyValue As Boolean = siGlobs.MyApplicationState("FileToMDN").Contains(FileID)
         Dim MySeconds As Double = DateTime.Now.Subtract(MyStartDate).TotalSeconds
-        If MySeconds > 1 Then siGlobs.objDebug.Log(30, "MDNContains took " & CStr(MySeconds) & " secs")
-        siGlobs.objDebug.Log(50, "For AS2 FileID " & FileID & " MDNContains=" & CStr(MyValue) & "; tablesize now=" & siGlobs.MyApplicationState("FileToMDN").Keys.Count)
+        If MySeconds > 1 Then siGlobs.objDebug.Log(DebugLevels.dlComments, "MDNContains took " & CStr(MySeconds) & " secs")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "For AS2 FileID " & FileID & " MDNContains=" & CStr(MyValue) & "; tablesize now=" & siGlobs.MyApplicationState("FileToMDN").Keys.Count)
         Return MyValue
     End Function
 
@@ -184,7 +184,7 @@ Public Class SILAS2Receiver
         Dim MyStartDate As DateTime = DateTime.Now
         Dim MyValue As String = siGlobs.MyApplicationState("FileToMDN")(FileID)
         Dim MySeconds As Double = DateTime.Now.Subtract(MyStartDate).TotalSeconds
-        If MySeconds > 1 Then siGlobs.objDebug.Log(30, "MDNGet took " & CStr(MySeconds) & " secs")
+        If MySeconds > 1 Then siGlobs.objDebug.Log(DebugLevels.dlComments, "MDNGet took " & CStr(MySeconds) & " secs")
         Return MyValue
     End Function
     Public Function MDNGetFS(ByVal FileID As String, ByVal FilePath As String) As String
@@ -196,11 +196,11 @@ Public Class SILAS2Receiver
             If File.Exists(FilePath) Then
 
                 Try
-                    siGlobs.objDebug.Log(50, FuncName & "MDNGetFS: Reading from MDN file " & FilePath)
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "MDNGetFS: Reading from MDN file " & FilePath)
                     MyFS = File.OpenRead(FilePath)
                 Catch ex As Exception
                     boolGood = False
-                    siGlobs.objDebug.Log(10, FuncName & "MDNGetFS: Error opening MDN file: " & ex.ToString())
+                    siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNGetFS: Error opening MDN file: " & ex.ToString())
                 End Try
                 If boolGood AndAlso MyFS IsNot Nothing Then
                     Dim MyLength As Int32 = CInt(MyFS.Length)
@@ -223,26 +223,26 @@ Public Class SILAS2Receiver
                         Loop While MyLength > 0
                     Catch ex As Exception
                         boolGood = False
-                        siGlobs.objDebug.Log(10, FuncName & "MDNGetFS: Error reading from MDN file: " & ex.ToString())
+                        siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNGetFS: Error reading from MDN file: " & ex.ToString())
                     End Try
 
                     If boolGood AndAlso MyTotal = MyFS.Length Then
                         FileText = CType(siGlobs.objSNIEncryption, SNIENCRYPTIONLib.ISNIEncryptionAPI).DecryptString(System.Text.Encoding.GetEncoding("iso-8859-1").GetString(FileBuf), CGKI.GKIS(MDN_KEY_PART1, MDN_KEY_PART2, MDN_KEY_PART3, MDN_KEY_PART4, MDN_KEY_PART5) & siGlobs.GetOrg0Hash())
-                        siGlobs.objDebug.Log(50, FuncName & "MDNGetFS: Successfully retrieved MDN from file system")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "MDNGetFS: Successfully retrieved MDN from file system")
                     Else
-                        siGlobs.objDebug.Log(10, FuncName & "MDNGetFS: Failed to retrieve MDN from file system")
+                        siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "MDNGetFS: Failed to retrieve MDN from file system")
                     End If
                     Try
                         MyFS.Close()
                     Catch ex As Exception
-                        siGlobs.objDebug.Log(20, FuncName & "MDNGetFS: Error closing MDN file: " & ex.ToString())
+                        siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncName & "MDNGetFS: Error closing MDN file: " & ex.ToString())
                     End Try
                 End If
-                siGlobs.objDebug.Log(50, FuncName & "MDNGetFS: Deleting MDN file " & FilePath)
+                siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "MDNGetFS: Deleting MDN file " & FilePath)
                 If 40 = siGlobs.objUtility.DeleteFileSecure(FilePath, ErrorCode, ErrorString) Then
-                    siGlobs.objDebug.Log(50, FuncName & "MDNGetFS: Successfully deleted MDN file from file system")
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "MDNGetFS: Successfully deleted MDN file from file system")
                 Else
-                    siGlobs.objDebug.Log(20, FuncName & "MDNGetFS: Error deleting MDN file: " & ErrorCode & ": " & ErrorString)
+                    siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncName & "MDNGetFS: Error deleting MDN file: " & ErrorCode & ": " & ErrorString)
                     ErrorCode = 0
                     ErrorString = ""
                 End If
@@ -290,13 +290,13 @@ Public Class SILAS2Receiver
                 Else
                     ' Unknown OrgID value supplied by the request
                     ErrorString = "Not a valid OrgID"
-                    siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+                    siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
                     Return 30
                 End If
             End If
         End If
 
-        siGlobs.objDebug.Log(60, FuncName & "Parameters:ReferURL=" & ReferURL & " ReferIP=" & ReferIP & " PostIP=" & PostIP & " PostAgent=" & PostAgent & " InstID=" & TempInstID & " ")
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Parameters:ReferURL=" & ReferURL & " ReferIP=" & ReferIP & " PostIP=" & PostIP & " PostAgent=" & PostAgent & " InstID=" & TempInstID & " ")
 
         ' set defaults for the import
         MyReceivedFileName = "AS2 Data"
@@ -319,14 +319,14 @@ Public Class SILAS2Receiver
         End If
 
         ' The folder is located using the FROM header
-        siGlobs.objDebug.Log(60, FuncName & "AS2-From:" & siGlobs.MyRequest.Headers("AS2-From"))
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "AS2-From:" & siGlobs.MyRequest.Headers("AS2-From"))
         TempFolderName = siGlobs.MyRequest.Headers("AS2-From")
         TempFolderName = If(TempFolderName, "").Replace("""", Nothing)
         TempFolderName = SILUtility.XHTMLClean(TempFolderName, True)
         FuncFrag = FuncName & "Processing Folder Name '" & TempFolderName & "': "
         If (TempFolderName = "") Then
             ErrorString = "Probably not a valid AS2 post"
-            siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+            siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
             Return 30
         End If
         TempFolderID = siGlobs.objWrap.GetValue("SELECT ID FROM Folders WHERE InstID='" & TempInstID & "' AND FolderType=28 AND Name='" & TempFolderName.Replace("'", "''") & "'", "")
@@ -336,26 +336,26 @@ Public Class SILAS2Receiver
             If (RootAS2FolderID = "0") Then
                 errcode = siGlobs.objEngine.ErrorCode
                 ErrorString = "Unable to create ROOT AS2 folder: " & siGlobs.objEngine.ErrorDescription
-                siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+                siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
                 FuncError = 20
                 Return CInt(FuncError)
             End If
 
             Dim Reason As String = "WebPost folder created automatically for a new AS2 Partner"
-            TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, 28, 31, "", Reason, True, RootAS2FolderID, True, False, False, 2, False)
+            TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, SILFolder.TypeAS2Partner, 31, "", Reason, True, RootAS2FolderID, True, False, False, 2, False)
             If (TempFolderID = 0) Then
                 errcode = siGlobs.objEngine.ErrorCode
                 ErrorString = "Unable to create folder " & TempFolderName & ": " & siGlobs.objEngine.ErrorDescription
-                siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+                siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
                 FuncError = 20
                 Return CInt(FuncError)
             End If
-            siGlobs.objDebug.Log(50, FuncFrag & "Created folder ID " & TempFolderID & " for name " & TempFolderName)
+            siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncFrag & "Created folder ID " & TempFolderID & " for name " & TempFolderName)
         End If
 
         ' Locate the folder - this is required to add the data
         MyFolderID = TempFolderID
-        siGlobs.objDebug.Log(60, FuncName & "FolderID:" & MyFolderID)
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "FolderID:" & MyFolderID)
         MyFolder = New SILFolder
         MyFolder.RepopGivenFolder(siGlobs.objWrap, CInt(MyFolderID), -1)
 
@@ -390,7 +390,7 @@ Public Class SILAS2Receiver
                 End Using
             Catch ex As Exception
                 boolGood = False
-                siGlobs.objDebug.Log(20, FuncName & "Error writing AS/2 file: " & ex.Message)
+                siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncName & "Error writing AS/2 file: " & ex.Message)
                 ErrorCode = 2700
                 ErrorString = ex.Message
             End Try
@@ -400,7 +400,7 @@ Public Class SILAS2Receiver
                 FuncError = 30
                 ErrorCode = 3201
                 ErrorString = "The client disconnected before finishing the upload"
-                siGlobs.objDebug.Log(30, FuncName & ErrorString)
+                siGlobs.objDebug.Log(DebugLevels.dlComments, FuncName & ErrorString)
                 siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, False, True)
                 TrackingID = 0
                 GoTo ProcessFinished
@@ -421,15 +421,15 @@ Public Class SILAS2Receiver
                         MyMDNDir = FileUtility.ConcatDirs(SystemSettings.FilesBaseDir, "AS2MDN")
                         MyMDNPath = FileUtility.ConcatDirs(MyMDNDir, MyFileIDStr & ".mdn")
                         If Not Directory.Exists(MyMDNDir) Then
-                            siGlobs.objDebug.Log(50, FuncName & "AS2MDN directory doesn't exist. Creating directory...")
+                            siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "AS2MDN directory doesn't exist. Creating directory...")
                             Try
                                 System.IO.Directory.CreateDirectory(MyMDNDir)
-                                siGlobs.objDebug.Log(50, FuncName & "Successfully created directory " & MyMDNDir)
+                                siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName & "Successfully created directory " & MyMDNDir)
                             Catch ex As Exception
                                 FuncError = 30
                                 ErrorCode = 3201
                                 ErrorString = "Failed to create the MDN folder"
-                                siGlobs.objDebug.Log(10, FuncName & "Error creating directory " & MyMDNDir & ": " & ex.ToString())
+                                siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName & "Error creating directory " & MyMDNDir & ": " & ex.ToString())
                                 siGlobs.objEngine.fileEngine.FileDelete(MyFileIDStr, MyFolder, False, True)
                                 TrackingID = 0
                                 GoTo ProcessFinished
@@ -466,14 +466,14 @@ Public Class SILAS2Receiver
         End If
 
         If (FuncError = 40) Then
-            siGlobs.objDebug.Log(40, FuncName & "Created AS2 FileID=" + MyFileIDStr)
-            siGlobs.objDebug.Log(60, FuncName & "MDN:" & siGlobs.MyRequest.Headers("Receipt-delivery-option"))
-            siGlobs.objDebug.Log(60, FuncName & "AS2-To:" & siGlobs.MyRequest.Headers("AS2-To"))
-            siGlobs.objDebug.Log(60, FuncName & "MIME-Version:" & siGlobs.MyRequest.Headers("MIME-Version"))
-            siGlobs.objDebug.Log(60, FuncName & "Disposition-Notification-To:" & siGlobs.MyRequest.Headers("Disposition-Notification-To"))
-            siGlobs.objDebug.Log(60, FuncName & "Disposition-Notification-Options:" & siGlobs.MyRequest.Headers("Disposition-Notification-Options"))
-            siGlobs.objDebug.Log(60, FuncName & "Content-Type:" & siGlobs.MyRequest.Headers("Content-Type"))
-            siGlobs.objDebug.Log(60, FuncName & "FileID=" + MyFileIDStr + "&ID=" & siGlobs.MyRequest.Headers("Message-Id"))
+            siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, FuncName & "Created AS2 FileID=" + MyFileIDStr)
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MDN:" & siGlobs.MyRequest.Headers("Receipt-delivery-option"))
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "AS2-To:" & siGlobs.MyRequest.Headers("AS2-To"))
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MIME-Version:" & siGlobs.MyRequest.Headers("MIME-Version"))
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Disposition-Notification-To:" & siGlobs.MyRequest.Headers("Disposition-Notification-To"))
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Disposition-Notification-Options:" & siGlobs.MyRequest.Headers("Disposition-Notification-Options"))
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Content-Type:" & siGlobs.MyRequest.Headers("Content-Type"))
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "FileID=" + MyFileIDStr + "&ID=" & siGlobs.MyRequest.Headers("Message-Id"))
 
             If (boolNeedMDN) Then
                 Dim ReceiptMsg As String = ""
@@ -499,13 +499,13 @@ Public Class SILAS2Receiver
                     FuncError = 30
                     ErrorCode = 3201
                     ErrorString = "The client disconnected while waiting for the MDN"
-                    siGlobs.objDebug.Log(30, FuncName & ErrorString)
+                    siGlobs.objDebug.Log(DebugLevels.dlComments, FuncName & ErrorString)
                 ElseIf ReceiptMsg = "" Then
                     ' using the FS MDN lookup failed to locate the receipt
                     FuncError = 30
                     ErrorCode = 4501
                     ErrorString = "Failed to get MDN from the file system"
-                    siGlobs.objDebug.Log(30, FuncName & ErrorString)
+                    siGlobs.objDebug.Log(DebugLevels.dlComments, FuncName & ErrorString)
                 ElseIf ReceiptMsg <> "0" Then
                     If ReceiptMsg.StartsWith("<Receipt>") Then
                         i = ReceiptMsg.IndexOf("<MDN>") + 5
@@ -542,7 +542,7 @@ Public Class SILAS2Receiver
                         siGlobs.MyResponse.AddHeader("AS2-Version", "1.1")
                         Dim MyBoundary As String = MyMDN.Substring(4, MyMDN.IndexOf(vbCrLf, 4) - 4)
                         MyBoundary = siGlobs.objUtility.CRLFClean(MyBoundary, True)
-                        siGlobs.objDebug.Log(60, FuncName & "Boundary:" & MyBoundary)
+                        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Boundary:" & MyBoundary)
                         If siGlobs.MyRequest.Headers("Disposition-Notification-Options") = "" Then
                             siGlobs.MyResponse.AddHeader("Content-Type", "multipart/report; report-type=disposition-notification; boundary=""" & MyBoundary & """")
                         Else
@@ -553,7 +553,7 @@ Public Class SILAS2Receiver
                     ErrorCode = 0
                     ErrorString = ""
                 Else
-                    siGlobs.objDebug.Log(30, FuncName & "MDN Response timeout. Deleting FileID:" & MyFileIDStr)
+                    siGlobs.objDebug.Log(DebugLevels.dlComments, FuncName & "MDN Response timeout. Deleting FileID:" & MyFileIDStr)
                     FuncError = siGlobs.objUtility.WorseOf(FuncError, 30)
                     ErrorCode = 4500
                     ErrorString = "MDN for FileID " & MyFileIDStr & " not received in time"
@@ -569,7 +569,7 @@ Public Class SILAS2Receiver
                 End If
                 If ErrorCode = 0 Then siGlobs.MyResponse.AddHeader("Content-Length", CStr(MyHTML.Length))
             Else
-                siGlobs.objDebug.Log(60, FuncName & "No response reqeusted")
+                siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "No response reqeusted")
             End If
 
         End If
@@ -600,18 +600,18 @@ ProcessFinished:
         Catch ex As Exception 'Regkey doesn't exist
         End Try
 
-        siGlobs.objDebug.Log(50, "-------------------- AS2Receiver.aspx starting -------------")
-        siGlobs.objDebug.Log(60, "Method:" & siGlobs.MyRequest.ServerVariables.Get("REQUEST_METHOD"))
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "-------------------- AS2Receiver.aspx starting -------------")
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Method:" & siGlobs.MyRequest.ServerVariables.Get("REQUEST_METHOD"))
         If (siGlobs.MyApplicationState IsNot Nothing AndAlso siGlobs.MyApplicationState("FileToMDN") Is Nothing) Then
             siGlobs.MyApplicationState("FileToMDN") = Hashtable.Synchronized(New Hashtable)
-            siGlobs.objDebug.Log(40, "AS2Receiver: Created new FileToMDN table")
+            siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "AS2Receiver: Created new FileToMDN table")
 
         End If
 
         Try
             If (siGlobs.MyRequest.ServerVariables.Get("REQUEST_METHOD") = "POST") Then
                 siGlobs.MyResponse.AddHeader("Content-Type", "text/xml")
-                siGlobs.objDebug.Log(60, "URL:" & siGlobs.MyRequest.RawUrl)
+                siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "URL:" & siGlobs.MyRequest.RawUrl)
                 If InStr(siGlobs.MyRequest.RawUrl, "MDNResponse", CompareMethod.Binary) = 0 Then
                     FuncError = ProcessPost()
                 Else
@@ -623,7 +623,7 @@ ProcessFinished:
                     siGlobs.MyResponse.AddHeader("Content-Type", "text/xml")
                     ' 1st stage: get the fileID
                     MyFileID = SILUtility.XHTMLClean(siGlobs.MyRequest.QueryString.Get("FileID"), True)
-                    siGlobs.objDebug.Log(40, "AS2Receiver: got MDNResponse FileID=" + MyFileID)
+                    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "AS2Receiver: got MDNResponse FileID=" + MyFileID)
                     If (MyFileID = "") Then
                         MyHTML = "<?xml version=""1.0""?><siLockResponse><ErrorCode>100</ErrorCode><ErrorDescription>No FileID</ErrorDescription></siLockResponse>"
                     Else
@@ -646,15 +646,15 @@ ProcessFinished:
                             ResponseHeaders = ""
                             Do While objReadXML.Read
                                 If objReadXML.NodeType = XmlNodeType.Element Then
-                                    siGlobs.objDebug.Log(60, "Node:" & objReadXML.Name)
+                                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Node:" & objReadXML.Name)
                                     If (objReadXML.Name = "MDN") Then
                                         objReadXML.Read()
                                         ResponseMDN = objReadXML.Value.Replace(vbLf, vbCrLf)
-                                        siGlobs.objDebug.Log(60, "ResponseMDN:" & Left(ResponseMDN, 50))
+                                        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ResponseMDN:" & Left(ResponseMDN, 50))
                                     ElseIf (objReadXML.Name = "ReceiptHeaders") Then
                                         objReadXML.Read()
                                         ResponseHeaders = objReadXML.Value()
-                                        siGlobs.objDebug.Log(60, "ResponseHeaders:" & Left(ResponseHeaders, 50))
+                                        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ResponseHeaders:" & Left(ResponseHeaders, 50))
                                     End If
                                 End If
                             Loop
@@ -684,7 +684,7 @@ ProcessFinished:
                             MyHTML = "<?xml version=""1.0""?><siLockResponse><ErrorCode>100</ErrorCode><ErrorDescription>" & ErrorString & "</ErrorDescription></siLockResponse>"
                         End If
                     End If
-                    siGlobs.objDebug.Log(50, "AS2Receive.aspx returning: " + MyHTML)
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "AS2Receive.aspx returning: " + MyHTML)
                 End If
             Else
                 'We indicate that this method is not allowed and only POST can go through
@@ -709,7 +709,7 @@ ProcessFinished:
                     MyHTML = "500 Catastrophic Error"
             End Select
             If (ErrorString <> "") Then
-                siGlobs.objDebug.Log(30, "AS2Receiver got error " & ErrorString)
+                siGlobs.objDebug.Log(DebugLevels.dlComments, "AS2Receiver got error " & ErrorString)
             End If
 
         Catch ex As Exception
@@ -719,13 +719,13 @@ ProcessFinished:
                 MyHTML += "<p><tt>" & SILUtility.XHTMLClean(ex.Message, True) & "</tt></p>"
                 MyHTML += "<p><pre>" & SILUtility.XHTMLClean(ex.StackTrace, True) & "</pre></p>"
             End If
-            siGlobs.objDebug.Log(10, "SILAS2Receiver caught exception:")
-            siGlobs.objDebug.Log(10, ex.Message)
-            siGlobs.objDebug.Log(10, ex.StackTrace)
+            siGlobs.objDebug.Log(DebugLevels.dlErrors, "SILAS2Receiver caught exception:")
+            siGlobs.objDebug.Log(DebugLevels.dlErrors, ex.Message)
+            siGlobs.objDebug.Log(DebugLevels.dlErrors, ex.StackTrace)
         End Try
 
-        siGlobs.objDebug.Log(60, "AS2Receiver Return:" & FuncError)
-        siGlobs.objDebug.Log(50, "------ AS2Receiver exiting -----")
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "AS2Receiver Return:" & FuncError)
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------ AS2Receiver exiting -----")
         siGlobs.CleanupVariables()
         siGlobs.MyResponse.Write(MyHTML)
 
