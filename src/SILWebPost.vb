@@ -166,7 +166,7 @@ Public Class SILWebPost
       ' auto-create folders.
       If isAllowedIP(PostIP) Then
         If siGlobs.objUser.InstID > 0 Then
-          UserName = CType(siGlobs.objUser, UserDto).Username
+          UserName = siGlobs.objUser.Username
 
           ' This ID is passed to FolderAdd for every auto-created folder. It is empty when the
           ' institution has no folder of type 119.
@@ -470,8 +470,8 @@ Public Class SILWebPost
     Next
     ' This string ends the xmlns:xsl quote itself and then adds the version attribute, so the
     ' output reads xmlns:xsl='...Transform' version='1.0'.
-    Dim TempTime As String = "http://www.w3.org/1999/XSL/Transform' version='1.0"
-    TempXSL = "<?xml version='1.0' standalone='yes'?>" & vbCrLf & "<xsl:stylesheet xmlns:xsl='" & TempTime & "'>" & vbCrLf & "<xsl:template match='/'>" & TempXSL & "</xsl:template></xsl:stylesheet>"
+    Dim XSLNamespace As String = "http://www.w3.org/1999/XSL/Transform' version='1.0"
+    TempXSL = "<?xml version='1.0' standalone='yes'?>" & vbCrLf & "<xsl:stylesheet xmlns:xsl='" & XSLNamespace & "'>" & vbCrLf & "<xsl:template match='/'>" & TempXSL & "</xsl:template></xsl:stylesheet>"
     Return TempXSL
   End Function
 
