@@ -88,14 +88,14 @@ Public Class SILWebPost
     PostIP = siGlobs.objUser.IPAddress
     PostAgent = siGlobs.MyRequest.ServerVariables("HTTP_USER_AGENT")
     PostAgent = SILUtility.XHTMLClean(PostAgent, True)
-    siGlobs.objDebug.Log(60, FuncName & "Referrer is " & ReferIP)
+    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Referrer is " & ReferIP)
 
     'pick up information from the querystring
     For counter As Integer = 0 To siGlobs.MyRequest.QueryString.Count - 1
       TempName = siGlobs.MyRequest.QueryString.GetKey(counter)
       If TempName IsNot Nothing AndAlso (TempName.StartsWith("silock:") Or TempName.StartsWith("valvovex_")) Then
         TempValue = SILUtility.XHTMLClean(siGlobs.MyRequest.QueryString.Get(TempName), True)
-        siGlobs.objDebug.Log(60, FuncName & "MyRequest.QueryString(" & TempName & ")=" & TempValue)
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MyRequest.QueryString(" & TempName & ")=" & TempValue)
         ' Mid strips either accepted prefix, "silock:" (7 characters) or "valvovex_" (9). For example
         ' "valvovex_FolderID" gives "folderid". StartsWith is case-sensitive, so only the key after
         ' the prefix matches in any case.
@@ -124,7 +124,7 @@ Public Class SILWebPost
       TempName = siGlobs.MyRequest.Form.GetKey(counter)
       If TempName IsNot Nothing AndAlso (TempName.StartsWith("silock:") Or TempName.StartsWith("valvovex_")) Then
         TempValue = SILUtility.XHTMLClean(siGlobs.MyRequest.Form.Get(TempName), True)
-        siGlobs.objDebug.Log(60, FuncName & "MyRequest.Form(" & TempName & ")=" & TempValue)
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "MyRequest.Form(" & TempName & ")=" & TempValue)
         Select Case LCase(Mid(TempName, If(TempName.StartsWith("silock:"), 8, 10)))
           Case "instid"
             TempInstID = TempValue
@@ -145,7 +145,7 @@ Public Class SILWebPost
         End Select
       End If
     Next
-    siGlobs.objDebug.Log(60, FuncName & "Parameters:ReferURL=" & ReferURL & " ReferIP=" & ReferIP & " PostIP=" & PostIP & " PostAgent=" & PostAgent & " InstID=" & TempInstID & " FolderName=" & TempFolderName & " FolderID=" & TempFolderID & " ")
+    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName & "Parameters:ReferURL=" & ReferURL & " ReferIP=" & ReferIP & " PostIP=" & PostIP & " PostAgent=" & PostAgent & " InstID=" & TempInstID & " FolderName=" & TempFolderName & " FolderID=" & TempFolderID & " ")
     ' A blank or "0" institution ends in a user error (30) with no folder work done.
     If TempInstID = "" Then TempInstID = "0"
     If Not (TempInstID = "0" Or TempInstID = "") Then
@@ -178,11 +178,11 @@ Public Class SILWebPost
             ' The folder must be of type 19 and belong to the same institution, so a post naming
             ' another institution's folder is refused.
             If siGlobs.objWrap.Exists("SELECT 1 FROM Folders WHERE ID='" & SqlID(TempFolderID) & "' AND FolderType='19' AND InstID='" & SqlID(TempInstID) & "';", False) Then
-              siGlobs.objDebug.Log(60, FuncFrag & "OK, ID is Valid")
+              siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncFrag & "OK, ID is Valid")
             Else
               errcode = 2056
               ErrorString = "Invalid Folder ID: " & TempFolderID
-              siGlobs.objDebug.Log(20, FuncFrag & "Failed")
+              siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncFrag & "Failed")
               TempFolderID = ""
               FuncError = siGlobs.objUtility.WorseOf(CInt(FuncError), 20)
             End If
@@ -193,7 +193,7 @@ Public Class SILWebPost
               If TempFolderID = "" Then
                 If AddFolders Then
                   Dim strNotes As String = "WebPost folder created automatically for a new web form at " & ReferURL
-                  TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, 19 _
+                  TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, SILFolder.TypeWebpost _
                                                                           , 5, "", strNotes, True, anonFolderID, True, False, False _
                                                                           , 2, False)
                   ' FolderAdd returns 0 on failure, and the engine's ErrorCode and
@@ -201,10 +201,10 @@ Public Class SILWebPost
                   If CDbl(TempFolderID) = 0 Then
                     errcode = siGlobs.objEngine.ErrorCode
                     ErrorString = "Unable to create folder " & TempFolderName & ": " & siGlobs.objEngine.ErrorDescription
-                    siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+                    siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
                     FuncError = 20
                   Else
-                    siGlobs.objDebug.Log(50, FuncFrag & "Created folder ID " & TempFolderID & " for name " & TempFolderName)
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncFrag & "Created folder ID " & TempFolderID & " for name " & TempFolderName)
                   End If
                 Else
                   FuncError = 30
@@ -215,7 +215,7 @@ Public Class SILWebPost
             Else
               errcode = 2100
               ErrorString = "Invalid Folder Name, cannot be blank."
-              siGlobs.objDebug.Log(20, FuncFrag & "Failed")
+              siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncFrag & "Failed")
               FuncError = 30
             End If
           End If
@@ -236,10 +236,10 @@ Public Class SILWebPost
                 TempFolderID = arrFolders(counter)
                 FuncFrag = FuncName & "Verifying Additional Folder ID (" & TempFolderID & "):"
                 If siGlobs.objWrap.Exists("SELECT 1 FROM Folders WHERE ID='" & SqlID(TempFolderID) & "' AND FolderType='19' AND InstID='" & SqlID(TempInstID) & "';", False) Then
-                  siGlobs.objDebug.Log(60, FuncFrag & "OK, ID is Valid")
+                  siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncFrag & "OK, ID is Valid")
                   DestFolderIDs.Add(TempFolderID)
                 Else
-                  siGlobs.objDebug.Log(20, FuncFrag & "Failed")
+                  siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncFrag & "Failed")
                 End If
               Next
             ElseIf TempAddFolderNames <> "" Then
@@ -252,27 +252,27 @@ Public Class SILWebPost
                   If TempFolderID = "" Then
                     If AddFolders Then
                       Dim strNotes As String = "WebPost folder created automatically for a new web form at " & ReferURL
-                      TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, 19 _
+                      TempFolderID = siGlobs.objEngine.folderEngine.FolderAdd(TempFolderName, 0, SILFolder.TypeWebpost _
                                                                               , 5, "", strNotes, True, anonFolderID, True, False, False _
                                                                               , 2, False)
                       If CDbl(TempFolderID) = 0 Then
                         ErrorString = "Unable to create folder " & TempFolderName & ": " & siGlobs.objEngine.ErrorDescription
-                        siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+                        siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
                       Else
                         DestFolderIDs.Add(TempFolderID)
-                        siGlobs.objDebug.Log(50, FuncFrag & "Created folder ID " & TempFolderID & " for name " & TempFolderName)
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncFrag & "Created folder ID " & TempFolderID & " for name " & TempFolderName)
                       End If
                     Else
                       ErrorString = "This host is not allowed to auto-create folders."
-                      siGlobs.objDebug.Log(30, FuncFrag & ErrorString)
+                      siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & ErrorString)
                     End If
                   Else
                     DestFolderIDs.Add(TempFolderID)
-                    siGlobs.objDebug.Log(60, FuncFrag & "OK")
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncFrag & "OK")
                   End If
                 Else
                   ErrorString = "Invalid Folder Name, cannot be blank."
-                  siGlobs.objDebug.Log(20, FuncFrag & "Failed")
+                  siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncFrag & "Failed")
                 End If
               Next
             End If
@@ -283,7 +283,7 @@ Public Class SILWebPost
               objTran = New T_Webpost2XML(siGlobs)
               If objTran.Translate = 40 Then
                 MyFileText = objTran.BufferOut
-                siGlobs.objDebug.LogLarge(60, "Translated XML: " & MyFileText)
+                siGlobs.objDebug.LogLarge(DebugLevels.DebugL06VerboseVariableDump, "Translated XML: " & MyFileText)
 
                 'Read this raw data into an XMLDoc and do other checks
                 Dim MyXMLDoc As XmlDocument
@@ -295,8 +295,8 @@ Public Class SILWebPost
                 Catch ex As XmlException
                   MyXMLDoc = Nothing
                   ErrorString = "Could Not Translate Web Form To Valid XML: " & ex.Message
-                  siGlobs.objDebug.Log(30, FuncFrag & "Failed, Problem Occurred During Translation:")
-                  siGlobs.objDebug.Log(30, ex.Message & vbCrLf & ex.StackTrace)
+                  siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & "Failed, Problem Occurred During Translation:")
+                  siGlobs.objDebug.Log(DebugLevels.dlComments, ex.Message & vbCrLf & ex.StackTrace)
                   FuncError = siGlobs.objUtility.WorseOf(CInt(FuncError), 20)
                 End Try
 
@@ -319,7 +319,7 @@ Public Class SILWebPost
                         ' failed attempt can be posted again.
                         siGlobs.objSession.SetValue("MyPostHash", strHash)
                         siGlobs.objSession.SetValue("MyPostFolderIDs", Join(DestFolderIDs.ToArray, ""))
-                        siGlobs.objDebug.Log(40, FuncName & "Posted Web Form in Folder (FileID=" & NewFileID & " FolderID=" & MyFolderID & " InstID=" & TempInstID & ")")
+                        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, FuncName & "Posted Web Form in Folder (FileID=" & NewFileID & " FolderID=" & MyFolderID & " InstID=" & TempInstID & ")")
                         Dim objFold As New SILFolder()
                         objFold.RepopGivenFolder(siGlobs.objWrap, CInt(MyFolderID), -1)
                         ' Only the primary folder supplies the tracking ID, response settings and
@@ -347,26 +347,26 @@ Public Class SILWebPost
                     Next
                   Else
                     ErrorString = "Double Post Rejected"
-                    siGlobs.objDebug.Log(60, FuncFrag & "Failed, double post detected and rejected")
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncFrag & "Failed, double post detected and rejected")
                     FuncError = 20
                   End If
                 End If
               Else
                 ErrorString = "Could Not Translate Web Form To XML"
-                siGlobs.objDebug.Log(30, FuncFrag & "Failed, Problem Occurred During Translation")
+                siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & "Failed, Problem Occurred During Translation")
                 FuncError = siGlobs.objUtility.WorseOf(CInt(FuncError), 20)
               End If
               objTran = Nothing
             Else
               ErrorString = "No valid folders specified"
-              siGlobs.objDebug.Log(30, FuncFrag & "Failed, No valid folders specified")
+              siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & "Failed, No valid folders specified")
               FuncError = siGlobs.objUtility.WorseOf(CInt(FuncError), 20)
             End If
           End If
         Else
           siGlobs.objUser.ActAsAnonymous()
           ErrorString = "Invalid Inst ID: '" & TempInstID & "'"
-          siGlobs.objDebug.Log(30, FuncFrag & "User did not provide InstID value")
+          siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & "User did not provide InstID value")
           FuncError = siGlobs.objUtility.WorseOf(CInt(FuncError), 30)
         End If
       Else
@@ -376,18 +376,18 @@ Public Class SILWebPost
     Else
       siGlobs.objUser.ActAsAnonymous()
       ErrorString = "Invalid or blank Inst ID: '" & TempInstID & "'"
-      siGlobs.objDebug.Log(30, FuncFrag & "User did not provide InstID value")
+      siGlobs.objDebug.Log(DebugLevels.dlComments, FuncFrag & "User did not provide InstID value")
       FuncError = siGlobs.objUtility.WorseOf(CInt(FuncError), 30)
     End If
     ' 40 means success, 30 a user error, 20 an application error and 10 corrupted data. These are
     ' the same codes that select the response page in Main.
     Select Case FuncError
       Case 30
-        siGlobs.objDebug.Log(30, FuncName & "Failed Due to User Error (" & ErrorString & ")")
+        siGlobs.objDebug.Log(DebugLevels.dlComments, FuncName & "Failed Due to User Error (" & ErrorString & ")")
       Case 20
-        siGlobs.objDebug.Log(20, FuncName & "Failed Due to Application Error (" & ErrorString & ")")
+        siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncName & "Failed Due to Application Error (" & ErrorString & ")")
       Case 10
-        siGlobs.objDebug.Log(20, FuncName & "Failed and Corrupted Data (" & ErrorString & ")")
+        siGlobs.objDebug.Log(DebugLevels.dlWarning, FuncName & "Failed and Corrupted Data (" & ErrorString & ")")
     End Select
     ' Audited is set only when a save was attempted, because the file engine handles those
     ' entries. In every other case, exactly one entry with action 1016 records the outcome here.
@@ -512,14 +512,14 @@ Public Class SILWebPost
         If siGlobs.objUtility.isIPincluded(MyIP, Trim(objRSp.Item("Host").Value)) Or (MyHost <> "" And siGlobs.objUtility.isHostnameIncluded(MyHost, Trim(objRSp.Item("Host").Value))) Then
           MyRule = objRSp.Item("Rule").Value
           If MyRule = 2 Then
-            siGlobs.objDebug.Log(60, "isAllowedIP: Found Allow (add folders) rule for host " & MyHost & " (" & MyIP & "), ALLOWWITHFOLDERS")
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "isAllowedIP: Found Allow (add folders) rule for host " & MyHost & " (" & MyIP & "), ALLOWWITHFOLDERS")
             AddFolders = True
             Exit While
           ElseIf MyRule = 1 Then
-            siGlobs.objDebug.Log(60, "isAllowedIP: Found Allow rule for host " & MyHost & " (" & MyIP & "), ALLOW")
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "isAllowedIP: Found Allow rule for host " & MyHost & " (" & MyIP & "), ALLOW")
             Exit While
           ElseIf MyRule = 0 Then
-            siGlobs.objDebug.Log(60, "isAllowedIP: Found Deny rule for host " & MyHost & " (" & MyIP & "), DENY")
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "isAllowedIP: Found Deny rule for host " & MyHost & " (" & MyIP & "), DENY")
             isAllowedIP = False
             Exit While
           End If
@@ -527,10 +527,10 @@ Public Class SILWebPost
         objRSp.MoveNext()
       End While
       objRSp.CleanUp()
-      siGlobs.objDebug.Log(60, "isAllowedIP: Found no rules applying to host " & MyHost & " (" & MyIP & "), default is ALLOW")
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "isAllowedIP: Found no rules applying to host " & MyHost & " (" & MyIP & "), default is ALLOW")
     Else 'no INST specific permits
       objRSp.CleanUp()
-      siGlobs.objDebug.Log(60, "isAllowedIP: Found no rules for InstID " & TempInstID & ", default is ALLOW")
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "isAllowedIP: Found no rules for InstID " & TempInstID & ", default is ALLOW")
     End If
   End Function
 
