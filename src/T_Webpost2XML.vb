@@ -28,7 +28,7 @@ Public Class T_Webpost2XML
         Dim RetVal As Integer
         RetVal = 40
         ThisSub = ObjName & "Translate:"
-        siGlobs.objDebug.Log(60, ThisSub & "Parameters:(none)")
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, ThisSub & "Parameters:(none)")
         Dim XMLBuffer As String
         XMLBuffer = ""
 
@@ -62,7 +62,7 @@ Public Class T_Webpost2XML
                         ' total across all query variables.
                         RetCount = RetCount + 1
                     Next
-                    siGlobs.objDebug.Log(60, ThisSub & "Retrieved " & RetCount & " values of query variable " & Vname)
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, ThisSub & "Retrieved " & RetCount & " values of query variable " & Vname)
                 End If
             Else
                 ' of the variables that start with VALVOVEX_ or SILOCK:, only the email is kept
@@ -72,7 +72,7 @@ Public Class T_Webpost2XML
                     XMLBuffer = XMLBuffer & SILUtility.MakeTag("email", XHTMLClean(siGlobs.MyRequest.QueryString.Item(Vname), True))
                 End If
 
-                siGlobs.objDebug.Log(60, ThisSub & "Skipped MIDMZ query variable:" & Vname)
+                siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, ThisSub & "Skipped MIDMZ query variable:" & Vname)
             End If
         Next
 
@@ -93,13 +93,13 @@ Public Class T_Webpost2XML
                         ' FormRetCount is cumulative across form keys, the same as RetCount.
                         FormRetCount = FormRetCount + 1
                     Next
-                    siGlobs.objDebug.Log(60, ThisSub & "retrieved " & FormRetCount & " values for form variable:" & Vname)
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, ThisSub & "retrieved " & FormRetCount & " values for form variable:" & Vname)
                 Else
                     If LCase(Vname) = "silock:email" Or LCase(Vname) = "valvovex_email" Then
                         V = siGlobs.MyRequest.Form.Item(Vname)
                         XMLBuffer = XMLBuffer & SILUtility.MakeTag("email", XHTMLClean(V, True))
                     End If
-                    siGlobs.objDebug.Log(60, ThisSub & "Skipped MIDMZ form variable:" & Vname)
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, ThisSub & "Skipped MIDMZ form variable:" & Vname)
                 End If
             End If
         Next
@@ -107,7 +107,7 @@ Public Class T_Webpost2XML
         BufferOut = XMLBuffer
 
         If RetVal = 40 Then
-            siGlobs.objDebug.Log(50, ThisSub & "Returned Valid XML")
+            siGlobs.objDebug.Log(DebugLevels.dlEveryCall, ThisSub & "Returned Valid XML")
         Else
             siGlobs.objDebug.Log(RetVal, ThisSub & "Failed")
         End If
