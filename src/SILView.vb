@@ -58,7 +58,7 @@ Public Class SILView
     siGlobs.InitGlobals(parmRequest, parmResponse, parmSession)
     siGlobs.InitVariables(True)
 
-    Dim sFileXname As String
+    Dim sUsername As String
     Dim sArg01 As String
     Dim sArg02 As String
     Dim iFile As SILFile
@@ -69,9 +69,9 @@ Public Class SILView
     siGlobs.objDebug.Log(50, "---------------------- ViewFile.aspx starting ------------------------")
     siGlobs.GetIncomingVariables(False)
 
-    sFileXname = siGlobs.objSession.GetValue("MyUsername")
+    sUsername = siGlobs.objSession.GetValue("MyUsername")
 
-    If sFileXname = "" Then
+    If sUsername = "" Then
       Dim InstIDString As String = String.Empty
       Try
         InstIDString = siGlobs.MyRequest.Cookies("siLockLongTermInstID").Value
@@ -105,12 +105,12 @@ Public Class SILView
 
     siGlobs.objUtility.DetectBrowser(siGlobs.MyRequest.ServerVariables("HTTP_USER_AGENT"), sBrowserProduct, sBrowserVersion, sBrowserPlatform, lBrowserMajVersion, bFirefoxPre1)
 
-    sTmp = sTmp2 & "Filling In User Object for Username '" & sFileXname & "':"
+    sTmp = sTmp2 & "Filling In User Object for Username '" & sUsername & "':"
 
     ' With no session username this branch always sets error 2050, even after acting as
     ' anonymous above, so no file or certificate is produced.
-    If Trim(sFileXname) <> "" Then   'protect against thread abort error
-      If siGlobs.objUser.fillInfo(sFileXname, False, "", False) = 40 Then
+    If Trim(sUsername) <> "" Then   'protect against thread abort error
+      If siGlobs.objUser.fillInfo(sUsername, False, "", False) = 40 Then
         siGlobs.objDebug.Log(60, sTmp & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & CStr(siGlobs.objUser.InstID))
       Else
         Me.ErrorDescription = siGlobs.objI11N.GetMsg(42000)
@@ -230,30 +230,30 @@ Public Class SILView
       Dim fldrFunctional As SILFolder = siGlobs.objEngine.folderEngine.FolderGetFunctional(fldr)
 
       'Start audit stuff here for deleting the file.
-      Dim sOrigName As String = String.Empty
+      Dim sFunctionalFldrPath As String = String.Empty
       Dim sFldrPath As String = String.Empty
       Dim sFilename As String = String.Empty
       Dim sFilenameOrig As String = String.Empty
       Dim sOrigInstID As String = String.Empty
-      Dim strNewFileID As String = String.Empty
-      Dim strNewFolderID As String = String.Empty
+      Dim strFolderID As String = String.Empty
+      Dim strFunctionalFolderID As String = String.Empty
 
       siGlobs.objEngine.fileEngine.FileGetFields(sArg01, "OriginalFilename", sFilenameOrig, "InstID", sOrigInstID)
       If Not (fldr Is Nothing Or fldrFunctional Is Nothing) Then
-        strNewFolderID = fldrFunctional.ID.ToString()
-        strNewFileID = fldr.ID.ToString()
+        strFunctionalFolderID = fldrFunctional.ID.ToString()
+        strFolderID = fldr.ID.ToString()
 
         ' Folder and file names are logged only when the file belongs to the viewer's
         ' institution. Otherwise those audit fields stay blank.
         If siGlobs.objUser.InstID = CDbl(sOrigInstID) Then
-          sOrigName = fldrFunctional.Path
+          sFunctionalFldrPath = fldrFunctional.Path
           sFilename = sFilenameOrig
           sFldrPath = fldr.Path
         End If
 
       End If
 
-      siGlobs.objEngine.LogAuditNormal(AuditLogActions.File.RemovedByRecipient, strNewFolderID, sOrigName, sArg01, sFilename, "", "", "", "", "", "", "", 0, strNewFileID, sFldrPath)
+      siGlobs.objEngine.LogAuditNormal(AuditLogActions.File.RemovedByRecipient, strFunctionalFolderID, sFunctionalFldrPath, sArg01, sFilename, "", "", "", "", "", "", "", 0, strFolderID, sFldrPath)
 
 
       siGlobs.objEngine.fileEngine.FileDeleteNewFileTokens(sArg01, "", siGlobs.objUser.Username)
