@@ -79,7 +79,7 @@ Public Class SILView
       End Try
       ' A missing cookie throws, and that is swallowed above. A missing or non-numeric value
       ' becomes institution 0.
-      If Not IsNumeric(InstIDString) Or InstIDString = "" Then InstIDString = CStr(0)
+      If Not IsNumeric(InstIDString) Or InstIDString = "" Then InstIDString = "0"
       siGlobs.objUser.ActAsAnonymousInInst(CInt(InstIDString))
     End If
 
@@ -127,7 +127,7 @@ Public Class SILView
       Select Case sTmp
         Case "usercreateclientcertreally"
           ' Setting 0 keeps the audit block further down from running for certificate requests.
-          sArg02 = CStr(0)
+          sArg02 = "0"
           siGlobs.Arg02 = SILUtility.XHTMLClean(siGlobs.MyRequest.Form.Get("arg02"), False)    'Certificate First Name
           siGlobs.Arg05 = SILUtility.XHTMLClean(siGlobs.MyRequest.Form.Get("arg05"), False)    'Certificate Last Name
           siGlobs.Arg10 = SILUtility.XHTMLClean(siGlobs.MyRequest.Form.Get("arg10"), False)    'Certificate Body
@@ -266,8 +266,7 @@ Public Class SILView
     If Me.ErrorCode <> 0 Then
       Dim sErr As String = siGlobs.objI11N.GetMsg(42005) & " " & Me.ErrorDescription
       siGlobs.objDebug.Log(20, "SILView Error:" & sErr)
-      Dim temp = siGlobs.objUtility.MakeExceptionPage(New Exception(sErr), "..")
-      siGlobs.MyResponse.Write(temp)
+      siGlobs.MyResponse.Write(siGlobs.objUtility.MakeExceptionPage(New Exception(sErr), ".."))
     End If
     siGlobs.CleanupVariables()
     Exit Sub
