@@ -53,16 +53,16 @@ Public Class SILDownloadCert
 			m_globs.GetIncomingVariables()
 			
 			'Check if user has active logon session
-			Dim strUserStatus As String
-			strUserStatus = m_globs.objUser.LookupActiveSession(m_globs.objSession.GetValue("MyUsername"), m_globs.objSession.SessionId)
-			' An empty status or "Anonymous" means there is no named logged-in user, so the
+			Dim strUsername As String
+			strUsername = m_globs.objUser.LookupActiveSession(m_globs.objSession.GetValue("MyUsername"), m_globs.objSession.SessionId)
+			' An empty username or "Anonymous" means there is no named logged-in user, so the
 			' request fails with 2050.
-			If strUserStatus = String.Empty Or strUserStatus = "Anonymous" Then
+			If strUsername = String.Empty Or strUsername = "Anonymous" Then
 				Throw New ValvoVex.DMZ.ClassLib.SILException(2050, m_globs.objI11N.GetMsg(42001))
 			End If
 			
 			'Fill in MyUser
-			If m_globs.objUser.fillInfo(strUserStatus) <> 40 Then
+			If m_globs.objUser.fillInfo(strUsername) <> 40 Then
 				Throw New ValvoVex.DMZ.ClassLib.SILException(2050, m_globs.objI11N.GetMsg(42000))
 			End If
 			
