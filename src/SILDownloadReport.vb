@@ -33,8 +33,8 @@ Public Class SILDownloadReport
 		Dim strUsername As String = String.Empty
 		Dim strBrowserType As String = String.Empty
 		Dim strBrowserVersion As String = String.Empty
-		Dim strBrowserOSVersion As String = String.Empty
-		Dim strBrowserLanguage As String = String.Empty
+		Dim strBrowserPlatform As String = String.Empty
+		Dim strBrowserMajorVersion As String = String.Empty
 		Dim strLogPrefix As String = "SILDownloadReport:Main:"
 		
 		'Instantiate new Globals object
@@ -60,7 +60,7 @@ Public Class SILDownloadReport
 		End If
 
 		'get client's browser type and version
-		siGlobs.objUtility.DetectBrowser(siGlobs.MyRequest.ServerVariables("HTTP_USER_AGENT"), strBrowserType, strBrowserVersion, strBrowserOSVersion, strBrowserLanguage, False)
+		siGlobs.objUtility.DetectBrowser(siGlobs.MyRequest.ServerVariables("HTTP_USER_AGENT"), strBrowserType, strBrowserVersion, strBrowserPlatform, strBrowserMajorVersion, False)
 		Dim strLogPhrase As String = strLogPrefix & "Filling In User Object for Username '" & strUsername & "':"
 
 		' An anonymous user set up above still fails here with 2050, because reports need a named
