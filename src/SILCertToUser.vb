@@ -124,8 +124,8 @@ Public Class SILCertToUser
                             CertINI.AddColumn("ID", CertNewID, False)
                             CertINI.AddColumn("Username", Username, False)
                             CertINI.AddColumn("InstID", OrgID, False)
-                            CertINI.AddColumn("CertType", 1.ToString(), False)
-                            CertINI.AddColumn("DataType", 1.ToString(), False)
+                            CertINI.AddColumn("CertType", "1", False)
+                            CertINI.AddColumn("DataType", "1", False)
                             CertINI.AddColumn("Timestamp", DateTime.Now, False)
                             CertINI.AddColumn("CertData", CertHash, False)
                             CertINI.DoInsert()
@@ -170,8 +170,8 @@ Public Class SILCertToUser
                             CertINI.AddColumn("ID", CertNewID, False)
                             CertINI.AddColumn("Username", Username, False)
                             CertINI.AddColumn("InstID", OrgID, False)
-                            CertINI.AddColumn("CertType", 1.ToString(), False)
-                            CertINI.AddColumn("DataType", 1.ToString(), False)
+                            CertINI.AddColumn("CertType", "1", False)
+                            CertINI.AddColumn("DataType", "1", False)
                             CertINI.AddColumn("Timestamp", DateTime.Now, False)
                             CertINI.AddColumn("CertData", CertHash, False)
                             CertINI.DoInsert()
@@ -244,7 +244,7 @@ EndOfSearching:
             siGlobs.MyResponse.Cookies("InitialPage").Value = GetRedirectUrl()
         End If
 
-        siGlobs.FromCertToUser = CStr(IIf(UsedCertificate, 2.ToString(), 1.ToString()))
+        siGlobs.FromCertToUser = CStr(IIf(UsedCertificate, "2", "1"))
         siGlobs.SaveArgumentsToSessionForRedirect(False)
         siGlobs.CleanupVariables()
 
