@@ -64,7 +64,7 @@ Public Class ColorSchemePreview
         ' The bullet is always named as a .gif and is not looked up on disk.
         LitBulletFilename.Text = allimagesprepend & "Bullet_" & instid & ".gif"
 
-        siGlobs.objDebug.Log(60, "ColorSchemePreview.aspx: SchemeID: " & schemeid & " InstID:" & instid)
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ColorSchemePreview.aspx: SchemeID: " & schemeid & " InstID:" & instid)
         ' Quotes in the ID are doubled so the value stays inside the SQL string literal.
         scheme = siGlobs.objWrap.DoReadQueryRow("SELECT Name,Stylesheet FROM SCHEMES WHERE ID='" & Replace(schemeid, "'", "''") & "';", True)
 

@@ -25,7 +25,7 @@ Public Class DownloadReport
                 Response.Write("An error occurred: " & ValvoVex.DMZ.ClassLib.SILUtility.XHTMLClean(CStr(siV.ErrorCode), True) & " " & ValvoVex.DMZ.ClassLib.SILUtility.XHTMLClean(siV.ErrorDescription, True))
             End If
         Catch ex As Exception
-            siG.objDebug.Log(20, "DownloadReport.aspx.vb: " & ex.Message)
+            siG.objDebug.Log(DebugLevels.dlWarning, "DownloadReport.aspx.vb: " & ex.Message)
             ' Message and stack trace are shown only when the setting is "1". Otherwise a generic
             ' text goes out and the detail stays in the level-20 log entry.
             If siG.ShowSystemErrorMessages = "1" Then

@@ -19,16 +19,16 @@ Public Class GlobalAsax
     siteGlobals.InitGlobals(Request, Response, Context.Session, Application)
     siteGlobals.InitVariables(True)
     siteGlobals.objUtility.XSLPath = ValvoVex.DMZ.Core.SystemSettings.XSLPathRoot
-    siteGlobals.objDebug.Log(50, "---------------------- Global.asax Application_Error ------------------------")
+    siteGlobals.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- Global.asax Application_Error ------------------------")
     siteGlobals.GetOrgID("")
     lastError = Server.GetLastError()
     ' Clearing the error stops ASP.NET from rendering its own error page in place of the page
     ' written below.
     Server.ClearError()
-    siteGlobals.objDebug.LogException(10, "Unhandled exception caught by Global.asax Application_Error handler", lastError)
+    siteGlobals.objDebug.LogException(DebugLevels.dlErrors, "Unhandled exception caught by Global.asax Application_Error handler", lastError)
     errorPage = siteGlobals.objUtility.MakeExceptionPage(lastError, "")
     siteGlobals.CleanupVariables()
-    siteGlobals.objDebug.Log(50, "Writing error page " & CStr(errorPage.Length) & " chars")
+    siteGlobals.objDebug.Log(DebugLevels.dlEveryCall, "Writing error page " & CStr(errorPage.Length) & " chars")
     ' The given UTF-8 byte sequence is replaced with the "&nbsp;" entity before the page is
     ' written.
     Response.Write(errorPage.Replace(System.Text.Encoding.UTF8.GetString(New Byte() {194, 160}), "&nbsp;"))

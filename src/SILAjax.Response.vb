@@ -15,7 +15,7 @@ Partial Public Class SILAjax
 		Try
 			m_globs.InitGlobals(parmRequest, parmResponse, parmSession, parmApplicationState)
 			m_globs.InitVariables(True)
-			m_globs.objDebug.Log(50, "---------------------- ajax.aspx starting ------------------------")
+			m_globs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- ajax.aspx starting ------------------------")
 			m_globs.GetOrgID("")
 			m_globs.GetIncomingVariables(False)
 

@@ -11,7 +11,7 @@ Partial Public Class SILAjax
 		Dim result As JToken
 
 		If (m_globs.MyRequest.PathInfo.ToLower() = "/csp-report") Then
-			m_globs.objDebug.Log(60, "CSP length: " + m_globs.MyRequest.ContentLength.ToString())
+			m_globs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "CSP length: " + m_globs.MyRequest.ContentLength.ToString())
 
 			Dim jsonRequest As String = ""
 			' Any failure reading or parsing the report is only logged; the reply is an empty
@@ -22,14 +22,14 @@ Partial Public Class SILAjax
 					Dim sr As System.IO.StreamReader
 					sr = New System.IO.StreamReader(m_globs.MyRequest.GetBufferedInputStream())
 					jsonRequest = sr.ReadToEnd()
-					m_globs.objDebug.Log(60, "csp-report: " + jsonRequest)
+					m_globs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "csp-report: " + jsonRequest)
 					Dim jProperties As JObject = JObject.Parse(jsonRequest)("csp-report")
 					For Each p As JProperty In jProperties.Properties()
-						m_globs.objDebug.Log(60, "CSP-property: " + p.Name + " " + p.Value.ToString())
+						m_globs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "CSP-property: " + p.Name + " " + p.Value.ToString())
 					Next
 				End If
 			Catch ex As Exception
-				m_globs.objDebug.Log(60, "Exception caught parsing JSON: " + ex.Message)
+				m_globs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Exception caught parsing JSON: " + ex.Message)
 			End Try
 
 			result = New JValue(String.Empty)

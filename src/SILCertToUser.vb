@@ -26,8 +26,8 @@ Public Class SILCertToUser
 
         siGlobs.InitVariables(True)
 
-        siGlobs.objDebug.Log(50, "---------------------- " + ThisAspx + " starting ------------------------")
-        siGlobs.objDebug.Log(60, ThisAspx + " HTTP request headers:" + vbCrLf + siGlobs.MyRequest.ServerVariables.Get("ALL_RAW"))
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- " + ThisAspx + " starting ------------------------")
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, ThisAspx + " HTTP request headers:" + vbCrLf + siGlobs.MyRequest.ServerVariables.Get("ALL_RAW"))
 
         ClientCertWrapper = SILUtility.MakeCertWrapperFromRequest(siGlobs.MyRequest)
         Dim ClientCert As HttpClientCertificate = parmRequest.ClientCertificate
@@ -37,12 +37,12 @@ Public Class SILCertToUser
             If ClientCertWrapper.IsGateWayCertificatePresent AndAlso Not siGlobs.objUser.IsIPTrusted(0, parmRequest.UserHostAddress) Then
                 ErrorDescription = "The Gateway IP address is not trusted"
                 ErrorCode = 3202
-                siGlobs.objDebug.Log(50, FuncName + ": " + ErrorDescription)
+                siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": " + ErrorDescription)
             Else
                 Dim MyCert As X509Certificate2 = ClientCertWrapper.GetX509Certificate2()
                 Dim certSubjectNoHeaders As String = MyCert.Subject
                 Dim CertHash As String = MyCert.GetCertHashString()
-                siGlobs.objDebug.Log(60, FuncName + ": Got client cert from browser with hash string '" + CertHash + "' and subject '" + certSubjectNoHeaders + "'")
+                siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName + ": Got client cert from browser with hash string '" + CertHash + "' and subject '" + certSubjectNoHeaders + "'")
 
                 ' Now look for matches in the client cert thumbprint table
                 SqlQuery = "SELECT users.LoginName,certinfo.InstID " +
@@ -56,14 +56,14 @@ Public Class SILCertToUser
                     If rstUser.RecordCount = 1 Then
                         LoginName = CStr(rstUser.Item("LoginName").Value)
                         OrgID = CStr(rstUser.Item("InstID").Value)
-                        siGlobs.objDebug.Log(50, FuncName + ": Found matching client cert thumbprint in database for user '" + LoginName + "', orgID '" + OrgID + "'")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found matching client cert thumbprint in database for user '" + LoginName + "', orgID '" + OrgID + "'")
                         ' here an user is found with matching thumbprint, don't try to log on using Username CN or SAN
                         GoTo EndOfSearching
                     Else
-                        siGlobs.objDebug.Log(50, FuncName + ": Found " + rstUser.RecordCount.ToString() + " matching client cert thumbprints in database. Unable to determine single username from database.")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found " + rstUser.RecordCount.ToString() + " matching client cert thumbprints in database. Unable to determine single username from database.")
                     End If
                 Else
-                    siGlobs.objDebug.Log(50, FuncName + ": No matching client cert thumbprint found in database")
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": No matching client cert thumbprint found in database")
                 End If
 
                 ' Now look for matches in the client cert CN table
@@ -78,13 +78,13 @@ Public Class SILCertToUser
                     If rstUser.RecordCount = 1 Then
                         LoginName = CStr(rstUser.Item("LoginName").Value)
                         OrgID = CStr(rstUser.Item("InstID").Value)
-                        siGlobs.objDebug.Log(50, FuncName + ": Found matching client cert CN in database for user '" + LoginName + "', orgID '" + OrgID + "'")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found matching client cert CN in database for user '" + LoginName + "', orgID '" + OrgID + "'")
                         GoTo EndOfSearching
                     Else
-                        siGlobs.objDebug.Log(50, FuncName + ": Found " + rstUser.RecordCount.ToString() + " matching client cert CNs in database. Unable to determine single username from database.")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found " + rstUser.RecordCount.ToString() + " matching client cert CNs in database. Unable to determine single username from database.")
                     End If
                 Else
-                    siGlobs.objDebug.Log(50, FuncName + ": No matching client cert CN found in database")
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": No matching client cert CN found in database")
                 End If
 
                 ' First do a query to find out what user the certificate is associated with
@@ -110,7 +110,7 @@ Public Class SILCertToUser
                     If rstUser.RecordCount = 1 Then
                         LoginName = CStr(rstUser.Item("LoginName").Value)
                         OrgID = CStr(rstUser.Item("InstID").Value)
-                        siGlobs.objDebug.Log(50, FuncName + ": Found username matching client cert CN in database: '" + LoginName + "', orgID '" + OrgID + "'")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found username matching client cert CN in database: '" + LoginName + "', orgID '" + OrgID + "'")
                         Dim Username As String = CStr(rstUser.Item("Username").Value)
                         ' now check if the certificate record is already in the database (not necesarilly for the same user!)
                         ' We don't check if it exists for this user, because we want to prevent the same certificate being registered with multiple users
@@ -133,10 +133,10 @@ Public Class SILCertToUser
                         End If
                         GoTo EndOfSearching
                     Else
-                        siGlobs.objDebug.Log(50, FuncName + ": Found " + rstUser.RecordCount.ToString() + " usernames matching client cert CN in database. Unable to determine single user from database.")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found " + rstUser.RecordCount.ToString() + " usernames matching client cert CN in database. Unable to determine single user from database.")
                     End If
                 Else
-                    siGlobs.objDebug.Log(50, FuncName + ": Cert was not trusted or no users found which matched the given cert CN")
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Cert was not trusted or no users found which matched the given cert CN")
                 End If
 
 
@@ -158,7 +158,7 @@ Public Class SILCertToUser
                         LoginName = CStr(rstUser.Item("LoginName").Value)
                         OrgID = CStr(rstUser.Item("InstID").Value)
                         Dim Username As String = CStr(rstUser.Item("Username").Value)
-                        siGlobs.objDebug.Log(50, FuncName + ": Found username matching client cert SAN in database: '" + LoginName + "', orgID '" + OrgID + "'")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found username matching client cert SAN in database: '" + LoginName + "', orgID '" + OrgID + "'")
                         ' now check if the certificate record is already in the database (not necesarilly for the same user!)
                         ' We don't check if it exists for this user, because we want to prevent the same certificate being registered with multiple users
 
@@ -178,10 +178,10 @@ Public Class SILCertToUser
                         End If
                         GoTo EndOfSearching
                     Else
-                        siGlobs.objDebug.Log(50, FuncName + ": Found " + rstUser.RecordCount.ToString() + " usernames matching client cert SAN in database. Unable to determine single user from database.")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Found " + rstUser.RecordCount.ToString() + " usernames matching client cert SAN in database. Unable to determine single user from database.")
                     End If
                 Else
-                    siGlobs.objDebug.Log(50, FuncName + ": Cert was not trusted or no users found which matched the given cert SAN")
+                    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": Cert was not trusted or no users found which matched the given cert SAN")
                 End If
 
                 ' Now do step 2 - find out which org(s) have the issuer cert (if any)
@@ -215,16 +215,16 @@ Public Class SILCertToUser
                             rstUser.MoveNext()
                         End While
                     Else
-                        siGlobs.objDebug.Log(50, FuncName + ": No useable auth sources found")
+                        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": No useable auth sources found")
                     End If
                 Else
                     ErrorCode = 2046
                     ErrorDescription = "Error reading database table 'authsources'"
-                    siGlobs.objDebug.Log(10, FuncName + ": " + ErrorDescription)
+                    siGlobs.objDebug.Log(DebugLevels.dlErrors, FuncName + ": " + ErrorDescription)
                 End If
             End If
         Else
-            siGlobs.objDebug.Log(50, FuncName + ": No client cert present")
+            siGlobs.objDebug.Log(DebugLevels.dlEveryCall, FuncName + ": No client cert present")
         End If
 
 EndOfSearching:
@@ -234,7 +234,7 @@ EndOfSearching:
         ' Otherwise an error page will be shown.
 
         If LoginName <> "" Then
-            siGlobs.objDebug.Log(60, FuncName + ": Redirecting to signon transaction with login name '" + LoginName + "' and OrgID '" + OrgID + "'...")
+            siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, FuncName + ": Redirecting to signon transaction with login name '" + LoginName + "' and OrgID '" + OrgID + "'...")
             siGlobs.LoginName = LoginName
             siGlobs.Transaction = "signon"
             siGlobs.OrgID = OrgID
@@ -248,7 +248,7 @@ EndOfSearching:
         siGlobs.SaveArgumentsToSessionForRedirect(False)
         siGlobs.CleanupVariables()
 
-        siGlobs.objDebug.Log(50, ThisAspx + " finished")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, ThisAspx + " finished")
     End Sub
 
     Private Shared Function SqlQuote(ByVal Value As String) As String

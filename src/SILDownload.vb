@@ -21,7 +21,7 @@ Public Class SILDownload
     siGlobs = New SILGlobals()
     siGlobs.InitGlobals(parmRequest, parmResponse, parmSession)
     siGlobs.InitVariables(True)
-    siGlobs.objDebug.Log(50, "---------------------- DownloadFile.aspx starting ------------------------")
+    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- DownloadFile.aspx starting ------------------------")
     siGlobs.GetIncomingVariables(False)
 
     Dim GuestInstID As String = "", GuestAccessCode As String = ""
@@ -46,14 +46,14 @@ Public Class SILDownload
       MimeField = SILUtility.CustomClean("abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-", siGlobs.Arg03)
       ' The content is a string of bytes, one character a byte: it goes out as those bytes.
       parmResponse.ContentEncoding = Text.Encoding.GetEncoding("iso-8859-1")
-      siGlobs.objDebug.Log(40, "DownloadFile: file " & siGlobs.Arg01 & " (" & FileContentsBuffer.Length & " bytes) to " & siGlobs.objUser.Username)
+      siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "DownloadFile: file " & siGlobs.Arg01 & " (" & FileContentsBuffer.Length & " bytes) to " & siGlobs.objUser.Username)
     Else
       ErrorCode = siGlobs.objEngine.ErrorCode
       ErrorDescription = siGlobs.objEngine.ErrorDescription
     End If
 
     If ErrorCode <> 0 Then
-      siGlobs.objDebug.Log(20, "DownloadFile Error: " & ErrorCode & " " & ErrorDescription)
+      siGlobs.objDebug.Log(DebugLevels.dlWarning, "DownloadFile Error: " & ErrorCode & " " & ErrorDescription)
       FileContentsBuffer = ""
       siGlobs.SetHTTPToNoCaching()
       parmResponse.Write(siGlobs.objUtility.XMerge(SILUtility.MakeTag("root", SILUtility.MakeTag("ErrorCode", ErrorCode), SILUtility.MakeTag("ErrorDescription", SILUtility.XHTMLClean(ErrorDescription, True))), "downloadfileerror25.xsl"))

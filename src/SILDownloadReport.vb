@@ -80,7 +80,7 @@ Public Class SILDownloadReport
 			Else
 				ErrorDescription = siGlobs.objI11N.GetMsg(42000)
 				ErrorCode = 2050
-				siGlobs.objDebug.Log(20, strLogPhrase & "ERROR: " & ErrorDescription)
+				siGlobs.objDebug.Log(SILClassLib.DebugLevels.dlWarning, strLogPhrase & "ERROR: " & ErrorDescription)
 			End If
 		End If
 		

@@ -24,7 +24,7 @@ Partial Public Class SILHuman
     siGlobs.objUtility.XSLPath = SystemSettings.XSLPathRoot
     siGlobs.AspName = "Human:"
     Try
-      siGlobs.objDebug.Log(50, "---------------------- human.aspx starting ------------------------")
+      siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- human.aspx starting ------------------------")
       siGlobs.GetIncomingVariables()
       siGlobs.LoadArgumentsFromSessionIfNeeded()
       If siGlobs.LoginName = "" Then siGlobs.LoginName = siGlobs.RequestValue("Username")

@@ -66,7 +66,7 @@ Public Class SILView
     Dim bytesBuf() As Byte = Nothing
     Dim BufferSize As Integer = 8192 'this is defined here so we guarantee the write buffer and read buffer are the same size as this is the current behavior of the buffering aspect of the SILClass
 
-    siGlobs.objDebug.Log(50, "---------------------- ViewFile.aspx starting ------------------------")
+    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- ViewFile.aspx starting ------------------------")
     siGlobs.GetIncomingVariables(False)
 
     sUsername = siGlobs.objSession.GetValue("MyUsername")
@@ -111,11 +111,11 @@ Public Class SILView
     ' anonymous above, so no file or certificate is produced.
     If Trim(sUsername) <> "" Then   'protect against thread abort error
       If siGlobs.objUser.fillInfo(sUsername, False, "", False) = 40 Then
-        siGlobs.objDebug.Log(60, sTmp & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & CStr(siGlobs.objUser.InstID))
+        siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, sTmp & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & CStr(siGlobs.objUser.InstID))
       Else
         Me.ErrorDescription = siGlobs.objI11N.GetMsg(42000)
         Me.ErrorCode = 2050
-        siGlobs.objDebug.Log(20, sTmp & "ERROR: " & Me.ErrorDescription)
+        siGlobs.objDebug.Log(DebugLevels.dlWarning, sTmp & "ERROR: " & Me.ErrorDescription)
       End If
     Else
       Me.ErrorDescription = siGlobs.objI11N.GetMsg(42001)
@@ -140,7 +140,7 @@ Public Class SILView
             ' name, and line breaks are stripped before it goes into a header.
             _HeaderContentDisposition = SILUtility.MakeContentDispositionAttachmentValue(siGlobs.objUtility.CRLFClean(SILUtility.XHTMLUnClean(siGlobs.Arg02) & ".PFX", True), "inline")
             If bytesBuf.Length > 0 Then
-              siGlobs.objDebug.Log(60, "SILView MemStream.Write'ing Bytes:" & CStr(bytesBuf.Length))
+              siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILView MemStream.Write'ing Bytes:" & CStr(bytesBuf.Length))
               _MemStream.Write(bytesBuf, 0, bytesBuf.Length)
             End If
           Else
@@ -192,14 +192,14 @@ Public Class SILView
                         _ContentType = "image/bmp"
                     End Select
                     _HeaderContentDisposition = SILUtility.MakeContentDispositionAttachmentValue(siGlobs.objUtility.CRLFClean(iFile.OriginalFilename, True), "inline")
-                    siGlobs.objDebug.Log(60, "SILView ContentLength:" & CStr(iFile.FileSize))
-                    siGlobs.objDebug.Log(60, "SILView ContentDisposition:inline; filename=""" & iFile.OriginalFilename & """")
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILView ContentLength:" & CStr(iFile.FileSize))
+                    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILView ContentDisposition:inline; filename=""" & iFile.OriginalFilename & """")
                   Else
                     ' A thumbnail is always labelled image/jpeg, whatever the original
                     ' extension.
                     _ContentType = "image/jpeg"
                   End If
-                  siGlobs.objDebug.Log(60, "SILView ContentType:" & _ContentType)
+                  siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILView ContentType:" & _ContentType)
                   ' The whole decrypted file is held in memory before the caller writes it out.
                   ' Using disposes the encrypted stream even if CopyTo throws.
                   Using fileToDecrypt As Cryptography.Contracts.EncryptedStream = Core.Cryptography.Encryption.OpenFileForDecryption(oDFP, siGlobs.FileSystemFactory.Create())
@@ -265,7 +265,7 @@ Public Class SILView
     ' nothing the caller could send.
     If Me.ErrorCode <> 0 Then
       Dim sErr As String = siGlobs.objI11N.GetMsg(42005) & " " & Me.ErrorDescription
-      siGlobs.objDebug.Log(20, "SILView Error:" & sErr)
+      siGlobs.objDebug.Log(DebugLevels.dlWarning, "SILView Error:" & sErr)
       siGlobs.MyResponse.Write(siGlobs.objUtility.MakeExceptionPage(New Exception(sErr), ".."))
     End If
     siGlobs.CleanupVariables()
@@ -291,8 +291,8 @@ Public Class SILViewAddrBook
       m_globs.InitVariables(True)
       ' XMerge below looks up the stylesheet under this path, so this must be set first.
       m_globs.objUtility.XSLPath = SystemSettings.XSLPathRoot
-      m_globs.objDebug.Log(50, "---------------------- viewaddrbook.aspx starting ------------------------")
-      m_globs.objDebug.Log(60, "Session ID: " & m_globs.objSession.SessionId)
+      m_globs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- viewaddrbook.aspx starting ------------------------")
+      m_globs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Session ID: " & m_globs.objSession.SessionId)
 
       m_globs.GetOrgID("")
       sLangCode = m_globs.GetLangCode()   'InSIL Page
