@@ -60,7 +60,7 @@ Partial Public Class SILMachine
 
     ' If the deprecated Sync client agent, detect that here and deny it
     ElseIf siGlobs.LicAgentBrand = "ValvoVex Sync" AndAlso SILUtility.StrToBool(RegUtility.GetSILRegValueDef("DisallowSyncClient", "0")) Then
-      siGlobs.objDebug.Log(60, "ProcessXMLRequest: Sync client agent denied by DisallowSyncClient setting")
+      siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "ProcessXMLRequest: Sync client agent denied by DisallowSyncClient setting")
       Me.ErrorCode = 2977
       Me.ErrorDescription = String.Format("{0} is not supported.", "ValvoVex Sync")
 
@@ -1434,7 +1434,7 @@ Partial Public Class SILMachine
             If siGlobs.objUser.IsRequiredChangePassword() Then
               siGlobs.objUser.MustChangePassword = 1
               siGlobs.objSession.SetValue("MyMustChangePassword", "1")
-              siGlobs.objWrap.DoUpdateQuery("UPDATE users SET MustChangePassword='1' WHERE Username='" & Replace(CType(siGlobs.objUser, UserDto).Username, "'", "''") & "';")
+              siGlobs.objWrap.DoUpdateQuery("UPDATE users SET MustChangePassword='1' WHERE Username='" & Replace(siGlobs.objUser.Username, "'", "''") & "';")
             End If
             Text = siGlobs.objUser.ReturnUserInfoXML(SILUtility.StrToBool(siGlobs.Arg01), SILUtility.StrToBool(siGlobs.Arg02), SILUtility.StrToBool(siGlobs.Arg03))
           End If
