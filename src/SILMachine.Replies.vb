@@ -75,7 +75,7 @@ Partial Public Class SILMachine
                                  ByVal MyFormat As String
                                 ) As XmlDocument
 
-    siGlobs.objDebug.Log(40, "BundleDownloadMachine: Start, FileIDSize=" & FileIDSize)
+    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "BundleDownloadMachine: Start, FileIDSize=" & FileIDSize)
 
     Dim MyFileContents As String = String.Empty
     Dim MyError As String = String.Empty
@@ -89,19 +89,19 @@ Partial Public Class SILMachine
 
     ' A failed read logs the closing line at level 20 instead of 40.
     If (siGlobs.objEngine.fileEngine.FileINLISTReadBuffer(FileID, FileIDSize, MyFormat, siGlobs.AgentBrand, siGlobs.AgentVersion, RemoteIP, MyFileContents)) Then
-      LogCode = 40
+      LogCode = DebugLevels.dlMoreInfo
 
     Else
-      LogCode = 20
+      LogCode = DebugLevels.dlWarning
 
     End If
 
-    siGlobs.objDebug.Log(40, "BundleDownloadMachine: Done with FileINLISTReadBuffer")
+    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "BundleDownloadMachine: Done with FileINLISTReadBuffer")
 
     ' The reply always reflects the engine's error state. The payload is added only when that code
     ' is 0, so failures return just the skeleton.
     MyXMLReply = MakeXMLReplySkeleton(siGlobs.objEngine.ErrorCode, siGlobs.objEngine.ErrorDescription)
-    siGlobs.objDebug.Log(40, "BundleDownloadMachine: Done with MakeXMLReplySkeleton; siGlobs.objEngine.ErrorCode=" & siGlobs.objEngine.ErrorCode)
+    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "BundleDownloadMachine: Done with MakeXMLReplySkeleton; siGlobs.objEngine.ErrorCode=" & siGlobs.objEngine.ErrorCode)
 
     If (siGlobs.objEngine.ErrorCode = 0) Then
 
@@ -195,7 +195,7 @@ Partial Public Class SILMachine
       FileInfo = ""
     End If
 
-    siGlobs.objDebug.Log(60, "FileGetDetailsMachine ret '" & FileInfo & "'")
+    siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "FileGetDetailsMachine ret '" & FileInfo & "'")
 
     Return FileInfo
 

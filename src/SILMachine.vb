@@ -44,7 +44,7 @@ Partial Public Class SILMachine
     Dim i As Integer
     Dim node As XmlElement
 
-    siGlobs.objDebug.Log(40, "ParseXMLList: start, sXML = " & sXML)
+    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "ParseXMLList: start, sXML = " & sXML)
 
     ParseXMLList = False
     ' Any exception, including malformed XML, ends here with a False result. If the failure
@@ -58,18 +58,18 @@ Partial Public Class SILMachine
       ' nodes, arrText gets indices 0 to 3, arrSize is 3 and arrText(3) is left as Nothing.
       ReDim arrText(node.ChildNodes.Count)
       arrSize = node.ChildNodes.Count
-      siGlobs.objDebug.Log(40, "ParseXMLList: array length = " & arrSize)
+      siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "ParseXMLList: array length = " & arrSize)
 
       For i = 0 To node.ChildNodes.Count - 1
         ' InnerText flattens any markup inside the item. XHTMLClean then runs on that text, and
         ' the result is trimmed.
         arrText(i) = Trim(SILUtility.XHTMLClean(node.ChildNodes.Item(i).InnerText, True))
-        siGlobs.objDebug.Log(40, "ParseXMLList: array(" & i & ") = " & arrText(i))
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "ParseXMLList: array(" & i & ") = " & arrText(i))
       Next
       ParseXMLList = True
     Catch
     End Try
-    siGlobs.objDebug.Log(40, "ParseXMLList: end; returning " & ParseXMLList)
+    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "ParseXMLList: end; returning " & ParseXMLList)
   End Function
 #End Region ' ProcessXMLRequest
 
@@ -401,7 +401,7 @@ Partial Public Class SILMachine
     ' reply.
     Select Case siGlobs.Transaction.ToLower
       Case "wakeup"
-        siGlobs.objDebug.Log(50, "------- " & CallingPage & " called for wakeup.  DSN=" & siGlobs.TheDSN)
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------- " & CallingPage & " called for wakeup.  DSN=" & siGlobs.TheDSN)
         ErrorCode = 0
         ' The wakeup reply includes the DSN in its description.
         ErrorDescription = "Woke up OK.  DSN=" & siGlobs.TheDSN
@@ -409,7 +409,7 @@ Partial Public Class SILMachine
         ProcessPreAuthXMLRequest = True
 
       Case "liccheckgw"
-        siGlobs.objDebug.Log(50, "------- " & CallingPage & " called for Gateway licence check")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------- " & CallingPage & " called for Gateway licence check")
         ErrorCode = 0
         ErrorDescription = String.Empty
         objXMLDoc = MakeXMLReplySkeleton(ErrorCode, ErrorDescription)
@@ -423,7 +423,7 @@ Partial Public Class SILMachine
         ProcessPreAuthXMLRequest = True
 
       Case "sitegetsecbanner"  ' get the site(Default Org) security banner for the pre logon screen
-        siGlobs.objDebug.Log(50, "------- " & CallingPage & " called for site security banner.")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------- " & CallingPage & " called for site security banner.")
         ErrorCode = 0
         ErrorDescription = ""
         objXMLDoc = MakeXMLReplySkeleton(ErrorCode, ErrorDescription)
@@ -440,7 +440,7 @@ Partial Public Class SILMachine
         ProcessPreAuthXMLRequest = True
 
       Case "sitegetorginfo"  ' provide the "public" org info for a given org, or the Default org if blank  
-        siGlobs.objDebug.Log(50, "------ " & CallingPage & " called for site org info.")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------ " & CallingPage & " called for site org info.")
         ErrorCode = 0
         ErrorDescription = ""
         objXMLDoc = MakeXMLReplySkeleton(ErrorCode, ErrorDescription)
@@ -465,7 +465,7 @@ Partial Public Class SILMachine
         ProcessPreAuthXMLRequest = True
 
       Case "instgetsamlsignoninfo"  ' provide the SAML sign on entities list for an org
-        siGlobs.objDebug.Log(50, "------ " & CallingPage & " called for org SAML signon info.")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------ " & CallingPage & " called for org SAML signon info.")
         ' we get the target org id from the ajax call
         ' or from the cookie
         ' if we do not have it, then this is considered an error
@@ -488,7 +488,7 @@ Partial Public Class SILMachine
         ProcessPreAuthXMLRequest = True
 
       Case "passchangerequest" ' Add request 
-        siGlobs.objDebug.Log(50, "------ " & CallingPage & " called for password change request.")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "------ " & CallingPage & " called for password change request.")
         ' Must set the InstID
         Integer.TryParse(siGlobs.OrgID, siGlobs.objUser.InstID)
         siGlobs.objEngine.userEngine.UserProcessPassChangeRequest(siGlobs.LoginName, siGlobs.Arg01) ' That's parameter 1
