@@ -22,7 +22,7 @@ Public Class SILMachine2
     siGlobs = New SILGlobals()
     siGlobs.InitGlobals(parmRequest, parmResponse, parmSession, parmApplication)
     siGlobs.InitVariables(True)
-    siGlobs.objDebug.Log(50, "---------------------- machine2.aspx starting ------------------------")
+    siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- machine2.aspx starting ------------------------")
     siGlobs.GetIncomingMachineVariables()
     Try
       If Not SILFilesPage.SignOnFromSession(siGlobs) Then
@@ -87,7 +87,7 @@ Public Class SILMachine2
     siGlobs.objEngine.LogAuditLong(AuditLogActions.File.Upload, CStr(siGlobs.objUser.InstID), siGlobs.objUser.Username, siGlobs.Arg01, If(folder Is Nothing, "", folder.Path),
       If(newFileID = 0, "", CStr(newFileID)), fileName, "", "", siGlobs.objUser.IPAddress, ErrorCode, "", "", "", "", ErrorDescription, "", "", "", posted.ContentLength, "", "", "", "")
     If ErrorCode <> 0 Then Return ""
-    siGlobs.objDebug.Log(40, "machine2: uploaded file " & newFileID & " (" & fileName & ", " & posted.ContentLength & " bytes) into folder " & siGlobs.Arg01)
+    siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "machine2: uploaded file " & newFileID & " (" & fileName & ", " & posted.ContentLength & " bytes) into folder " & siGlobs.Arg01)
     Return CStr(newFileID)
   End Function
 

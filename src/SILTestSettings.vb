@@ -65,7 +65,7 @@ Public Class SILTestSettings
         'Populate request fields
         siGlobs.InitVariables(True) 'ok to call multiple times
 
-        siGlobs.objDebug.Log(50, "---------------------- testsettings.aspx starting ------------------------")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- testsettings.aspx starting ------------------------")
 
         ' The request token is not checked while reading the request. The explicit comparison
         ' further down decides whether the test may run.
@@ -92,19 +92,19 @@ Public Class SILTestSettings
         If Trim(sUsername) <> "" Then
             ' 40 is the only result treated as success here; any other value becomes error 2050.
             If siGlobs.objUser.fillInfo(sUsername, False, "", False) = 40 Then
-                siGlobs.objDebug.Log(60, "" & debugPrefix & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & siGlobs.objUser.InstID)
+                siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "" & debugPrefix & "OK: Username:" & siGlobs.objUser.Username & " InstID:" & siGlobs.objUser.InstID)
                 ' 2020 is used only for a signed-in user below org-admin level.
                 If Not siGlobs.objUser.IsOrgAdminOrHigher() Then
                     'Access denied.
                     Me.ErrorCode = 2020
                     Me.ErrorDescription = siGlobs.objI11N.GetMsg(60026)
-                    siGlobs.objDebug.Log(30, "" & iniFunctionName & ": Access denied; administrator permissions required")
+                    siGlobs.objDebug.Log(DebugLevels.dlComments, "" & iniFunctionName & ": Access denied; administrator permissions required")
                 End If
             Else
                 'error condition is set in following error message
                 Me.ErrorDescription = siGlobs.objI11N.GetMsg(42000)
                 Me.ErrorCode = 2050
-                siGlobs.objDebug.Log(20, "" & debugPrefix & "ERROR: " & Me.ErrorDescription)
+                siGlobs.objDebug.Log(DebugLevels.dlWarning, "" & debugPrefix & "ERROR: " & Me.ErrorDescription)
             End If
         Else
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(42001)
@@ -113,7 +113,7 @@ Public Class SILTestSettings
 
         'CSRF garbage control
         If siGlobs.objUtility.GetCT() <> siGlobs.CsrfTokenIncoming Then
-            siGlobs.objDebug.Log(50, "SILTestSettings: Invalid CsrfToken value; will not run the transaction.")
+            siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "SILTestSettings: Invalid CsrfToken value; will not run the transaction.")
             Me.ErrorDescription = siGlobs.objI11N.GetMsg(20271)
             Me.ErrorCode = 2050
         End If
@@ -189,7 +189,7 @@ Public Class SILTestSettings
 
         siGlobs.CleanupVariables()
 
-        siGlobs.objDebug.Log(50, "testsettings.aspx finished")
+        siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "testsettings.aspx finished")
 
         Return AddHTMLFramework(outputString)
     End Function
@@ -318,7 +318,7 @@ Public Class SILTestSettings
         Dim logMacroList As ArrayList = New ArrayList
         Dim retVal As String
 
-        siGlobs.objDebug.Log(40, "Running advanced LDAP connect test")
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "Running advanced LDAP connect test")
         Dim ldapClient As ValvoVex.Net.Ldap.LdapAdminClient = New ValvoVex.Net.Ldap.LdapAdminClient(server, loginString, loginPass)
         logMacroList.Add(ldapUsernameField)
 
@@ -344,7 +344,7 @@ Public Class SILTestSettings
             retVal = retVal & ldapClient.DiagnosticMessages
         End Try
 
-        siGlobs.objDebug.Log(40, retVal)
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, retVal)
         Return retVal
     End Function
 
@@ -357,7 +357,7 @@ Public Class SILTestSettings
         Dim logString As String
         Dim siltable As Hashtable
 
-        siGlobs.objDebug.Log(40, "Running advanced LDAP search test")
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "Running advanced LDAP search test")
         Dim ldapClient As ValvoVex.Net.Ldap.LdapAdminClient = New ValvoVex.Net.Ldap.LdapAdminClient(server, loginString, loginPass)
         ldapClient.UserObjClass = ldapUserClass
         ldapClient.UsernameField = ldapUsernameField
@@ -411,7 +411,7 @@ Public Class SILTestSettings
             retVal = retVal & ldapClient.DiagnosticMessages
         End Try
 
-        siGlobs.objDebug.Log(40, retVal)
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, retVal)
         Return retVal
     End Function
 
@@ -419,7 +419,7 @@ Public Class SILTestSettings
         Dim retVal As String
         Dim ldapClient As ValvoVex.Net.Ldap.LdapClient = New ValvoVex.Net.Ldap.LdapClient(server, Replace(loginString, "/", "\"))
 
-        siGlobs.objDebug.Log(40, "Running simple LDAP connect test")
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "Running simple LDAP connect test")
         Try
             Dim auth As Boolean
             ' The return value alone decides success here; auth is not read.
@@ -448,7 +448,7 @@ Public Class SILTestSettings
             retVal = retVal & ldapClient.DiagnosticMessages
         End Try
 
-        siGlobs.objDebug.Log(40, retVal)
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, retVal)
         Return retVal
     End Function
 
@@ -458,7 +458,7 @@ Public Class SILTestSettings
         ' Failed" message, and that message carries only ex.Message with no client diagnostics.
         Dim rClient As ValvoVex.Net.Radius.RadiusClient = New ValvoVex.Net.Radius.RadiusClient(server, CInt(radiusPort), radiusSecret)
 
-        siGlobs.objDebug.Log(40, "Running simple RADIUS connect test")
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "Running simple RADIUS connect test")
         Try
             Dim auth As Boolean
             If rClient.AuthenticateUser(siGlobs.LoginName, loginPass, auth) Then
@@ -471,7 +471,7 @@ Public Class SILTestSettings
             retVal = "Test Failed: " & ex.Message
         End Try
 
-        siGlobs.objDebug.Log(40, retVal)
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, retVal)
         Return retVal
     End Function
 
@@ -523,7 +523,7 @@ Public Class SILTestSettings
         Dim retVal As String
         Dim sysSend As BsdSyslogSender
 
-        siGlobs.objDebug.Log(40, "Running SYSLOG connect test")
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "Running SYSLOG connect test")
         Try
             ' CInt and the Facility cast sit inside the Try, so a non-numeric port or facility is
             ' reported as an initialization failure rather than thrown.
@@ -552,7 +552,7 @@ Public Class SILTestSettings
             retVal = "Test Failed: Syslog object was not instantiated properly"
         End If
 
-        siGlobs.objDebug.Log(40, retVal)
+        siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, retVal)
         Return retVal
     End Function
 
