@@ -21,27 +21,27 @@ Partial Public Class SILMachine
                                        ByRef MyErrDesc As String
                                       ) As XmlDocument
 
-    Dim MyXMLConfig As XmlDocument = New XmlDocument()
+    Dim MyXMLReply As XmlDocument = New XmlDocument()
     Dim MyXMLElem As XmlElement
 
     ' InsertBefore with a Nothing reference appends, so the declaration becomes the first node,
     ' ahead of the root added below. Its encoding name comes from OutputEncoding.
-    Dim MyXMLDecl As XmlNode = MyXMLConfig.CreateXmlDeclaration("1.0", OutputEncoding.WebName, Nothing)
-    MyXMLConfig.InsertBefore(MyXMLDecl, MyXMLConfig.DocumentElement)
+    Dim MyXMLDecl As XmlNode = MyXMLReply.CreateXmlDeclaration("1.0", OutputEncoding.WebName, Nothing)
+    MyXMLReply.InsertBefore(MyXMLDecl, MyXMLReply.DocumentElement)
 
-    Dim MyXMLFileList As XmlElement = MyXMLConfig.CreateElement("siLockResponse")
-    MyXMLConfig.AppendChild(MyXMLFileList)
+    Dim MyXMLRoot As XmlElement = MyXMLReply.CreateElement("siLockResponse")
+    MyXMLReply.AppendChild(MyXMLRoot)
 
-    MyXMLElem = MyXMLConfig.CreateElement("ErrorCode")
+    MyXMLElem = MyXMLReply.CreateElement("ErrorCode")
     MyXMLElem.InnerText = MyErrCode
-    MyXMLFileList.AppendChild(MyXMLElem)
+    MyXMLRoot.AppendChild(MyXMLElem)
 
-    MyXMLElem = MyXMLConfig.CreateElement("ErrorDescription")
+    MyXMLElem = MyXMLReply.CreateElement("ErrorDescription")
     ' InnerText escapes markup, so the description needs no cleaning here.
     MyXMLElem.InnerText = MyErrDesc
-    MyXMLFileList.AppendChild(MyXMLElem)
+    MyXMLRoot.AppendChild(MyXMLElem)
 
-    Return MyXMLConfig
+    Return MyXMLReply
 
   End Function ' MakeXMLReplySkeleton()
 
@@ -81,7 +81,7 @@ Partial Public Class SILMachine
     Dim MyError As String = String.Empty
 
     ' MyFormat must be numeric, since CDbl throws on other text.
-    Dim MyLangID As Double = CDbl(MyFormat)
+    Dim MyFormatNumber As Double = CDbl(MyFormat)
 
     Dim MyXMLReply As XmlDocument
 
@@ -105,10 +105,10 @@ Partial Public Class SILMachine
 
     If (siGlobs.objEngine.ErrorCode = 0) Then
 
-      Dim FileList As XmlElement = MyXMLReply.DocumentElement
+      Dim XMLRoot As XmlElement = MyXMLReply.DocumentElement
 
       Dim XMLPayload As XmlElement = MyXMLReply.CreateElement("Payload")
-      FileList.AppendChild(XMLPayload)
+      XMLRoot.AppendChild(XMLPayload)
 
       Dim FileContents As XmlElement = MyXMLReply.CreateElement("FileContents")
       ' The dt prefix is declared on the element so the bin.base64 type attribute can use it.
@@ -152,10 +152,10 @@ Partial Public Class SILMachine
 
     If (siGlobs.objEngine.ErrorCode = 0) Then
 
-      Dim FileList As XmlElement = MyXMLReply.DocumentElement
+      Dim XMLRoot As XmlElement = MyXMLReply.DocumentElement
 
       Dim XMLPayload As XmlElement = MyXMLReply.CreateElement("Payload")
-      FileList.AppendChild(XMLPayload)
+      XMLRoot.AppendChild(XMLPayload)
 
       Dim FileContents As XmlElement = MyXMLReply.CreateElement("FileContents")
       FileContents.SetAttribute("xmlns:dt", "urn:schemas-microsoft-com:datatypes")
