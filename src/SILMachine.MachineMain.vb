@@ -167,10 +167,10 @@ Partial Public Class SILMachine
             Me.siGlobs.Transaction = "guestsignon"
 
             ' Get guest info from passed access code:
-            Dim totalGuestPackageInfo As New ClassLib.SILGuestPackageInfo(siGlobs)
-            If totalGuestPackageInfo.LoadPackageInfoFromAccessCode(GuestAccessCode) Then
+            Dim guestPackageInfo As New ClassLib.SILGuestPackageInfo(siGlobs)
+            If guestPackageInfo.LoadPackageInfoFromAccessCode(GuestAccessCode) Then
               ' Add validated package information to session
-              siGlobs.OrgID = totalGuestPackageInfo.InstID
+              siGlobs.OrgID = guestPackageInfo.InstID
               siGlobs.objUser.InstID = CInt(siGlobs.OrgID)
               siGlobs.objUser.SetIPAddressIfTrusted(siGlobs.IPAddressExplicitFromUser)
               If (siGlobs.objUser.IsGuestAllowedAtHost()) Then
@@ -178,19 +178,19 @@ Partial Public Class SILMachine
                 ' Guest failures at this step, at the host check and at the access code lookup all
                 ' reply 2025 with message 60047, so the reply does not say which step failed. Only
                 ' the audit records the distinct reason.
-                If siGlobs.objEngine.MsgEngine.MsgMakeGuestFileValidationCode(GuestAccessCode, GuestPassword) = totalGuestPackageInfo.ValidationCode Then
+                If siGlobs.objEngine.MsgEngine.MsgMakeGuestFileValidationCode(GuestAccessCode, GuestPassword) = guestPackageInfo.ValidationCode Then
                   ' Audit successful guest login
 
-                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", totalGuestPackageInfo.EmailAddr), "", "", totalGuestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", 0.0, "", "", "", "")
+                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, String.Format("{0}:{1}", "Guest", guestPackageInfo.EmailAddr), "", "", guestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 0, "", "", "", "", "", "", "", "", 0.0, "", "", "", "")
 
-                  siGlobs.objUser.ActAsGuestInInst(CInt(siGlobs.OrgID), totalGuestPackageInfo.EmailAddr, True)
+                  siGlobs.objUser.ActAsGuestInInst(CInt(siGlobs.OrgID), guestPackageInfo.EmailAddr, True)
 
                   ' Create UserSessions database entry for guest:
                   siGlobs.objUser.InsertSession("", GuestAccessCode, Nothing)
-                  totalGuestPackageInfo.SaveToSession()
+                  guestPackageInfo.SaveToSession()
                 Else
                   ' Audit unsuccessful guest login
-                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, "Anonymous", "", "", totalGuestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 2025, "", "", "", "", "Incorrect password.", "", "", "", 0.0, "", "", "", "")
+                  siGlobs.objEngine.LogAuditLong(ValvoVex.DMZ.Core.AuditLogActions.Security.GuestAccess, siGlobs.OrgID, "Anonymous", "", "", guestPackageInfo.PkgID, "", "", "", siGlobs.objUser.IPAddress, 2025, "", "", "", "", "Incorrect password.", "", "", "", 0.0, "", "", "", "")
                   objXMLDoc = MakeXMLReplySkeleton(2025, siGlobs.objI11N.GetMsg(60047))
                   blnHandled = True
                 End If
@@ -365,14 +365,14 @@ Partial Public Class SILMachine
                 Else
                   ' New Guest user is entering a different Inst than the current inst
                   '  --> Verify AccessCode for the requested Inst
-                  Dim totalGuestPackageInfo As New ClassLib.SILGuestPackageInfo(siGlobs)
+                  Dim guestPackageInfo As New ClassLib.SILGuestPackageInfo(siGlobs)
                   ' The access code must load and must belong to the institution the session
                   ' reports. Otherwise the reply is 2520.
-                  If totalGuestPackageInfo.LoadPackageInfoFromAccessCode(NewLoginAccessCode) AndAlso totalGuestPackageInfo.InstID = NewLoginInst Then
+                  If guestPackageInfo.LoadPackageInfoFromAccessCode(NewLoginAccessCode) AndAlso guestPackageInfo.InstID = NewLoginInst Then
                     ' Aquired EmailAddr from AccessCode
                     IsGuestAndAuthorizedThisSession = True
-                    NewLoginEmail = totalGuestPackageInfo.EmailAddr
-                    totalGuestPackageInfo.SaveToSession()
+                    NewLoginEmail = guestPackageInfo.EmailAddr
+                    guestPackageInfo.SaveToSession()
                   Else
                     siGlobs.objDebug.Log(DebugLevels.dlWarning, "machine: Invalid guest access code")
                     objXMLDoc = MakeXMLReplySkeleton(2520, siGlobs.objI11N.GetMsg(60026))
