@@ -26,8 +26,7 @@ Partial Public Class SILMachine
 
     ' InsertBefore with a Nothing reference appends, so the declaration becomes the first node,
     ' ahead of the root added below. Its encoding name comes from OutputEncoding.
-    Dim MyXMLDecl As XmlNode = MyXMLReply.CreateXmlDeclaration("1.0", OutputEncoding.WebName, Nothing)
-    MyXMLReply.InsertBefore(MyXMLDecl, MyXMLReply.DocumentElement)
+    MyXMLReply.InsertBefore(MyXMLReply.CreateXmlDeclaration("1.0", OutputEncoding.WebName, Nothing), MyXMLReply.DocumentElement)
 
     Dim MyXMLRoot As XmlElement = MyXMLReply.CreateElement("siLockResponse")
     MyXMLReply.AppendChild(MyXMLRoot)
@@ -78,7 +77,6 @@ Partial Public Class SILMachine
     siGlobs.objDebug.Log(DebugLevels.dlMoreInfo, "BundleDownloadMachine: Start, FileIDSize=" & FileIDSize)
 
     Dim MyFileContents As String = String.Empty
-    Dim MyError As String = String.Empty
 
     ' MyFormat must be numeric, since CDbl throws on other text.
     Dim MyFormatNumber As Double = CDbl(MyFormat)
