@@ -353,7 +353,6 @@ Public Class SILTestSettings
     ''' </summary>
     Private Function AdvLDAP_TestSearch() As String
         Dim retVal As String = ""
-        Dim logMacroList As ArrayList
         Dim logString As String
         Dim siltable As Hashtable
 
@@ -363,8 +362,7 @@ Public Class SILTestSettings
         ldapClient.UsernameField = ldapUsernameField
 
         'Get the list of macros for logging
-        logMacroList = siGlobs.objUtility.GetMacroList(ldapUserLoginTemplate & "[" & ldapUsernameField & "]")
-        ldapClient.MacroList = logMacroList
+        ldapClient.MacroList = siGlobs.objUtility.GetMacroList(ldapUserLoginTemplate & "[" & ldapUsernameField & "]")
 
         Try
             'Go see if we can find this user in the repository
