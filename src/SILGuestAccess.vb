@@ -49,13 +49,13 @@ Public Class SILGuestAccess
 			'-----------------------------------
 			' Start code specific to this page
 			'
-			siGlobs.objDebug.Log(50, "---------------------- guestaccess.aspx starting ------------------------")
+			siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "---------------------- guestaccess.aspx starting ------------------------")
 
-			siGlobs.objDebug.Log(60, "Session ID: " & siGlobs.objSession.SessionID)
+			siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Session ID: " & siGlobs.objSession.SessionID)
 
 			' check to see if the user session is a regular user
 			If siGlobs.objSession.GetValue("MyPermission") <> String.Empty AndAlso Integer.Parse(siGlobs.objSession.GetValue("MyPermission")) >= 6 Then
-				siGlobs.objDebug.Log(20, "Found existing registered user session; clearing for guest use....")
+				siGlobs.objDebug.Log(DebugLevels.dlWarning, "Found existing registered user session; clearing for guest use....")
 				siGlobs.objUser.ClearSession()
 			End If
 
@@ -145,7 +145,7 @@ Public Class SILGuestAccess
 					' Any other named user's session is cleared; "Anonymous" and an empty name
 					' leave the session as it is.
 					If u <> "Anonymous" AndAlso u <> "" Then
-						siGlobs.objDebug.Log(20, "Found existing registered user session; clearing for guest use....")
+						siGlobs.objDebug.Log(DebugLevels.dlWarning, "Found existing registered user session; clearing for guest use....")
 						siGlobs.objUser.ClearSession()
 					End If
 				End If
@@ -304,11 +304,11 @@ Public Class SILGuestAccess
 					' If reissuing fails, the old session ID is kept and only a debug line is
 					' written.
 					If Not httpSession.ReIssueNewSessionID() Then
-						siGlobs.objDebug.Log(20, "GuestAccess: failed to re-issue new session ID upon successful signon. Using old session ID instead.")
+						siGlobs.objDebug.Log(DebugLevels.dlWarning, "GuestAccess: failed to re-issue new session ID upon successful signon. Using old session ID instead.")
 					End If
 				End If
 			Catch ex As Exception
-				siGlobs.objDebug.Log(30, "SILGuestAccess.GetHTML: " & ex.Message)
+				siGlobs.objDebug.Log(DebugLevels.dlComments, "SILGuestAccess.GetHTML: " & ex.Message)
 			Finally
 				' The redirect takes precedence over every form choice. It happens on any
 				' signoff, and on a sign-on attempt (FromSignon set, or no Arg06) that did not
@@ -332,7 +332,7 @@ Public Class SILGuestAccess
 							redirectURL &= "&Arg06=" & ArgSave01
 						End If
 					End If
-					siGlobs.objDebug.Log(30, "GuestAccess_GetHTML: Redirecting to human.aspx, the common sign-on page: " & redirectURL)
+					siGlobs.objDebug.Log(DebugLevels.dlComments, "GuestAccess_GetHTML: Redirecting to human.aspx, the common sign-on page: " & redirectURL)
 					siGlobs.CleanupVariables()
 					' Response.Redirect ends the request by raising ThreadAbortException,
 					' which the outer handler catches; tmpHTML stays empty on this path.
@@ -352,10 +352,10 @@ Public Class SILGuestAccess
 					End If
 				End If
 
-				siGlobs.objDebug.Log(60, "SILGuestAccess.GetHTML: Input access code: " & m_accesscode)
+				siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILGuestAccess.GetHTML: Input access code: " & m_accesscode)
 				' Only whether a validation code is present is logged, never its value.
-				siGlobs.objDebug.Log(60, "SILGuestAccess.GetHTML: Input validation code: " & IIf(m_validationcode = String.Empty, String.Empty, "(suppressed)"))
-				siGlobs.objDebug.Log(60, "SILGuestAccess.GetHTML: Nextform: " & m_nextform)
+				siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILGuestAccess.GetHTML: Input validation code: " & IIf(m_validationcode = String.Empty, String.Empty, "(suppressed)"))
+				siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "SILGuestAccess.GetHTML: Nextform: " & m_nextform)
 			End Try
 
 StartWork:
@@ -380,7 +380,7 @@ StartWork:
 			Try
 				tmpHTML = siGlobs.objUtility.MakeExceptionPage(ex, "")
 			Catch exx As Exception
-				siGlobs.objDebug.Log(10, "SILGuestAccess: Caught exception attempting to generate an error report")
+				siGlobs.objDebug.Log(DebugLevels.dlErrors, "SILGuestAccess: Caught exception attempting to generate an error report")
 				siGlobs.objDebug.LogException("SILGuestAccess.GetHTML", exx)
 				Return "A serious error occurred while trying to generate an error report. Please contact technical support for assistance."
 			End Try
@@ -390,13 +390,13 @@ StartWork:
 		' below is always written.
 		If siGlobs.OrgID <> 0 Then
 			'   Puts a COOKIE in the users's browser so that next time it hits this server, it will know its orgid already
-			siGlobs.objDebug.Log(60, "Setting long-term COOKIE to hold Inst #" & siGlobs.OrgID)
+			siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Setting long-term COOKIE to hold Inst #" & siGlobs.OrgID)
 			siGlobs.MyResponse.Cookies("siLockLongTermInstID").Value = siGlobs.OrgID
 			siGlobs.MyResponse.Cookies("siLockLongTermInstID").Expires = siGlobs.objUtility.MakeCookieExpireDate(siGlobs.LongTermCookieDuration)
 		End If
 
 		'   Puts a COOKIE in the users's browser so that next time it hits this server, it will know its language already
-		siGlobs.objDebug.Log(60, "Setting COOKIE DALTAREXLang to " & siGlobs.objI11N.GetLang())
+		siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "Setting COOKIE DALTAREXLang to " & siGlobs.objI11N.GetLang())
 		siGlobs.MyResponse.Cookies("DALTAREXLang").Value = siGlobs.objI11N.GetLang()
 		siGlobs.MyResponse.Cookies("DALTAREXLang").Expires = siGlobs.objUtility.MakeCookieExpireDate(siGlobs.LongTermCookieDuration)
 
@@ -493,7 +493,7 @@ StartWork:
 				' Note that if siGlobs.objUtility returns an empty string that will certainly be a mismatch with the
 				' expected valid CSRF Token.
 				If siGlobs.objUtility.GetCT <> siGlobs.CsrfTokenIncoming Then
-					siGlobs.objDebug.Log(50, "Invalid CsrfToken value; will not run the transaction.")
+					siGlobs.objDebug.Log(DebugLevels.dlEveryCall, "Invalid CsrfToken value; will not run the transaction.")
 					SetWarningStatus(siGlobs.objI11N.GetMsg(20271))
 					Exit Sub
 				End If
@@ -848,7 +848,7 @@ StartWork:
 		' "a<br/>b".
 		If siGlobs.objUser.JavascriptEnabled Then
 			If siGlobs.Opt12 = "1" Then
-				siGlobs.objDebug.Log(60, "MakePagePackageCompose: coming from the WYSIWYG editor")
+				siGlobs.objDebug.Log(DebugLevels.DebugL06VerboseVariableDump, "MakePagePackageCompose: coming from the WYSIWYG editor")
 				siGlobs.Arg04 = Replace(siGlobs.Arg04, ChrW(13) & ChrW(10), " ")
 				siGlobs.Arg04 = Replace(siGlobs.Arg04, ChrW(13), String.Empty)
 				siGlobs.Arg04 = Replace(siGlobs.Arg04, ChrW(10), String.Empty)
