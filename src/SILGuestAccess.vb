@@ -37,7 +37,7 @@ Public Class SILGuestAccess
 		Dim Lang As String = String.Empty
 		Dim tmpHTML As String = String.Empty
 		Dim TrySignon As Boolean
-		Dim ArgSave01 As String
+		Dim ArgSave06 As String
 
 		Try
 			siGlobs = New SILGlobals
@@ -81,7 +81,7 @@ Public Class SILGuestAccess
 
 			siGlobs.ReadRegistryHuman()
 
-			ArgSave01 = String.Empty
+			ArgSave06 = String.Empty
 
 			Try
 				Dim u As String = siGlobs.objSession.GetValue("MyUsername")
@@ -191,10 +191,10 @@ Public Class SILGuestAccess
 				siGlobs.objSession.SetValue("MyUsername", "Anonymous")
 
 				' For a sign-on attempt the access code comes from Arg02. The Arg06 value is
-				' kept in ArgSave01 so the redirect can pass it back to human.aspx after a
+				' kept in ArgSave06 so the redirect can pass it back to human.aspx after a
 				' password attempt.
 				If TrySignon Then
-					ArgSave01 = siGlobs.Arg06
+					ArgSave06 = siGlobs.Arg06
 					siGlobs.Arg06 = siGlobs.Arg02
 				End If
 
@@ -328,8 +328,8 @@ Public Class SILGuestAccess
 					End If
 					If siGlobs.Transaction.ToLower() = "msgpassword" Then
 						' preserve the original access code if a password was attempted
-						If ArgSave01 <> String.Empty Then
-							redirectURL &= "&Arg06=" & ArgSave01
+						If ArgSave06 <> String.Empty Then
+							redirectURL &= "&Arg06=" & ArgSave06
 						End If
 					End If
 					siGlobs.objDebug.Log(DebugLevels.dlComments, "GuestAccess_GetHTML: Redirecting to human.aspx, the common sign-on page: " & redirectURL)
@@ -542,10 +542,10 @@ StartWork:
 				m_nextform = "pkgreply"
 
 			Case "secmsgpost"
-				Dim sError As String = siGlobs.Opt10
-				If sError.Length > 1 Then
+				Dim sNewAttachIDs As String = siGlobs.Opt10
+				If sNewAttachIDs.Length > 1 Then
 					' one or more recipients successfully had the message post
-					siGlobs.Arg09 = SILUtility.DelimitAppend(siGlobs.Arg09, sError, ",")
+					siGlobs.Arg09 = SILUtility.DelimitAppend(siGlobs.Arg09, sNewAttachIDs, ",")
 					If siGlobs.Opt11 = String.Empty Then
 						SetInfoStatus(siGlobs.objI11N.GetMsg(20016))
 					Else
