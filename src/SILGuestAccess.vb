@@ -793,7 +793,6 @@ StartWork:
 
 	Private Function MakePageHTML() As String
 		Dim sHTML As String
-		Dim r As String
 
 		sHTML = SILUtility.MakeTag("root",
 			MakeStandards(),
@@ -805,9 +804,7 @@ StartWork:
 			SILUtility.MakeCDataTag("Header", m_header),
 			SILUtility.MakeCDataTag("Status", m_status),
 			SILUtility.MakeCDataTag("Content", m_content))
-		r = siGlobs.objUtility.XMerge(sHTML, "guestaccessmain.xsl")
-
-		Return r
+		Return siGlobs.objUtility.XMerge(sHTML, "guestaccessmain.xsl")
 	End Function
 
 	''' <summary>
