@@ -77,8 +77,8 @@ Public Class SILGraph
         Catch ex As Exception
 
             ' Handle standard exceptions here.
-            siGlobs.objDebug.Log(10, "SILGraph: Caught exception: " & ex.Message)
-            siGlobs.objDebug.Log(10, "SILGraph: Exception stack trace: " & vbCrLf & ex.StackTrace)
+            siGlobs.objDebug.Log(ClassLib.DebugLevels.dlErrors, "SILGraph: Caught exception: " & ex.Message)
+            siGlobs.objDebug.Log(ClassLib.DebugLevels.dlErrors, "SILGraph: Exception stack trace: " & vbCrLf & ex.StackTrace)
 
         End Try
     End Sub
@@ -99,7 +99,7 @@ Public Class SILGraph
         siGlobs.InitGlobals(parmRequest, parmResponse, parmSession)
         siGlobs.InitVariables(True)
 
-        siGlobs.objDebug.Log(50, _
+        siGlobs.objDebug.Log(ClassLib.DebugLevels.dlEveryCall, _
                         "---------------------- ViewGraph.aspx starting ------------------------")
 
         ' Grab all Request variables and create filtered FormVariable dictionary
@@ -136,12 +136,12 @@ Public Class SILGraph
         If Trim(siUsername) <> "" Then
             If siGlobs.objUser.fillInfo(siUsername, False, "", False) = 40 Then
                 ' _Err is false.  Process the request.
-                siGlobs.objDebug.Log(60, ErrorPoint & "OK: Username:" & siGlobs.objUser.Username & _
+                siGlobs.objDebug.Log(ClassLib.DebugLevels.DebugL06VerboseVariableDump, ErrorPoint & "OK: Username:" & siGlobs.objUser.Username & _
                                         " InstID:" & siGlobs.objUser.InstID)
             Else
                 ErrorDescription = siGlobs.objI11N.GetMsg(43000)
                 ErrorCode = 2050
-                siGlobs.objDebug.Log(20, ErrorPoint & "ERROR: " & ErrorDescription)
+                siGlobs.objDebug.Log(ClassLib.DebugLevels.dlWarning, ErrorPoint & "ERROR: " & ErrorDescription)
             End If
         Else
             ErrorDescription = siGlobs.objI11N.GetMsg(43001)
@@ -188,7 +188,7 @@ Public Class SILGraph
             Dim errMsg As String = siGlobs.objI11N.GetMsg(43002) + " " + ErrorDescription
             Dim xmlStr As String = siGlobs.objUser.XMLIdentity("") + ClassLib.SILUtility.MakeTag("Message", errMsg)
             xmlStr = ClassLib.SILUtility.MakeTag("Worksheet", xmlStr)
-            siGlobs.objDebug.Log(20, "SILView Error:" + errMsg)
+            siGlobs.objDebug.Log(ClassLib.DebugLevels.dlWarning, "SILView Error:" + errMsg)
             siGlobs.MyResponse.Write(siGlobs.objUtility.XMerge(xmlStr, "downloadfileerror25.xsl"))
         End If
 
@@ -530,7 +530,7 @@ Public Class SILGraph
             Sum = Sum + Data(i)
         Next
 
-        siGlobs.objDebug.Log(60, "DispMax=" & Sum)
+        siGlobs.objDebug.Log(ClassLib.DebugLevels.DebugL06VerboseVariableDump, "DispMax=" & Sum)
 
         Dim MemStream As System.IO.MemoryStream = New System.IO.MemoryStream
         Dim GI As Bitmap = New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
@@ -546,7 +546,7 @@ Public Class SILGraph
             ' and total lengths of this section to total length so far
             SumEnd = SumEnd + xL
 
-            siGlobs.objDebug.Log(60, "x=" & xS & " xW=" & xL & " xLast=" & SumEnd)
+            siGlobs.objDebug.Log(ClassLib.DebugLevels.DebugL06VerboseVariableDump, "x=" & xS & " xW=" & xL & " xLast=" & SumEnd)
 
             g.FillRectangle(Color, xS + Spacing, Spacing, xL + Spacing, Spacing + DataLineWidth)
         Next
@@ -1003,7 +1003,7 @@ Public Class SILGraph
                 _AxisColor, True, True, GroupDate, _LabelBrush, 24, MinData, MaxData, _
                 UpCount, Color.Blue, DnCount, Color.Red, Nothing, Nothing, Nothing, Nothing)
         Else
-            siGlobs.objDebug.Log(30, "Possible unauthorized attempt to view " & GraphTitle & " for Org #" & InstID)
+            siGlobs.objDebug.Log(ClassLib.DebugLevels.dlComments, "Possible unauthorized attempt to view " & GraphTitle & " for Org #" & InstID)
             Return New Byte(1) {}
         End If
 
@@ -1121,7 +1121,7 @@ Public Class SILGraph
                 _AxisColor, True, True, GroupDate, _LabelBrush, 24, MinData, MaxData, _
                 UpCount, Color.Blue, DnCount, Color.Red, Nothing, Nothing, Nothing, Nothing)
         Else
-            siGlobs.objDebug.Log(30, "Possible unauthorized attempt to view " & GraphTitle & " for Org #" & InstID)
+            siGlobs.objDebug.Log(ClassLib.DebugLevels.dlComments, "Possible unauthorized attempt to view " & GraphTitle & " for Org #" & InstID)
             Return New Byte(1) {}
         End If
 
