@@ -399,13 +399,13 @@ Public Class SILGraph
             LabelStep = 0.2
             MaxLabel = MinLabel + 2
         End If
-        Dim Labels As Double
+        Dim LabelValue As Double
         For i = 1 To NTickFixed
-            Labels = MinLabel + (i - 1) * LabelStep
+            LabelValue = MinLabel + (i - 1) * LabelStep
             If BigUnitGiven = True Then
-                AxisLabels(i) = Format(Labels, "0.0")
+                AxisLabels(i) = Format(LabelValue, "0.0")
             Else
-                AxisLabels(i) = CInt(Labels)
+                AxisLabels(i) = CInt(LabelValue)
             End If
         Next
 
@@ -562,7 +562,7 @@ Public Class SILGraph
     ' Helper for DrawLines
     Private Sub DrawLineData(ByRef MyG As System.Drawing.Graphics, _
                                 ByRef MyData As String(), _
-                                ByVal NNN As Integer, _
+                                ByVal NSamples As Integer, _
                                 ByVal MyColor As Color, _
                                 ByVal MyWidth As Integer, _
                                 ByVal xRule As Integer, _
@@ -583,7 +583,7 @@ Public Class SILGraph
 
         yData = (MaxData - MinData) * TenPower
 
-        For i = 1 To NNN - 1
+        For i = 1 To NSamples - 1
             x1 = (i - 1) * xEleWidth + xRule
             y1 = xFloor - ((MyData(i) - MinData) * xHeight / yData)
             x2 = i * xEleWidth + xRule
