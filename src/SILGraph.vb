@@ -900,8 +900,8 @@ Public Class SILGraph
         Dim RSUp As Core.ADORecordset = Nothing
         Dim RSDn As Core.ADORecordset = Nothing
         Dim SQLString As String
-        Dim UpCount(NumDays) As String
         Dim DnCount(NumDays) As String
+        Dim UpCount(NumDays) As String
         Dim GroupDate(NumDays) As String
         Dim SumCounts(NumDays) As String
         Dim x As Integer
@@ -983,25 +983,25 @@ Public Class SILGraph
                     RSDn.MovePrevious()
                 End While
                 If (UpDate = MyDateString2) Then
-                    DnCount(NumDays - x) = UpSize
-                Else
-                    DnCount(NumDays - x) = 0
-                End If
-                If (DnDate = MyDateString2) Then
-                    UpCount(NumDays - x) = DnSize
+                    UpCount(NumDays - x) = UpSize
                 Else
                     UpCount(NumDays - x) = 0
                 End If
-                SumCounts(NumDays - x) = CLng(UpCount(NumDays - x)) + CLng(DnCount(NumDays - x))
+                If (DnDate = MyDateString2) Then
+                    DnCount(NumDays - x) = DnSize
+                Else
+                    DnCount(NumDays - x) = 0
+                End If
+                SumCounts(NumDays - x) = CLng(DnCount(NumDays - x)) + CLng(UpCount(NumDays - x))
                 GroupDate(NumDays - x) = MyDateString
-                MaxData = GreaterOf(MaxData, UpCount(NumDays - x))
                 MaxData = GreaterOf(MaxData, DnCount(NumDays - x))
-                MinData = LesserOf(MinData, UpCount(NumDays - x))
+                MaxData = GreaterOf(MaxData, UpCount(NumDays - x))
                 MinData = LesserOf(MinData, DnCount(NumDays - x))
+                MinData = LesserOf(MinData, UpCount(NumDays - x))
             Next
             Return DrawLineGraph(180, _GraphWidth, 3, 8, NumDays, 3, "Xfers / Day", _
                 _AxisColor, True, True, GroupDate, _LabelBrush, 24, MinData, MaxData, _
-                UpCount, Color.Blue, DnCount, Color.Red, Nothing, Nothing, Nothing, Nothing)
+                DnCount, Color.Blue, UpCount, Color.Red, Nothing, Nothing, Nothing, Nothing)
         Else
             siGlobs.objDebug.Log(ClassLib.DebugLevels.dlComments, "Possible unauthorized attempt to view " & GraphTitle & " for Org #" & InstID)
             Return New Byte(1) {}
@@ -1017,8 +1017,8 @@ Public Class SILGraph
         Dim RSUp As Core.ADORecordset = Nothing
         Dim RSDn As Core.ADORecordset = Nothing
         Dim SQLString As String
-        Dim UpCount(NumDays) As String
         Dim DnCount(NumDays) As String
+        Dim UpCount(NumDays) As String
         Dim GroupDate(NumDays) As String
         Dim SumCounts(NumDays) As String
         Dim x As Integer
@@ -1101,25 +1101,25 @@ Public Class SILGraph
                     RSDn.MovePrevious()
                 End While
                 If (UpDate = MyDateString2) Then
-                    DnCount(NumDays - x) = UpSize
-                Else
-                    DnCount(NumDays - x) = 0
-                End If
-                If (DnDate = MyDateString2) Then
-                    UpCount(NumDays - x) = DnSize
+                    UpCount(NumDays - x) = UpSize
                 Else
                     UpCount(NumDays - x) = 0
                 End If
-                SumCounts(NumDays - x) = CLng(UpCount(NumDays - x)) + CLng(DnCount(NumDays - x))
+                If (DnDate = MyDateString2) Then
+                    DnCount(NumDays - x) = DnSize
+                Else
+                    DnCount(NumDays - x) = 0
+                End If
+                SumCounts(NumDays - x) = CLng(DnCount(NumDays - x)) + CLng(UpCount(NumDays - x))
                 GroupDate(NumDays - x) = MyDateString
-                MaxData = GreaterOf(MaxData, UpCount(NumDays - x))
                 MaxData = GreaterOf(MaxData, DnCount(NumDays - x))
-                MinData = LesserOf(MinData, UpCount(NumDays - x))
+                MaxData = GreaterOf(MaxData, UpCount(NumDays - x))
                 MinData = LesserOf(MinData, DnCount(NumDays - x))
+                MinData = LesserOf(MinData, UpCount(NumDays - x))
             Next
             Return DrawLineGraph(180, _GraphWidth, 3, 8, NumDays, 3, "Bytes / Day", _
                 _AxisColor, True, True, GroupDate, _LabelBrush, 24, MinData, MaxData, _
-                UpCount, Color.Blue, DnCount, Color.Red, Nothing, Nothing, Nothing, Nothing)
+                DnCount, Color.Blue, UpCount, Color.Red, Nothing, Nothing, Nothing, Nothing)
         Else
             siGlobs.objDebug.Log(ClassLib.DebugLevels.dlComments, "Possible unauthorized attempt to view " & GraphTitle & " for Org #" & InstID)
             Return New Byte(1) {}
