@@ -302,8 +302,7 @@ Public Class SILGraph
                 myPen.Dispose()
             End If
 
-            Dim MyText As String = Labels(i)
-            g.DrawString(MyText, fnt, AxisLabelBrush, xFloor, xYFloor)
+            g.DrawString(Labels(i), fnt, AxisLabelBrush, xFloor, xYFloor)
         Next
 
         g.Dispose()
@@ -461,8 +460,7 @@ Public Class SILGraph
         ' Draw vertical text labels
         For i = 1 To NTickFixed
             y = TextFloor - VLabelsStep * (i - 1) - Math.Floor(FontSize / 2)
-            Dim MyText As String = AxisLabels(i)
-            g.DrawString(MyText, fnt, AxisLabelBrush, Spacing, y)
+            g.DrawString(AxisLabels(i), fnt, AxisLabelBrush, Spacing, y)
         Next
 
 
@@ -471,8 +469,7 @@ Public Class SILGraph
         For NN = 1 To NSamples
             If AxisLabelsHorz(NN) <> SkipLabel Then
                 x = Rule + TextWidth * (NN - 1) - Math.Floor(TextWidth / 3)
-                Dim MyText As String = AxisLabelsHorz(NN)
-                g.DrawString(MyText, fnt, AxisLabelBrush, x, TextFloor + Spacing)
+                g.DrawString(AxisLabelsHorz(NN), fnt, AxisLabelBrush, x, TextFloor + Spacing)
             End If
         Next
 
